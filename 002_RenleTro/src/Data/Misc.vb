@@ -58,7 +58,7 @@ Public Module Misc
                 Dim Param As IDbDataParameter = InsCmd.CreateParameter
                 Param.ParameterName = ColumnName
                 Param.SourceColumn = ParamName
-                If TypeOf row("ColumnSize") Is Date Then
+                If row("DataType") Is GetType(Date) Then
                     Param.DbType = DbType.DateTime
                 End If
                 InsCmd.Parameters.Add(Param)

@@ -369,14 +369,14 @@ Namespace Data
             ' SQLState. The SQL text is logged only at DEBUG level, and only when it is given.
             If odbcEx IsNot Nothing Then
                 Logger.Log(Logger.LogLevel.ERR, _
-                    "ODBC Database Error [TID:{0}]: ", Threading.Thread.CurrentThread.ManagedThreadId, odbcEx.Errors.Count)
+                    "ODBC Database Error [TID:{0}]: {1}", Threading.Thread.CurrentThread.ManagedThreadId, odbcEx.Errors.Count)
 
                 Dim i As Integer = 0
                 For Each odbcerra As OdbcError In odbcEx.Errors
 
                     Logger.Log(Logger.LogLevel.ERR, _
                                "--- SQLError #{0}: NativeError:{1}, SQLState:{2}, Message:""{3}""", _
-                               Threading.Thread.CurrentThread.ManagedThreadId, i, odbcerra.NativeError, odbcerra.SQLState, odbcerra.Message)
+                               i, odbcerra.NativeError, odbcerra.SQLState, odbcerra.Message)
 
                     i += 1
                 Next
@@ -386,7 +386,7 @@ Namespace Data
                 End If
             Else
                 Logger.Log(Logger.LogLevel.ERR, _
-                    "Database Error [TID:{0}]: ", Threading.Thread.CurrentThread.ManagedThreadId, Ex.Message)
+                    "Database Error [TID:{0}]: {1}", Threading.Thread.CurrentThread.ManagedThreadId, Ex.Message)
             End If
         End Sub
     End Class

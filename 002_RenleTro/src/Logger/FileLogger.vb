@@ -80,7 +80,7 @@ Public Class FileLogger
     'Get a log filename from a datetime
     'The default format is "AppName-2010-01-15.log" (e.g. NOTE: The app name is from My.Application.Info.AssemblyName)
     'Override if you want to change the filename
-    Protected Function BuildLogFileName(ByVal dt As DateTime) As String
+    Protected Function GetLogFileNameForTimestamp(ByVal dt As DateTime) As String
         ' With prefix "App" and a date of 2010-01-15 this gives "App-2010-01-15.log" inside
         ' mLogFileDir.
         Return Path.Combine(mLogFileDir, mLogFileNamePrefix + "-" + dt.ToString("yyyy-MM-dd") + ".log")

@@ -11,6 +11,14 @@ Namespace Logger
         Warning = 3 'We want to know if something unexpected happened, but is handled if the user cannot do something about this
         Information = 4 'Nice to know messages - app start/stop/setting values etc
         Configuration = 5 'Includes configuration language statements. Usually used during development, or diagnosis of an issue.
+        'Other names of the same levels
+        Alert = Critical
+        Err = [Error]
+        Errors = [Error]
+        Warn = Warning
+        Info = Information
+        Messages = Information
+        Debug = Configuration
     End Enum
 
 End Namespace
