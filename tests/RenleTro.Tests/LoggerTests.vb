@@ -1,5 +1,8 @@
 Imports RenleTro.Logger
 
+'The tests share AppLogger's list of loggers
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
 Public Class LoggerTests
 
     Private Class CaptureListener
