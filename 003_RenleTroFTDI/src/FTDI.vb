@@ -85,15 +85,15 @@ Partial Public Class FTDI
                     ' the handle stays zero.
                     If ftHandle <> IntPtr.Zero Then
                         ' Initialise the device and set up all the default driver settings.
-                        s1 = CByte(DataBits.EIGHT)
-                        s2 = CByte(StopBits.ONE)
+                        s1 = CByte(Data_Bits.BITS_8)
+                        s2 = CByte(Stop_Bits.STOP_BITS_1)
                         s3 = CByte(Parity.NONE)
                         ' Each setup call overwrites ftStatus, so the caller sees only the
                         ' baud-rate status. An earlier failure is lost when the last call
                         ' succeeds.
                         ftStatus = ftSetDataCharacteristics(ftHandle, s1, s2, s3)
 
-                        g1 = CUShort(FlowControls.DISABLE)
+                        g1 = CUShort(Flow_Control.NONE)
                         ' These are the XON and XOFF characters, which the driver uses only in
                         ' XON/XOFF mode. With flow control disabled they are zero.
                         g2 = CByte(0)
@@ -152,12 +152,12 @@ Partial Public Class FTDI
                     ftStatus = ftOpenEx(serialnumber, OpenProc.BY_SERIAL_NUMBER, ftHandle)
                     If ftHandle <> IntPtr.Zero Then
                         ' Initialise the device and set up all the default driver settings.
-                        s1 = CByte(DataBits.EIGHT)
-                        s2 = CByte(StopBits.ONE)
+                        s1 = CByte(Data_Bits.BITS_8)
+                        s2 = CByte(Stop_Bits.STOP_BITS_1)
                         s3 = CByte(Parity.NONE)
                         ftStatus = ftSetDataCharacteristics(ftHandle, s1, s2, s3)
 
-                        g1 = CUShort(FlowControls.DISABLE)
+                        g1 = CUShort(Flow_Control.NONE)
                         g2 = CByte(0)
                         g3 = CByte(0)
                         ftStatus = ftSetFlowControl(ftHandle, g1, g2, g3)

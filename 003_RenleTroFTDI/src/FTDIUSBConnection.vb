@@ -54,10 +54,10 @@ Public Class FTDIUSBConnection
     If IsConnected Then
 
       ' Set the Baud Rate to the Desired
-      mFTDIStream.ChangeBaudRate(CUInt(mBaudRate))
+      mFTDIStream.SetBaudRate(CUInt(mBaudRate))
 
       ' Set the Desired Com Settings
-      mFTDIStream.SetConnectionOptions(mDataBits, mStopBits, mParity)
+      mFTDIStream.SetDataCharacteristics(mDataBits, mStopBits, mParity)
 
       ' Set the Desired Flow Control
       mFTDIStream.SetFlowControl(mFlowControl, &H11, &H13)
@@ -66,7 +66,7 @@ Public Class FTDIUSBConnection
       mFTDIStream.SetTimeouts(CUInt(mTimoutReadTime), CUInt(mTimeoutWriteTime))
 
       ' Add A Recieve Data Delegate
-      mFTDIStream.AddDataRecievedDelegate(AddressOf OnDataRecieved_Delegate)
+      AddHandler mFTDIStream.DataReceived, AddressOf OnDataRecieved_Delegate
 
       Connected = True
 
@@ -279,10 +279,10 @@ Public Class FTDIUSBConnection
       If mFTDIStream.IsConnected Then
 
         ' Set the Baud Rate to the Desired
-        mFTDIStream.ChangeBaudRate(CUInt(mBaudRate))
+        mFTDIStream.SetBaudRate(CUInt(mBaudRate))
 
         ' Set the Desired Com Settings
-        mFTDIStream.SetConnectionOptions(mDataBits, mStopBits, mParity)
+        mFTDIStream.SetDataCharacteristics(mDataBits, mStopBits, mParity)
 
         ' Set the Desired Flow Control
         mFTDIStream.SetFlowControl(mFlowControl, &H11, &H13)
@@ -291,7 +291,7 @@ Public Class FTDIUSBConnection
         mFTDIStream.SetTimeouts(CUInt(mTimoutReadTime), CUInt(mTimeoutWriteTime))
 
         ' Add A Recieve Data Delegate
-        mFTDIStream.AddDataRecievedDelegate(AddressOf OnDataRecieved_Delegate)
+        AddHandler mFTDIStream.DataReceived, AddressOf OnDataRecieved_Delegate
 
         ' A port that is already open is reconfigured in place and no new port is opened. These
         ' CUInt conversions sit outside the Try, so an overflowing baud rate throws to the
@@ -326,18 +326,18 @@ Public Class FTDIUSBConnection
       If Not String.IsNullOrEmpty(mSerialNumber) Then
 
         ' Create a New USBPort Object
-        mFTDIStream = FTDIDotNet.ftdi_create()
+        mFTDIStream = New FTDIUSBPort()
 
         ' Open the USB Port Via Serial Number
-        mFTDIStream.OpenViaSerialNumber(mSerialNumber)
+        mFTDIStream.Connect(mSerialNumber)
 
       Else
 
         ' Create a New USBPort Object
-        mFTDIStream = FTDIDotNet.ftdi_create()
+        mFTDIStream = New FTDIUSBPort()
 
         ' Open the USB Port Via Location
-        mFTDIStream.OpenViaLocation(CUInt(mLocation))
+        mFTDIStream.Connect(CUInt(mLocation))
 
       End If
 
@@ -345,10 +345,10 @@ Public Class FTDIUSBConnection
       If mFTDIStream.IsConnected Then
 
         ' Set the Baud Rate to the Desired
-        mFTDIStream.ChangeBaudRate(CUInt(mBaudRate))
+        mFTDIStream.SetBaudRate(CUInt(mBaudRate))
 
         ' Set the Desired Com Settings
-        mFTDIStream.SetConnectionOptions(mDataBits, mStopBits, mParity)
+        mFTDIStream.SetDataCharacteristics(mDataBits, mStopBits, mParity)
 
         ' Set the Desired Flow Control
         mFTDIStream.SetFlowControl(mFlowControl, &H11, &H13)
@@ -357,7 +357,7 @@ Public Class FTDIUSBConnection
         mFTDIStream.SetTimeouts(CUInt(mTimoutReadTime), CUInt(mTimeoutWriteTime))
 
         ' Add A Recieve Data Delegate
-        mFTDIStream.AddDataRecievedDelegate(AddressOf OnDataRecieved_Delegate)
+        AddHandler mFTDIStream.DataReceived, AddressOf OnDataRecieved_Delegate
 
         ' Connected is set only after every setting and the receive handler have been applied.
         Connected = True
@@ -373,7 +373,7 @@ Public Class FTDIUSBConnection
       ' Failures to create, open or configure the port are logged at DEBUG and reported only as
       ' a False return. A port that opens but reports not connected returns False without a log
       ' entry.
-      Execution_Log.LogEvent(LogLevel.DEBUG, "An Exception occurred in FTDIUSBConnection.Connect(). Exception: {0}", ex.Message)
+      Log(LogLevel.DEBUG, "An Exception occurred in FTDIUSBConnection.Connect(). Exception: {0}", ex.Message)
 
     End Try
 
@@ -388,7 +388,7 @@ Public Class FTDIUSBConnection
   ''' <param name="FTDIUSB">The USB Port to Use</param>
   ''' <returns>True is Connected, False otherwise</returns>
   ''' <remarks>If the Port is not Connected, Attempts a Connection.</remarks>
-  Public Function Connect(ByVal FTDIUSB As FTDIUSBPort) As Boolean
+  Public Overloads Function Connect(ByVal FTDIUSB As FTDIUSBPort) As Boolean
 
     ' The port passed in is only tested and never stored. If it is not connected, Connect() uses
     ' this object's own serial number or location.
@@ -409,7 +409,7 @@ Public Class FTDIUSBConnection
   ''' <param name="StopBits">The Number of Bits Per Frame</param>
   ''' <returns>True if Connected, False Otherwise</returns>
   ''' <remarks>Setups the Components to Connect to the USB Port via the Location Number and Attempts a Connection</remarks>
-  Public Function Connect(ByVal Location As UInteger, ByVal BaudRate As UInteger, ByVal DataBits As FTDI.Data_Bits, ByVal Parity As FTDI.Parity, ByVal StopBits As FTDI.Stop_Bits) As Boolean
+  Public Overloads Function Connect(ByVal Location As UInteger, ByVal BaudRate As UInteger, ByVal DataBits As FTDI.Data_Bits, ByVal Parity As FTDI.Parity, ByVal StopBits As FTDI.Stop_Bits) As Boolean
 
     Return Connect(Location, BaudRate, DataBits, Parity, StopBits, FTDI.Flow_Control.NONE)
 
@@ -426,7 +426,7 @@ Public Class FTDIUSBConnection
   ''' <param name="FlowControl">The Flow Control of the USB Port</param>
   ''' <returns>True if Connected, False Otherwise</returns>
   ''' <remarks>Setups the Components to Connect to the USB Port via the Location Number and Attempts a Connection</remarks>
-  Public Function Connect(ByVal Location As UInteger, ByVal BaudRate As UInteger, ByVal DataBits As FTDI.Data_Bits, ByVal Parity As FTDI.Parity, ByVal StopBits As FTDI.Stop_Bits, ByVal FlowControl As FTDI.Flow_Control) As Boolean
+  Public Overloads Function Connect(ByVal Location As UInteger, ByVal BaudRate As UInteger, ByVal DataBits As FTDI.Data_Bits, ByVal Parity As FTDI.Parity, ByVal StopBits As FTDI.Stop_Bits, ByVal FlowControl As FTDI.Flow_Control) As Boolean
 
     ' Reinitialize the SerialNumber, Location, BaudRate, DataBits, Parity, StopBits, and FlowControl
     mSerialNumber = Nothing
@@ -455,7 +455,7 @@ Public Class FTDIUSBConnection
   ''' <param name="StopBits">The Number of Bits Per Frame</param>
   ''' <returns>True if Connected, False Otherwise</returns>
   ''' <remarks>Setups the Components to Connect to the USB Port via the Serial Number of the USB Port and Attempts a Connection</remarks>
-  Public Function Connect(ByVal SerialNumber As String, ByVal BaudRate As UInteger, ByVal DataBits As FTDI.Data_Bits, ByVal Parity As FTDI.Parity, ByVal StopBits As FTDI.Stop_Bits) As Boolean
+  Public Overloads Function Connect(ByVal SerialNumber As String, ByVal BaudRate As UInteger, ByVal DataBits As FTDI.Data_Bits, ByVal Parity As FTDI.Parity, ByVal StopBits As FTDI.Stop_Bits) As Boolean
 
     Return Connect(SerialNumber, BaudRate, DataBits, Parity, StopBits, FTDI.Flow_Control.NONE)
 
@@ -472,7 +472,7 @@ Public Class FTDIUSBConnection
   ''' <param name="FlowControl">The Flow Control of the USB Port</param>
   ''' <returns>True if Connected, False Otherwise</returns>
   ''' <remarks>Setups the Components to Connect to the USB Port via the Serial Number of the USB Port and Attempts a Connection</remarks>
-  Public Function Connect(ByVal SerialNumber As String, ByVal BaudRate As UInteger, ByVal DataBits As FTDI.Data_Bits, ByVal Parity As FTDI.Parity, ByVal StopBits As FTDI.Stop_Bits, ByVal FlowControl As FTDI.Flow_Control) As Boolean
+  Public Overloads Function Connect(ByVal SerialNumber As String, ByVal BaudRate As UInteger, ByVal DataBits As FTDI.Data_Bits, ByVal Parity As FTDI.Parity, ByVal StopBits As FTDI.Stop_Bits, ByVal FlowControl As FTDI.Flow_Control) As Boolean
 
     ' Reinitialize the Location, SerialNumber, BaudRate, DataBits, Parity, StopBits, and FlowControl
     mLocation = 0
@@ -502,14 +502,14 @@ Public Class FTDIUSBConnection
       Connected = False
 
       ' Close the USB Port
-      mFTDIStream.Close()
+      mFTDIStream.Disconnect()
 
       ' Destroy the USB Port
-      mFTDIStream.Destroy()
+      mFTDIStream.Dispose()
 
     Catch ex As Exception
 
-      Execution_Log.LogEvent(LogLevel.DEBUG, "An Exception occurred in FTDIUSBConnection.Disconnect(). Exception: {0}", ex.Message)
+      Log(LogLevel.DEBUG, "An Exception occurred in FTDIUSBConnection.Disconnect(). Exception: {0}", ex.Message)
 
     End Try
 
@@ -530,12 +530,12 @@ Public Class FTDIUSBConnection
 
       ' Buffers are purged before every write, so any data still held in them is dropped before
       ' this block goes out.
-      mFTDIStream.PurgeBuffers()
-      mFTDIStream.ClearWriteBuffer()
+      mFTDIStream.DiscardInBuffer()
+      mFTDIStream.DiscardOutBuffer()
 
       ' Writes Size bytes starting at offset 0, so Size must not exceed Buffer.Length. For
       ' example, a 10-byte buffer with Size 4 sends only the first 4 bytes.
-      mFTDIStream.WriteData(Buffer, 0, Size)
+      mFTDIStream.Write(Buffer, 0, Size)
 
       Return True
 
@@ -544,7 +544,7 @@ Public Class FTDIUSBConnection
 
       ' Logged at WARNING, unlike the other handlers here. The caller sees only the False
       ' return.
-      Execution_Log.LogEvent(LogLevel.WARNING, "An Exception occurred in FTDIUSBConnection.Send(). Exception: {0}", ex.Message)
+      Log(LogLevel.WARNING, "An Exception occurred in FTDIUSBConnection.Send(). Exception: {0}", ex.Message)
 
     End Try
 
@@ -574,7 +574,7 @@ Public Class FTDIUSBConnection
         Dim Buffer As Byte() = New Byte(DataLength - 1) {}
 
         ' Read in the Data from the USB Port
-        Dim BytesRead As Integer = mFTDIStream.ReadData(Buffer, 0, DataLength)
+        Dim BytesRead As Integer = mFTDIStream.Read(Buffer, 0, DataLength)
 
         ' Notify the Buffer of Recieved Data
         BufferDataRecieved(Me, Buffer, DataLength)
@@ -585,7 +585,7 @@ Public Class FTDIUSBConnection
 
       ' The received data for this callback is dropped after the log entry, and nothing retries
       ' the read.
-      Execution_Log.LogEvent(LogLevel.DEBUG, "An Exception occurred in FTDIUSBConnection.OnDataRecieved_Delegate(). Exception: {0}", ex.Message)
+      Log(LogLevel.DEBUG, "An Exception occurred in FTDIUSBConnection.OnDataRecieved_Delegate(). Exception: {0}", ex.Message)
 
     End Try
 

@@ -201,7 +201,7 @@ Public Class FTDIUSBPort
 #Region " Connectivity Methods "
 
     Public Sub Connect(ByVal Location As UInt32)
-        m_LastStatusCode = FTDI.FT_OpenEx(Location, m_Handle)
+        m_LastStatusCode = FTDI.OpenByLocation(Location, m_Handle)
         ' Success is judged by a non-zero handle, not by the status code. The serial-number
         ' overload judges by the status code instead.
         m_IsConnected = (m_Handle <> IntPtr.Zero)
@@ -223,7 +223,7 @@ Public Class FTDIUSBPort
     ''' in that case.
     ''' </summary>
     Public Sub Connect(ByVal SerialNumber As String)
-        m_LastStatusCode = FT_OpenBySerialNumber(SerialNumber, m_Handle)
+        m_LastStatusCode = OpenBySerialNumber(SerialNumber, m_Handle)
         m_IsConnected = (m_LastStatusCode = StatusCode.OK)
         If m_IsConnected Then
 
@@ -244,9 +244,9 @@ Public Class FTDIUSBPort
                 m_Thread.Abort()
             End If
         End If
-        ' Runs whether or not the monitor thread was alive. The handle field is not cleared here,
-        ' so IsConnected keeps reporting the old handle.
-        Dim CloseStatus As StatusCode = FT_Close(m_Handle)
+        ' Runs whether or not the monitor thread was alive. A successful close clears the handle,
+        ' so IsConnected then reports False.
+        Dim CloseStatus As StatusCode = FTDI.Close(m_Handle)
     End Sub
 
     ''' <summary>
@@ -354,7 +354,7 @@ Public Class FTDIUSBPort
 
     Public Function CyclePort() As Boolean
         If Not IsConnected Then Throw New InvalidOperationException("Not Connected")
-        m_LastStatusCode = FT_CyclePort(m_Handle)
+        m_LastStatusCode = FTDI.CyclePort(m_Handle)
         Return (m_LastStatusCode = StatusCode.OK)
     End Function
 
@@ -384,7 +384,7 @@ Public Class FTDIUSBPort
 
     Public Function GetChipID(ByRef ChipID As UInt32) As Boolean
         If Not IsConnected Then Throw New InvalidOperationException("Not Connected")
-        m_LastStatusCode = FT_GetChipID(m_Handle, ChipID)
+        m_LastStatusCode = FTDI.GetChipID(m_Handle, ChipID)
         Return (m_LastStatusCode = StatusCode.OK)
     End Function
 
