@@ -77,7 +77,7 @@ Public Class CALVENEXBayTag
     ''' <param name="AntennaConfig">Antenna Number (0-65535)</param>
     ''' -----------------------------------------------------------------------------
     Public Sub New(ByVal Warehouse As String, ByVal Aisle As String, ByVal Bay As Byte, ByVal Shelf As Byte, ByVal Slot As UInt16, ByVal AntennaConfig As UInt16)
-        MyBase.New(DefaultPC, 12, 2, 16)
+        MyBase.New(NumBits, POLY_ITEM_AFI, MinHeaderValue, MinSubHeaderValue)
         Me.Warehouse = Warehouse
         Me.Aisle = Aisle
         Me.Bay = Bay
@@ -94,15 +94,15 @@ Public Class CALVENEXBayTag
     ''' <param name="EPCData"></param>
     ''' -----------------------------------------------------------------------------
     Protected Friend Sub New(ByVal Gen2PC As UInt16, ByVal EPCData() As UInt16)
-        MyBase.New(DefaultPC, Gen2PC, EPCData)
+        MyBase.New(NumBits, Gen2PC, EPCData)
         Dim AFI As Integer = ExtractAFIFromGen2PC(Gen2PC)
         Select Case AFI
-            Case DefaultPC
+            Case POLY_ITEM_AFI
                 ' Valid AFI
             Case Else
-                ' Any PC whose AFI is not DefaultPC is rejected, so raw data from another encoding
+                ' Any PC whose AFI is not POLY_ITEM_AFI is rejected, so raw data from another encoding
                 ' scheme cannot be built as this type.
-                Throw New ArgumentException(String.Format("PC provided of {0} has an AFI of {1}, but a value of {2} is needed for use in {3}.", Gen2PC, AFI, DefaultPC, EncodingScheme))
+                Throw New ArgumentException(String.Format("PC provided of {0} has an AFI of {1}, but a value of {2} is needed for use in {3}.", Gen2PC, AFI, POLY_ITEM_AFI, EncodingScheme))
         End Select
     End Sub
 
@@ -114,10 +114,10 @@ Public Class CALVENEXBayTag
     ''' -----------------------------------------------------------------------------
     Public Property Warehouse() As String
         Get
-            Return Me.GetSegmentedString("Warehouse", 72, 8, AddressOf DecodeWarehouse)
+            Return Me.GetSegmentedString("Warehouse", 16, 8, AddressOf DecodeWarehouse)
         End Get
         Set(ByVal value As String)
-            Me.SetSegmentedString("Warehouse", 80, 8, AddressOf EncodeWarehouse, value)
+            Me.SetSegmentedString("Warehouse", 16, 8, AddressOf EncodeWarehouse, value)
         End Set
     End Property
 
@@ -129,10 +129,10 @@ Public Class CALVENEXBayTag
     ''' -----------------------------------------------------------------------------
     Public Property Aisle() As String
         Get
-            Return Me.GetSegmentedString("Aisle", 88, 16, AddressOf DecodeAisle)
+            Return Me.GetSegmentedString("Aisle", 24, 16, AddressOf DecodeAisle)
         End Get
         Set(ByVal value As String)
-            Me.SetSegmentedString("Aisle", 104, 16, AddressOf EncodeAisle, value)
+            Me.SetSegmentedString("Aisle", 24, 16, AddressOf EncodeAisle, value)
         End Set
     End Property
 
@@ -145,11 +145,11 @@ Public Class CALVENEXBayTag
     ''' -----------------------------------------------------------------------------
     Public Property Bay() As Byte
         Get
-            Return CByte(Me.GetNumericValue("Bay", 120, 7, MinBay, MaxBay))
+            Return CByte(Me.GetNumericValue("Bay", 40, 7, MinBay, MaxBay))
         End Get
         Set(ByVal value As Byte)
             ' Seven bits hold exactly 0-127, which matches MinBay and MaxBay.
-            Me.SetNumericValue("Bay", 128, 7, MinBay, MaxBay, value)
+            Me.SetNumericValue("Bay", 40, 7, MinBay, MaxBay, value)
         End Set
     End Property
 
@@ -175,11 +175,11 @@ Public Class CALVENEXBayTag
     ''' -----------------------------------------------------------------------------
     Public Property Shelf() As Byte
         Get
-            Return CByte(Me.GetNumericValue("Shelf", 135, 7, MinShelf, MaxShelf))
+            Return CByte(Me.GetNumericValue("Shelf", 47, 7, MinShelf, MaxShelf))
         End Get
         Set(ByVal value As Byte)
             ' Seven bits hold exactly 0-127, which matches MinShelf and MaxShelf.
-            Me.SetNumericValue("Shelf", 143, 7, MinShelf, MaxShelf, value)
+            Me.SetNumericValue("Shelf", 47, 7, MinShelf, MaxShelf, value)
         End Set
     End Property
 
@@ -192,11 +192,11 @@ Public Class CALVENEXBayTag
     ''' -----------------------------------------------------------------------------
     Public Property Slot() As UInt16
         Get
-            Return CUShort(Me.GetNumericValue("Slot", 150, 10, MinSlot, MaxSlot))
+            Return CUShort(Me.GetNumericValue("Slot", 54, 10, MinSlot, MaxSlot))
         End Get
         Set(ByVal value As UInt16)
             ' Ten bits hold exactly 0-1023, which matches MinSlot and MaxSlot.
-            Me.SetNumericValue("Slot", 160, 10, MinSlot, MaxSlot, value)
+            Me.SetNumericValue("Slot", 54, 10, MinSlot, MaxSlot, value)
         End Set
     End Property
 
@@ -207,11 +207,11 @@ Public Class CALVENEXBayTag
     ''' <remarks>16 bits</remarks>
     Public Property AntennaConfig() As UInt16
         Get
-            Return CUShort(Me.GetNumericValue("AntennaConfig", 170, 16, MinAntennaConfig, MaxAntennaConfig))
+            Return CUShort(Me.GetNumericValue("AntennaConfig", 64, 16, MinAntennaConfig, MaxAntennaConfig))
         End Get
         Set(ByVal value As UInt16)
             ' Sixteen bits cover the full UInt16 range, so any AntennaConfig value is accepted.
-            Me.SetNumericValue("AntennaConfig", 186, 16, MinAntennaConfig, MaxAntennaConfig, value)
+            Me.SetNumericValue("AntennaConfig", 64, 16, MinAntennaConfig, MaxAntennaConfig, value)
         End Set
     End Property
 
@@ -292,14 +292,14 @@ Public Class CALVENEXBayTag
         ' Validate Data Array
         If Data Is Nothing Then
             Return Nothing
-        ElseIf Data.Length <> 6 Then
+        ElseIf Data.Length <> 7 Then
             Return Nothing
         End If
 
-        ' Word 0 is the PC, and the remaining five words become the EPC passed to the overload
+        ' Word 0 is the PC, and the remaining six words become the EPC passed to the overload
         ' below.
         Dim PC As UInt16 = Data(0)
-        Dim EPC() As UInt16 = Utility.ArrayEx.GetSubset(Of UInt16)(Data, 1, 5)
+        Dim EPC() As UInt16 = Utility.ArrayEx.GetSubset(Of UInt16)(Data, 1, 6)
 
         Return TryConvertTagDataToCALVENEXBayTag(PC, EPC)
     End Function
@@ -311,7 +311,7 @@ Public Class CALVENEXBayTag
             Return Nothing
         End If
 
-        If EPCData.Length <> 5 Then
+        If EPCData.Length <> 6 Then
             Return Nothing
         End If
 
@@ -446,7 +446,7 @@ Public Class CALVENEXBayTag
     Public Shared Function IsValidGen2PC(ByVal Gen2PC As UInt16) As Boolean
         Dim AFI As Integer = MelleLioTag.ExtractAFIFromGen2PC(Gen2PC)
         Select Case AFI
-            Case DefaultPC
+            Case POLY_ITEM_AFI
                 ' Valid Tag Type
                 If MelleLioTag.IsSpiderTagFromGen2PC(Gen2PC) Then
                     Return False

@@ -205,7 +205,7 @@ Namespace RenleTro.CabineTRACK.CALVENEX
                 ' The PC and each data word are written as four hex digits with no separator. For
                 ' example, the default PC 12551 becomes "3107", followed by 24 hex digits for six
                 ' words.
-                Dim TagHex As String = Gen2PC.ToString("X4") & "" & Utl.ArrayEx.AsString(EPCData, "X4", "")
+                Dim TagHex As String = Gen2PC.ToString("X4") & "" & Utl.ArrayEx.AsString(EPCData, "", "X4")
                 Dim Result As Tds.EPCEncoding = Nothing
                 Tds.EPCEncoding.TryParseTagHex(TagHex, Result)
                 Return Result
@@ -245,7 +245,7 @@ Namespace RenleTro.CabineTRACK.CALVENEX
             ' code, must be upper-case to match.
             If (Regex.Match(Uri, UriRegexPatternTag).Success) Then
                 Dim Parts As String() = Uri.Split(New Char() {Nap.SCHEME_TAG_SEP})
-                Dim sBody As String = Parts(1)
+                Dim sBody As String = Parts(4)
                 Parts = sBody.Split(New Char() {Nap.MelleLioTagHeader.BODY_SEP})
                 Dim header As Byte = Byte.Parse(Parts(Nap.MelleLioTagHeader.HEADER_INDEX))
                 Dim subheader As Byte = Byte.Parse(Parts(Nap.MelleLioTagHeader.SUB_HEADER_INDEX))
