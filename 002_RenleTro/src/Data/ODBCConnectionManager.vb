@@ -369,7 +369,7 @@ Namespace Data
             ' SQLState. The SQL text is logged only at DEBUG level, and only when it is given.
             If odbcEx IsNot Nothing Then
                 Logger.Log(Logger.LogLevel.ERR, _
-                    "ODBC Database Error [TID:{0}]: {1}", Threading.Thread.CurrentThread.ManagedThreadId, odbcEx.Errors.Count)
+                    "ODBC Database Error [TID:{0}]: {1}", System.Threading.Thread.CurrentThread.ManagedThreadId, odbcEx.Errors.Count)
 
                 Dim i As Integer = 0
                 For Each odbcerra As OdbcError In odbcEx.Errors
@@ -386,7 +386,7 @@ Namespace Data
                 End If
             Else
                 Logger.Log(Logger.LogLevel.ERR, _
-                    "Database Error [TID:{0}]: {1}", Threading.Thread.CurrentThread.ManagedThreadId, Ex.Message)
+                    "Database Error [TID:{0}]: {1}", System.Threading.Thread.CurrentThread.ManagedThreadId, Ex.Message)
             End If
         End Sub
     End Class

@@ -5,7 +5,7 @@ Namespace RenleTro.RFID.ThingMagic
     ''' A reader frame: delimiter, data length byte, command code, an optional 16-bit status word,
     ''' the data, then a 16-bit CRC.
     ''' </summary>
-    Public Class MercuryFrame
+    Partial Public Class MercuryFrame
         '============
         ' Construction
         '============
@@ -139,8 +139,8 @@ Namespace RenleTro.RFID.ThingMagic
         End Function
 
         ''' <summary>
-        ''' CRC with polynomial &amp;H1021 and initial value 0, with each byte fed in from its most
-        ''' significant bit. An empty range returns 0.
+        ''' CRC with polynomial &amp;H1021 and initial value &amp;HFFFF, with each byte fed in from its most
+        ''' significant bit. An empty range returns &amp;HFFFF.
         ''' </summary>
         Public Shared Function CalcCRC(ByVal Bytes() As Byte) As UInt16
             Return CalcCRC(Bytes, 0, Bytes.Length)
@@ -155,7 +155,7 @@ Namespace RenleTro.RFID.ThingMagic
             Dim j As Int32
             Dim b As UInt16
             Dim c As Boolean
-            Dim crc As UInt16 = 0
+            Dim crc As UInt16 = &HFFFF
             For i = Offset To (Offset + Count) - 1
                 ' Shift byte into MSB of 16bit CRC
                 b = &H80
@@ -226,7 +226,7 @@ Namespace RenleTro.RFID.ThingMagic
             Dim crc As UInt16 = br.ReadUInt16()
             Dim lenToCrc As Integer = CInt(br.Position - br.InstantPosition)
             Dim firstPart() As Byte = New Byte(lenToCrc - 1) {}
-            If lenToCrc > 0 Then Array.Copy(Data, frame.Length, firstPart, 0, lenToCrc)
+            If lenToCrc > 0 Then Array.Copy(Data, CInt(br.InstantPosition), firstPart, 0, lenToCrc)
             ' On success the caller's buffer is replaced, and RxData relies on this to keep
             ' parsing the rest.
             Data = firstPart
@@ -237,7 +237,7 @@ Namespace RenleTro.RFID.ThingMagic
     ''' <summary>
     ''' A frame without a status word, the form that is sent to the reader.
     ''' </summary>
-    Public Class MercuryCmdFrame
+    Partial Public Class MercuryCmdFrame
         Inherits MercuryFrame
 
         Public Sub New(ByVal Cmd As Byte)
@@ -272,7 +272,7 @@ Namespace RenleTro.RFID.ThingMagic
     ''' A reply frame with a status word. The first constructor argument fills the command code
     ''' field.
     ''' </summary>
-    Public Class MercuryRspFrame
+    Partial Public Class MercuryRspFrame
         Inherits MercuryFrame
 
         Public Sub New(ByVal Address As Byte, ByVal Status As UInt16)

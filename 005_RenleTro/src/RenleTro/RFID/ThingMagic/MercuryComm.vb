@@ -249,7 +249,7 @@ Public Class MercuryComm
             ' All three checks must hold. mConnectionStatus falls to False after a failed send or
             ' a missing response, so this can read False while the port is still open.
             If _mProtocol Is Nothing Then Return False
-            If Not _mProtocol.IsOpen Then Return False
+            If Not _mProtocol.IsConnected Then Return False
             If mConnectionStatus = False Then Return False
             Return True
         End Get
@@ -278,9 +278,9 @@ Public Class MercuryComm
     ''' <remarks></remarks>
     Private Function ConnectStartFW() As Boolean
 
-        If _mProtocol.IsOpen Then
+        If _mProtocol.IsConnected Then
             ' Adds a fixed 100 ms pause between opening the link and the first query.
-            Threading.Thread.Sleep(100)
+            System.Threading.Thread.Sleep(100)
             ' One query both checks that the reader answers with these port settings and learns
             ' which program is running. Its result is the first value of mConnectionStatus.
             mConnectionStatus = GetCurrentProgram(mCurrentRunningProgram)
@@ -297,7 +297,7 @@ Public Class MercuryComm
                 Dim temp_b2 = GetBootLoaderVersion()
             Else
                 ' Had issues connecting to the reader.  Can't determine the state.  Must have wrong baud rate, parity, etc...
-                _mProtocol.DoBreak()
+                _mProtocol.Disconnect()
             End If
         Else
             ' If the link did not open, nothing is sent and the connect reports False.
@@ -314,7 +314,7 @@ Public Class MercuryComm
     Public Sub Connect(ByVal ByteStreamObject As RenleTro.Communications.ByteStreamIO)
         ' There is no already-connected check on this path. The connect result is discarded, so
         ' callers read IsConnected afterwards.
-        _mProtocol.ConnectSerial(ByteStreamObject)
+        _mProtocol.Connect(ByteStreamObject)
         ConnectStartFW()
     End Sub
 
@@ -387,8 +387,8 @@ Public Class MercuryComm
         Try
             ' Any exception from the break or close is swallowed, so this may be called when
             ' already disconnected.
-            _mProtocol.DoBreak()
-            _mProtocol.Close()
+            _mProtocol.Disconnect()
+            _mProtocol.Disconnect()
         Catch ex As Exception
         End Try
 
@@ -727,7 +727,7 @@ Public Class MercuryComm
 
         'Go and send the message
         If TxCmdRxRsp(Cmd, Rsp) Then
-            If Rsp IsNot Nothing AndAlso Rsp.Payload.Length = MercuryRspFrame.SIZE_DIRECT_MSG_GET_CURR_PWR_SAVE_STATUS_FLAG Then
+            If Rsp IsNot Nothing AndAlso Rsp.Payload.Length = MercuryRspFrame.SIZE_DIRECT_MSG_FAC_CMD_GET_SECTOR_SIZE_RSP Then
                 Dim br As New ByteReader(Rsp.Payload)
                 SectorSize = br.ReadUInt32
             End If
@@ -878,7 +878,7 @@ Public Class MercuryComm
                         EPCTagData.AntennaId = br.ReadByte
                     End If
                     If (Flags And C1G2.MF_FREQUENCY_mask) = C1G2.MF_FREQUENCY Then
-                        ' Frequency is no longer part of the C1G2.RFIDTag
+                        EPCTagData.Frequency = br.ReadUInt16
                     End If
                     If (Flags And C1G2.MF_TIMESTAMP_mask) = C1G2.MF_TIMESTAMP Then
                         EPCTagData.TimeStamp = br.ReadUInt32
@@ -1202,7 +1202,7 @@ Public Class MercuryComm
                             End If
 
                             If (Flags And C1G2.MF_FREQUENCY_mask) = C1G2.MF_FREQUENCY Then
-                                ' Frequency is no longer part of the C1G2.RFIDTag
+                                Tag.Frequency = br.ReadUInt16
                             End If
 
                             If (Flags And C1G2.MF_TIMESTAMP_mask) = C1G2.MF_TIMESTAMP Then
@@ -1305,7 +1305,7 @@ Public Class MercuryComm
         bw.WriteUInt32(WordPointer)
         bw.WriteByte(Bank)
         bw.WriteUInt32(AccessPassword)
-        If TagFilter.GetShouldTagFilterBeUsed() Then bw.WriteBytes(TagFilter.GetTagFiltersBytes())
+        If TagFilter.HasFrameData Then bw.WriteBytes(TagFilter.GetDataForFrame())
         ' The data words come last, with no count. The reader takes the word count from the frame
         ' length.
         bw.WriteUInt16(Data)
@@ -1427,7 +1427,7 @@ Public Class MercuryComm
         bw.WriteByte(TagFilter.SelectOptions)
         bw.WriteUInt32(KillPassword)
         bw.WriteByte(0) ' Reserved
-        If TagFilter.GetShouldTagFilterBeUsed() Then bw.WriteBytes(TagFilter.GetTagFiltersBytes())
+        If TagFilter.HasFrameData Then bw.WriteBytes(TagFilter.GetDataForFrame())
         Cmd.Payload = bw.ToBytes
 
         'Go and send the message
@@ -2548,7 +2548,7 @@ Public Class MercuryComm
         ' A closed link is the only case that throws to the caller. A failed send, a missing
         ' response or an exception during the exchange is logged and gives False. There is no
         ' retry.
-        If Not _mProtocol.IsOpen() Then Throw New Exception(NOT_CONNECTED_ERROR)
+        If Not _mProtocol.IsConnected() Then Throw New Exception(NOT_CONNECTED_ERROR)
 
         TxCmdRxRsp = False
 
@@ -2560,7 +2560,7 @@ Public Class MercuryComm
                 TxCmdRxRsp = RxRsp(Rsp, RspTimeOut_ms)
             End If
         Catch ex As Exception
-            Reporter.ReportEvent(LogLevel.Messages, "TxCmdRxRsp", New Object() {ex.Message})
+            Log(LogLevel.Messages, "TxCmdRxRsp", New Object() {ex.Message})
         End Try
 
     End Function
@@ -2572,23 +2572,23 @@ Public Class MercuryComm
     ''' <returns>True if sent good</returns>
     ''' <remarks></remarks>
     Protected Function TxCmd(ByVal Cmd As MercuryCmdFrame) As Boolean
-        If Not _mProtocol.IsOpen() Then Throw New Exception(NOT_CONNECTED_ERROR)
+        If Not _mProtocol.IsConnected() Then Throw New Exception(NOT_CONNECTED_ERROR)
         TxCmd = False
 
         Try
             ' The command is logged before it is sent, so the log shows it even when the write
             ' fails.
-            Reporter.ReportInfo(SENDING_CMD, Cmd)
-            Dim Status = _mProtocol.TxCMD(Cmd)
+            Log(LogLevel.Information, SENDING_CMD, Cmd)
+            Dim Status = _mProtocol.TxCommand(Cmd)
             If Status Then
                 TxCmd = True
             Else
                 'Bad!!!  Issue reading the serial port
                 mConnectionStatus = False
-                Reporter.ReportEvent(LogLevel.Errors, FAILED_TO_WRITE_SERIAL, New Object() {Cmd.ToString})
+                Log(LogLevel.Errors, FAILED_TO_WRITE_SERIAL, New Object() {Cmd.ToString})
             End If
         Catch ex As Exception
-            Reporter.ReportEvent(LogLevel.Errors, "TxCmd", New Object() {ex.Message})
+            Log(LogLevel.Errors, "TxCmd", New Object() {ex.Message})
         End Try
 
     End Function
@@ -2602,7 +2602,7 @@ Public Class MercuryComm
     ''' <param name="TimeOut_ms">How long to wait for a ret</param>
     ''' <remarks></remarks>
     Protected Function RxRsp(ByRef Rsp As MercuryRspFrame, ByVal TimeOut_ms As Integer) As Boolean
-        If Not _mProtocol.IsOpen() Then Throw New Exception(NOT_CONNECTED_ERROR)
+        If Not _mProtocol.IsConnected() Then Throw New Exception(NOT_CONNECTED_ERROR)
 
         RxRsp = False
 
@@ -2615,25 +2615,25 @@ Public Class MercuryComm
         ' TxCmdRxRsp can rely on Rsp being set.
         Rsp = Nothing
         Try
-            Rsp = DoGetResponse(_mProtocol.RxDataStPop(TimeOut_ms))
+            Rsp = MercuryRspFrame.TryCreate(_mProtocol.RxResponse(TimeOut_ms))
             If Not Rsp Is Nothing Then
                 ' Any frame, even one carrying an error status, marks the link as good again. This
                 ' undoes a failure recorded by an earlier send or receive.
                 mConnectionStatus = True ' Good Response so far
 
-                Reporter.ReportInfo(RECEIVED_RSP, Rsp)
+                Log(LogLevel.Information, RECEIVED_RSP, Rsp)
                 RxRsp = True
                 mLastStatus = Rsp.Status
             Else
                 ' Bad!!!  Issue reading the serial port
                 mConnectionStatus = False
                 mLastStatus = CommandOK
-                Reporter.ReportEvent(LogLevel.Errors, FAILED_TO_READ_SERIAL, New Object() {})
+                Log(LogLevel.Errors, FAILED_TO_READ_SERIAL, New Object() {})
             End If
         Catch ex As Exception
             ' An exception here leaves mConnectionStatus as it was and returns False. The frame,
             ' if any was assigned before the exception, is still in Rsp.
-            Reporter.ReportEvent(LogLevel.Errors, "TxCmdRxRsp", New Object() {ex.Message})
+            Log(LogLevel.Errors, "TxCmdRxRsp", New Object() {ex.Message})
         End Try
 
     End Function
@@ -2653,7 +2653,7 @@ Public Class MercuryComm
         If Not Me.disposedValue Then
             If disposing Then
                 If _mProtocol IsNot Nothing Then
-                    _mProtocol.Close()
+                    _mProtocol.Disconnect()
                 End If
             End If
         End If

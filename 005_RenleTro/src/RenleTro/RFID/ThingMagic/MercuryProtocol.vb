@@ -108,7 +108,7 @@ Namespace RenleTro.RFID.ThingMagic
 
             ' 7 is the reply overhead: delimiter, length, command, two status bytes and two CRC
             ' bytes.
-            While buf.Length > 7
+            While buf.Length >= 7
                 Dim frame As MercuryFrame = MercuryFrame.TryParse(buf, True)
                 If frame Is Nothing Then Exit While ' there are missing bytes
                 Log("B->L:Frame", frame)

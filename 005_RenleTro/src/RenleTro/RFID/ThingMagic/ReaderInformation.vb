@@ -16,7 +16,7 @@ Namespace RenleTro.RFID.ThingMagic
         ''' <summary>
         ''' Unit's compile time (Application)
         ''' </summary>
-        Public ApplicationFWDate As DateTime
+        Public ApplicationFWDate As String
 
         ''' <summary>
         ''' Unit's Premium FW Version

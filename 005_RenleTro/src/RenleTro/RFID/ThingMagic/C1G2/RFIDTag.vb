@@ -2,7 +2,7 @@ Imports System.ComponentModel
 Imports RenleTro.Utility
 
 Namespace RenleTro.RFID.ThingMagic.C1G2
-  Public Class RFIDTag
+  Partial Public Class RFIDTag
     Public EPCLength As UShort
     Public EPC() As UShort
     Public Gen2PC As UShort
