@@ -21,7 +21,7 @@ Namespace My
     <Global.System.Diagnostics.DebuggerNonUserCodeAttribute(), Global.System.ComponentModel.EditorBrowsableAttribute(Global.System.ComponentModel.EditorBrowsableState.Advanced)> _
     Private Shared Sub AutoSaveSettings(ByVal sender As Global.System.Object, ByVal e As Global.System.EventArgs)
         If My.Application.SaveMySettingsOnExit Then
-            Global.Sentinels.SettingsAccess.Settings.Save()
+            Global.My.SettingsAccess.Settings.Save()
         End If
     End Sub
 #End If
@@ -130,7 +130,7 @@ Namespace My
     End Class
 End Namespace
 
-Namespace Sentinels
+Namespace My
     
     <Global.Microsoft.VisualBasic.HideModuleNameAttribute(),  _
      Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _

@@ -29,6 +29,7 @@ Public Class M5eControl
         KillingTag = 8
         Stopped = 9
         Faulted = 10
+        Closed = Stopped
     End Enum
 
     ''' <summary>
@@ -64,7 +65,6 @@ Public Class M5eControl
 
 #Region "Events"
     Public Delegate Sub ConnectionStatusChangedDelegate(ByVal IsConnected As Boolean)
-    Public Delegate Sub FinishActivityDelegate(ByVal sender As M5eControl, ByVal FinishAct As FinishActivity)
     Public Delegate Sub RFIDTagReadDelegate(ByVal sender As M5eControl, ByVal CALVENEXTag As CALVENEX96)
     Public Delegate Sub RFIDTagsReadDelegate(ByVal sender As M5eControl, ByVal TagList As List(Of RFIDTag))
     Public Delegate Sub StatusChangeDelegate(ByVal sender As M5eControl, ByVal Status As CtrlState)
@@ -74,7 +74,6 @@ Public Class M5eControl
     Public Delegate Sub ReaderInformationChangeDelegate(ByVal sender As M5eControl, ByVal ReaderInfo As ReaderInformation)
 
     Public Event ConnectionStatusChanged As ConnectionStatusChangedDelegate
-    Public Event FinishAction As FinishActivityDelegate
     Public Event RFIDTagRead As RFIDTagReadDelegate
     Public Event RFIDTagsRead As RFIDTagsReadDelegate
     Public Event StatusChange As StatusChangeDelegate
@@ -191,29 +190,6 @@ Public Class M5eControl
 
     End Class
 
-    Public Class FinishActivity
-        Public IsWrite As Boolean = False
-        Public TagObs As TagObservation
-        Public RSSI As SByte
-
-        Public Sub New()
-            TagObs = New TagObservation
-        End Sub
-
-        ''' <summary>
-        ''' Goes through TagObs.Clone rather than sharing the source's reference.
-        ''' </summary>
-        Public Sub New(ByVal Src As FinishActivity)
-            TagObs = Src.TagObs.Clone
-            RSSI = Src.RSSI
-            IsWrite = Src.IsWrite
-        End Sub
-
-        Public Overrides Function ToString() As String
-            Return String.Format("TagObs: {0}, RSSI: {1}", TagObs.ToString(), RSSI.ToString())
-        End Function
-
-    End Class
 
     Protected Const MIN_WAKEUP_INTERVAL_MS As Integer = 10000
     Protected Const MAX_WAKEUP_INTERVAL_MS As Integer = 60000
@@ -522,7 +498,7 @@ Public Class M5eControl
     Public Shared Function DetectReader(ByVal ComPort As String) As Boolean
         Dim resFlag As Boolean = False
 
-        Dim mComm As MercuryComm = MercuryComm.Create
+        Dim mComm As MercuryComm = New MercuryComm()
 
         Try
             mComm.Connect(ComPort)
@@ -621,7 +597,7 @@ Public Class M5eControl
                         ' Idle health check. If the reader no longer answers, the connection is
                         ' dropped and the next pass reinitializes it.
                         Case WaitHandle.WaitTimeout
-                            If (Not mMercuryComm.GetReaderInfo(mTempDegreesC)) Then
+                            If (Not mMercuryComm.GetCurrentTemperature(mTempDegreesC)) Then
                                 SetState(CtrlState.Faulted)
                                 DestroyComm()
                             End If
@@ -805,11 +781,11 @@ Public Class M5eControl
             resFlag = mMercuryComm.BootFirmware()
 
             If resFlag Then
-                resFlag = mMercuryComm.SetTagProtocol(CUShort(&H5))
+                resFlag = mMercuryComm.SetCurrentTagProtocol(CUShort(&H5))
             End If
 
             If resFlag Then
-                resFlag = mMercuryComm.SetRegion(RegionCodes.NA)
+                resFlag = mMercuryComm.SetCurrentRegion(RegionCodes.NA)
             End If
 
             If resFlag Then
@@ -822,7 +798,7 @@ Public Class M5eControl
 
             If resFlag Then
                 RaiseEvent ConnectionStatusChanged(True)
-                RaiseEvent ReaderInformationChange(Me, mMercuryComm.GetReaderInfo())
+                RaiseEvent ReaderInformationChange(Me, mMercuryComm.ReaderInfo)
                 ' mIsIdle becomes True only here; on failure it keeps its previous value.
                 mIsIdle = True
             ElseIf mMercuryComm.IsConnected Then
@@ -835,20 +811,20 @@ Public Class M5eControl
     ''Private Communication Methods
     Private Sub chSetReaderOptions()
         'Set Tx Power
-        Dim isSuccess As Boolean = mMercuryComm.SetTxPower(CUShort(mTxPower_dBm * 100))
+        Dim isSuccess As Boolean = mMercuryComm.SetReadTxPower(CUShort(mTxPower_dBm * 100))
         ' Uses the same hundredths-of-dBm value as the transmit power: 23 dBm is sent as 2300.
-        mMercuryComm.SetRxSensitivity(CUShort(mTxPower_dBm * 100))
+        mMercuryComm.SetWriteTxPower(CUShort(mTxPower_dBm * 100))
 
         'Set antenna (plant variable)
-        isSuccess = mMercuryComm.SetAntennaPort(mAntenna, mAntenna)
+        isSuccess = mMercuryComm.SetMultiTagAntennaPort(mAntenna, mAntenna)
 
         'Set GEN2 Session
-        mMercuryComm.SetGen2Options(ProtocolValue.Gen2, CByte(0), Nothing, CByte(mGen2Session))
-        isSuccess = mMercuryComm.SetGen2Options(ProtocolValue.Gen2, CByte(&H12), CByte(0), Nothing)
+        mMercuryComm.SetProtocolConfiguration(ProtocolValue.Gen2, CByte(0), Nothing, CByte(mGen2Session))
+        isSuccess = mMercuryComm.SetProtocolConfiguration(ProtocolValue.Gen2, CByte(&H12), CByte(0), Nothing)
 
         'Set GEN2 Target
-        isSuccess = mMercuryComm.SetGen2Options(ProtocolValue.Gen2, CByte(1), CByte(1), CByte(mGen2Target))
-        mMercuryComm.SetGen2Options(ProtocolValue.Gen2, CByte(2), Nothing, CByte(0))
+        isSuccess = mMercuryComm.SetProtocolConfiguration(ProtocolValue.Gen2, CByte(1), CByte(1), CByte(mGen2Target))
+        mMercuryComm.SetProtocolConfiguration(ProtocolValue.Gen2, CByte(2), Nothing, CByte(0))
 
     End Sub
 
@@ -866,15 +842,15 @@ Public Class M5eControl
         Try
             IsSuccess = mMercuryComm.SetReadTransmitEnabled()
 
-            IsSuccess = mMercuryComm.TagInventory(tagCnt, Timeout_ms)
+            IsSuccess = mMercuryComm.ReadTagMultiple(tagCnt, Timeout_ms)
 
             ' Metadata is fetched only when the inventory counted at least one tag.
             If (IsSuccess) AndAlso (tagCnt > CByte(0)) Then
-                IsSuccess = mMercuryComm.GetMetadata(MetaDataFlags.ALL, Tags)
+                IsSuccess = mMercuryComm.GetTagsInBuffer(MetaDataFlags.ALL, Tags)
             End If
 
             If (IsSuccess) Then
-            ElseIf (mMercuryComm.GetLastResponseStatus() <> C1G2.Status.ErrorTagDoesNotExist) Then
+            ElseIf (mMercuryComm.LastStatusCode <> C1G2.Status.ErrorTagDoesNotExist) Then
                 'reader returned an error other than no tags found
                 SetState(CtrlState.Faulted)
             End If
@@ -909,7 +885,7 @@ Public Class M5eControl
 
             Dim status As Boolean = False
 
-            status = mMercuryComm.TagInventory(numTags, CUShort(500))
+            status = mMercuryComm.ReadTagMultiple(numTags, CUShort(500))
 
             If (Not status) Then
                 ErrorMsg = "Recode Failed: Unable to find tags within radio range to modify"
@@ -927,7 +903,7 @@ Public Class M5eControl
             End If
 
             TagList = Nothing
-            status = mMercuryComm.GetMetadata(MetaDataFlags.ANTENNAID, TagList)
+            status = mMercuryComm.GetTagsInBuffer(MetaDataFlags.ANTENNAID, TagList)
 
             If (Not status) Then
                 ErrorMsg = "Recode Failed: Unable to retrieve metadata information from current tag"
@@ -964,7 +940,7 @@ Public Class M5eControl
                 NewEPC(2) = TagList(0).EPC(2)
             End If
 
-            status = mMercuryComm.SetBlock(1, MemoryBank.EPC, 2, NewEPC)
+            status = mMercuryComm.C1G2WriteMemoryBank(2, MemoryBank.EPC, 0, NewEPC)
 
             If (Not status) Then
                 ErrorMsg = "Recode Failed: Error setting new EPC into radio range tag"
@@ -996,7 +972,7 @@ Public Class M5eControl
             Dim TagList As List(Of RFIDTag)
 
             Dim status As Boolean = False
-            status = mMercuryComm.TagInventory(numTags, CUShort(500))
+            status = mMercuryComm.ReadTagMultiple(numTags, CUShort(500))
 
             If (Not status) Then
                 ErrorMsg = "Recode Failed: Unable to find tags within radio range to modify"
@@ -1012,7 +988,7 @@ Public Class M5eControl
             End If
 
             TagList = Nothing
-            status = mMercuryComm.GetMetadata(MetaDataFlags.ANTENNAID, TagList)
+            status = mMercuryComm.GetTagsInBuffer(MetaDataFlags.ANTENNAID, TagList)
 
             If (Not status) Then
                 ErrorMsg = "Recode Failed: Unable to retrieve metadata information from current tag"
@@ -1038,21 +1014,21 @@ Public Class M5eControl
 
             ' The filter matches the EPC just read, so the password write and the kill address
             ' only that tag.
-            KillFilter = SelectFilter.Create(SelectContents.Pattern, False, False, CUInt(32), CUShort(96), RadioTag.EPC)
+            KillFilter = New SelectFilter(SelectContents.Pattern, False, False, CUInt(32), CUShort(96), RadioTag.EPCBytes)
 
             ' The kill password is written into the Reserved bank first, and the kill below must
             ' use the same value.
-            status = mMercuryComm.SetBlock(1, MemoryBank.Reserved, 0, KillFilter, KILL_PASSWORD_ARRAY)
+            status = mMercuryComm.C1G2WriteMemoryBank(0, MemoryBank.Reserved, 0, KillFilter, KILL_PASSWORD_ARRAY)
 
             If (Not status) Then
-                ErrorMsg = "Kill Failed: Unable to set the kill password, reader status " & mMercuryComm.GetLastResponseStatus()
+                ErrorMsg = "Kill Failed: Unable to set the kill password, reader status " & mMercuryComm.LastStatusCode
                 Return False
             End If
 
-            status = mMercuryComm.KillTagID(KILL_PASSWORD, KillFilter)
+            status = mMercuryComm.C1G2KillTag(KILL_PASSWORD, KillFilter)
 
             If (Not status) Then
-                ErrorMsg = "Kill Failed: Reader status " & mMercuryComm.GetLastResponseStatus()
+                ErrorMsg = "Kill Failed: Reader status " & mMercuryComm.LastStatusCode
                 Return False
             End If
 
@@ -1071,7 +1047,7 @@ Public Class M5eControl
         If Not mMercuryComm.IsConnected Then
             SetState(CtrlState.Initializing)
         Else
-            RaiseEvent ReaderInformationChange(Me, mMercuryComm.GetReaderInfo())
+            RaiseEvent ReaderInformationChange(Me, mMercuryComm.ReaderInfo)
         End If
 
     End Sub
@@ -1086,7 +1062,7 @@ Public Class M5eControl
     ''' </summary>
     Private Function CreateCommThroughComPort(ByVal PortName As String, ByRef ConnectedBaudRate As Integer) As String
         If mMercuryComm Is Nothing Then
-            mMercuryComm = MercuryComm.Create
+            mMercuryComm = New MercuryComm()
         Else
             mMercuryComm.Disconnect()
         End If
@@ -1117,7 +1093,7 @@ Public Class M5eControl
     ''' </summary>
     Private Function CreateCommThroughSerialNumber(ByVal SerialNum As String, ByRef ConnectedBaudRate As Integer) As String
         If mMercuryComm Is Nothing Then
-            mMercuryComm = MercuryComm.Create
+            mMercuryComm = New MercuryComm()
         Else
             mMercuryComm.Disconnect()
         End If

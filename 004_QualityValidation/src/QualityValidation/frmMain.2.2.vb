@@ -51,7 +51,7 @@ Partial Public Class frmMain
         _reader = M5eControl.Instance
 
         AddHandler _reader.ConnectionStatusChanged, AddressOf OnConnectionStatusChanged
-        AddHandler _reader.ReaderInformationChanged, AddressOf OnReaderInformationChanged
+        AddHandler _reader.ReaderInformationChange, AddressOf OnReaderInformationChanged
         AddHandler _reader.StatusChange, AddressOf OnCtrlStateChanged
 
         AddHandler _reader.RFIDTagsRead, AddressOf OnRfidTagsRead
@@ -83,7 +83,7 @@ Partial Public Class frmMain
             sModeName = NAString.FormatString(My.Resources.ValidMain_CT_ConfirmStopMode, sConfirmMsg)
 
             Select Case MessageBox.Show(sModeName, Me.Text, MessageBoxButtons.YesNo, MessageBoxIcon.Question)
-                Case Windows.Forms.DialogResult.Yes
+                Case System.Windows.Forms.DialogResult.Yes
                     Select Case _runMode
                         Case RunModes.ValidateReadTags
                         Case RunModes.ReadTags

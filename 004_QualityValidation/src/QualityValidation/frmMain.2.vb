@@ -20,6 +20,7 @@ Partial Public Class frmMain
     Dim _itemValidator As FormValidator
     Dim _initValidator As FormValidator
     Dim _deviceControl As M5eControl
+    Private _tagManager As TagManager
     Dim _runMode As RunModes
     Dim _currentItemNumber As String
     Dim _initQuantity As Integer

@@ -18,9 +18,8 @@ Namespace QualityValidation
                 Else
                     Select Case ClickedButton.Name
                         Case MenuValidationButton.Name, MenuReadTagButton.Name
-                            ' RunModes.ReadTags (2) is passed as the tab index, so both buttons
-                            ' open that page.
-                            MainTabs.SelectTab(RunModes.ReadTags)
+                            ' Each button opens its own page.
+                            MainTabs.SelectTab(If(ClickedButton Is MenuValidationButton, TagValidationTab, ReadTagsTab))
                     End Select
                     _activeButton = ClickedButton
                 End If
@@ -35,6 +34,7 @@ Namespace QualityValidation
             TagInitialization = 1
             ReadTags = 2
             ValidateReadTags = 3
+            ValidateTags = ValidateReadTags
             KillTags = 4
             ReadTagForKill = 5
         End Enum

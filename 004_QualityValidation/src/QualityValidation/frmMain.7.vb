@@ -8,10 +8,12 @@ Imports RenleTro.RFID.ThingMagic
 Imports RenleTro.Windows.Forms
 
 Namespace QualityValidation
-<Microsoft.VisualBasic.CompilerServices.DesignerGenerated()> _
 Partial Public Class frmMain
   Inherits System.Windows.Forms.Form
 
+  ' The control names of another layout of this form; the form's controls are those of
+  ' frmMain.2.designer.vb.
+  Private NotInheritable Class LayoutControlNames
   Friend WithEvents _statusStrip As System.Windows.Forms.StatusStrip
   Friend WithEvents _rg900StatusLabel As System.Windows.Forms.ToolStripStatusLabel
   Friend WithEvents _currentShiftLabel As System.Windows.Forms.ToolStripStatusLabel
@@ -50,6 +52,7 @@ Partial Public Class frmMain
   Friend WithEvents _validatePassCountLabel As System.Windows.Forms.Label
   Friend WithEvents _caption3Label As System.Windows.Forms.Label
   Friend WithEvents _caption2Label As System.Windows.Forms.Label
+  End Class
 
   ''' <summary>
   ''' A bare tag ID is W or X followed by 7 to 12 digits, and the anchors reject any extra text;

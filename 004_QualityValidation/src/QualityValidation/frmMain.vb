@@ -21,20 +21,6 @@ Partial Public Class frmMain
     Friend WithEvents txtINITItemNumber As TextBox
     Friend WithEvents tmrFlashCount As Timer
 
-    <System.Diagnostics.DebuggerNonUserCode()> _
-    Protected Overloads Overrides Sub Dispose(ByVal disposing As Boolean)
-        Try
-            If disposing Then
-                If _components IsNot Nothing Then
-                    _components.Dispose()
-                End If
-            End If
-        Finally
-            ' Kept in Finally so the base form is still disposed if disposing the components
-            ' throws.
-            MyBase.Dispose(disposing)
-        End Try
-    End Sub
 #End Region
 
     ''' <summary>
@@ -80,7 +66,6 @@ Partial Public Class frmMain
     Private _runMode As RunModes
     Private _isBusy As Boolean
     Private _activeMenuButton As System.Windows.Forms.Button
-    Private _tagManager As TagManager
     Private _readCount As Integer
     Private _failCount As Integer
     Private _currentItemNumber As String
@@ -89,9 +74,5 @@ Partial Public Class frmMain
     Private _scannedTagIds As List(Of String)
     Private _calvenexReader As RenleTro.CabineTRACK.CALVENEX.CALVENEX96
     Private _flashCounter As Integer
-
-    Public Sub New()
-        InitializeComponent()
-    End Sub
 End Class
 End Namespace

@@ -11,7 +11,7 @@ Namespace RenleTro.RFID.ThingMagic
 ''' arrived with STATUS_SUCCESS. Apart from argument checks and a closed link, failures are logged
 ''' and returned as False rather than thrown.
 ''' </summary>
-Public Class MercuryComm
+Partial Public Class MercuryComm
     Implements IDisposable
 
     ''' <summary>
