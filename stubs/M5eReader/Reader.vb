@@ -33,6 +33,7 @@ Public Class Reader
     ''' </summary>
     Public Function Answer(ByVal Request As MercuryCmdFrame) As MercuryRspFrame
         SyncLock Me
+            mField.Refresh()
             Dim Data As New ByteWriter()
             Dim Status As UInt16
             Try
@@ -75,6 +76,7 @@ Public Class Reader
                 mRxPort = Request.ReadByte()
             Case Cmd.OP_DIRECT_MSG_SET_READ_TX_PWR_FLAG
                 mReadPower = Request.ReadUInt16()
+                Console.WriteLine("Read power {0} cdBm", mReadPower)
             Case Cmd.OP_DIRECT_MSG_SET_WRITE_TX_PWR_FLAG
                 mWritePower = Request.ReadUInt16()
             Case Cmd.OP_DIRECT_MSG_SET_READER_PARAMETER_FLAG

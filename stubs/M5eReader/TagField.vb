@@ -80,11 +80,23 @@ End Class
 ''' </summary>
 Public Class TagField
     Private ReadOnly mPath As String
+    Private mRead As Date
     Public ReadOnly Tags As New List(Of FieldTag)
 
     Public Sub New(ByVal Path As String)
         mPath = Path
-        For Each Line As String In File.ReadAllLines(Path)
+        Refresh()
+    End Sub
+
+    ''' <summary>
+    ''' Reads the file again when it was changed since it was read or written here, as when tags
+    ''' are put in front of the antenna or taken away.
+    ''' </summary>
+    Public Sub Refresh()
+        If File.GetLastWriteTimeUtc(mPath) = mRead Then Return
+        mRead = File.GetLastWriteTimeUtc(mPath)
+        Tags.Clear()
+        For Each Line As String In File.ReadAllLines(mPath)
             Dim Fields() As String = Line.Split("#"c)(0).Split(New Char() {" "c, ChrW(9)}, StringSplitOptions.RemoveEmptyEntries)
             If Fields.Length = 0 Then Continue For
             If Fields.Length < 3 Then Throw New InvalidDataException("A tag needs PC, EPC and TID: " & Line)
@@ -105,5 +117,6 @@ Public Class TagField
 
     Public Sub Save()
         File.WriteAllLines(mPath, {"# PC EPC TID reserved user"}.Concat(Tags.Select(Function(Tag) String.Join(" ", Tag.PC.ToString("X4"), Text(Tag.EPC), Text(Tag.TID), Text(Tag.Reserved), Text(Tag.User)))))
+        mRead = File.GetLastWriteTimeUtc(mPath)
     End Sub
 End Class

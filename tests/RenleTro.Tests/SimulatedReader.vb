@@ -7,12 +7,25 @@ Public Class SimulatedReader
 
     Public ReadOnly FieldFile As String = Path.GetTempFileName()
     Public ReadOnly Port As Integer
+    'What the reader printed: the read power it was given
+    Public ReadOnly Output As New Text.StringBuilder
     Private ReadOnly mProcesses As New List(Of Process)
+    Private mReader As Process
 
     Public Sub New(ByVal ParamArray Tags() As String)
         File.WriteAllLines(FieldFile, Tags)
         Port = FreePort()
-        Start("mono", String.Format("""{0}"" ""{1}"" {2}", Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "M5eReader.exe"), FieldFile, Port))
+        StartReader()
+    End Sub
+
+    Public Sub StartReader()
+        mReader = Start("mono", String.Format("""{0}"" ""{1}"" {2}", Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "M5eReader.exe"), FieldFile, Port))
+        AddHandler mReader.OutputDataReceived, Sub(Sender As Object, e As DataReceivedEventArgs)
+                                                   SyncLock Output
+                                                       Output.AppendLine(e.Data)
+                                                   End SyncLock
+                                               End Sub
+        mReader.BeginOutputReadLine()
         Dim Deadline As Date = Date.Now.AddSeconds(20)
         Do
             Try
@@ -20,9 +33,14 @@ Public Class SimulatedReader
                 End Using
                 Exit Do
             Catch ex As SocketException When Date.Now < Deadline
-                Threading.Thread.Sleep(100)
+                System.Threading.Thread.Sleep(100)
             End Try
         Loop
+    End Sub
+
+    Public Sub StopReader()
+        mReader.Kill()
+        mReader.WaitForExit()
     End Sub
 
     Public Shared Function FreePort() As Integer
@@ -32,19 +50,20 @@ Public Class SimulatedReader
         Listener.Stop()
     End Function
 
-    Public Sub Start(ByVal Program As String, ByVal Arguments As String)
-        mProcesses.Add(Process.Start(New ProcessStartInfo(Program, Arguments) With {.UseShellExecute = False, .RedirectStandardOutput = True}))
-    End Sub
+    Public Function Start(ByVal Program As String, ByVal Arguments As String) As Process
+        Start = Process.Start(New ProcessStartInfo(Program, Arguments) With {.UseShellExecute = False, .RedirectStandardOutput = True})
+        mProcesses.Add(Start)
+    End Function
 
     ''' <summary>
     ''' A pseudo-terminal joined by socat to the reader, as the COM port of the program.
     ''' </summary>
-    Public Function SerialPort() As String
-        Dim Link As String = Path.Combine(Path.GetTempPath(), "tty" & Port)
+    Public Function SerialPort(Optional ByVal Link As String = Nothing) As String
+        If Link Is Nothing Then Link = Path.Combine(Path.GetTempPath(), "tty" & Port)
         Start("socat", String.Format("pty,link={0},raw,echo=0 tcp:127.0.0.1:{1}", Link, Port))
         Dim Deadline As Date = Date.Now.AddSeconds(10)
         While Not File.Exists(Link) AndAlso Date.Now < Deadline
-            Threading.Thread.Sleep(100)
+            System.Threading.Thread.Sleep(100)
         End While
         Return Link
     End Function

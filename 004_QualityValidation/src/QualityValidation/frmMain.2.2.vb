@@ -242,19 +242,19 @@ Partial Public Class frmMain
             Return False
         End If
 
-        ' If a prefix pattern matches, one or two leading characters are stripped and written back
-        ' to the box, so the box shows the value that is finally checked.
+        ' If a prefix pattern matches, the two or three leading digits are stripped and written
+        ' back to the box, so the box shows the value that is finally checked.
         sValue = Ctrl.Text.Trim()
 
-        If Regex.IsMatch(sValue, "") Then
-            sValue = sValue.Substring(1)
-            Ctrl.Text = sValue
-        ElseIf Regex.IsMatch(sValue, "") Then
+        If Regex.IsMatch(sValue, TagIdTwoDigitPrefixPattern) Then
             sValue = sValue.Substring(2)
+            Ctrl.Text = sValue
+        ElseIf Regex.IsMatch(sValue, TagIdThreeDigitPrefixPattern) Then
+            sValue = sValue.Substring(3)
             Ctrl.Text = sValue
         End If
 
-        If Regex.IsMatch(sValue, "") Then
+        If Regex.IsMatch(sValue, TagIdPattern) Then
             Return True
         End If
 

@@ -45,9 +45,9 @@ Partial Public Class frmMain
             Else
                 ValidateFullTagDataLabel.SetText(RFID.TIDAscii)
                 TagDataLabel.SetText(RFID.ToString())
-                ' The tag passes only when its CALVENEX96 text equals _expectedValue exactly;
+                ' The tag passes only when its item number equals _expectedValue exactly;
                 ' _inactiveTicks holds the pass count shown below.
-                If RFID.ToString() = _expectedValue Then
+                If RFID.GetTagTypeString() = _expectedValue Then
                     _inactiveTicks += glyphCount
                     displayColor = Color.LimeGreen
                 Else
@@ -80,7 +80,7 @@ Partial Public Class frmMain
             Else
                 DateLastRead = DateTime.MinValue
             End If
-            With Date.UtcNow - DateLastRead
+            With Date.Now - DateLastRead
                 lastReadMS = CInt(.TotalMilliseconds)
             End With
             ' Items fade over 2500 to 5000 ms since the last read. At 3000 ms the ratio is 0.2,
