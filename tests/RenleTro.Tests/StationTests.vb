@@ -51,7 +51,7 @@ Public Class StationTests
     End Function
 
     'Answers the dialog of the named form type once it opens
-    Public Shared Sub WhenOpened(ByVal FormType As String, ByVal Answer As Action(Of Form))
+    Public Shared Function WhenOpened(ByVal FormType As String, ByVal Answer As Action(Of Form)) As Timer
         Dim Watch As New Timer With {.Interval = 100}
         AddHandler Watch.Tick, Sub()
                                    Dim Dialog As Form = Application.OpenForms.Cast(Of Form)().FirstOrDefault(Function(Open) Open.GetType().Name = FormType)
@@ -60,12 +60,14 @@ Public Class StationTests
                                    Answer(Dialog)
                                End Sub
         Watch.Start()
-    End Sub
+        Return Watch
+    End Function
 
     Public Sub Dispose() Implements IDisposable.Dispose
         If Station IsNot Nothing AndAlso Not Station.IsDisposed Then
-            WhenOpened("MessageBoxForm", Sub(Box) Box.DialogResult = DialogResult.Yes)
+            Dim Confirm As Timer = WhenOpened("MessageBoxForm", Sub(Box) Box.DialogResult = DialogResult.Yes)
             Station.Close()
+            Confirm.Stop()
         End If
         Simulator.Dispose()
     End Sub
@@ -140,6 +142,76 @@ Public Class MainWindowTests
         Assert.True(WaitFor(Function() Rows().Count = 1), "the tag in the field is listed again")
         Station.ReadTagsStartStopButton.PerformClick()
         Assert.Equal("Start", Station.ReadTagsStartStopButton.Text)
+    End Sub
+
+End Class
+
+Public Class OptionsAndExitTests
+    Inherits StationTests
+
+    Private Sub ChangeOptions(ByVal Password As String, ByVal Change As Action(Of frmOptions))
+        WhenOpened("frmEnterPassword", Sub(Dialog)
+                                           CType(Dialog, frmEnterPassword).txtPassword.Text = Password
+                                           CType(Dialog, frmEnterPassword).btnOK.PerformClick()
+                                       End Sub)
+        WhenOpened("frmOptions", Sub(Dialog)
+                                     Change(CType(Dialog, frmOptions))
+                                     CType(Dialog, frmOptions).btnOK.PerformClick()
+                                 End Sub)
+        Station.OptionsMenuItem.PerformClick()
+    End Sub
+
+    <Fact>
+    Public Sub OptionsNeedThePasswordAndChangeReaderAndPower()
+        Dim Devices As String = Path.GetTempFileName()
+        File.WriteAllText(Devices, String.Format("FTM5E001;M5e;0x3031;0x04036001;{0}.ua;127.0.0.1:{1}", Devices, Simulator.Port))
+        Environment.SetEnvironmentVariable("FTD2XX_CONFIG", Devices)
+        Open()
+
+        Dim Refused As String = Nothing
+        WhenOpened("MessageBoxForm", Sub(Box)
+                                         Refused = Box.Text
+                                         Box.DialogResult = DialogResult.OK
+                                     End Sub)
+        Dim Opened As Boolean = False
+        ChangeOptions("wrong", Sub(Dialog) Opened = True)
+        Assert.Equal("Invalid Password", Refused)
+        Assert.False(Opened)
+        Application.OpenForms.Cast(Of Form)().FirstOrDefault(Function(Dialog) Dialog.GetType().Name = "frmOptions")?.Close()
+
+        ChangeOptions(" admin ", Sub(Dialog)
+                                     Dialog.rbUsb.Checked = True
+                                     Dialog.cboSerialNumber.SelectedItem = "FTM5E001"
+                                     Dialog.nudReadPower.Value = 15
+                                 End Sub)
+        Assert.True(WaitFor(Function() Station.Rg900StatusLabel.Text = "Status: FTM5E001" AndAlso Station.Rg900StatusLabel.BackColor = Color.LimeGreen), "connected on USB")
+        Station.MenuReadTagButton.PerformClick()
+        Station.ReadTagsStartStopButton.PerformClick()
+        Assert.True(WaitFor(Function() Simulator.Output.ToString().Contains("Read power 1500 cdBm")), "read power")
+        Station.ReadTagsStartStopButton.PerformClick()
+
+        ChangeOptions("admin", Sub(Dialog)
+                                   Dialog.rbComPort.Checked = True
+                                   Dialog.txtComPort.Text = "COM1"
+                               End Sub)
+        Assert.True(WaitFor(Function() Station.Rg900StatusLabel.Text = "Status: COM1" AndAlso Station.Rg900StatusLabel.BackColor = Color.LimeGreen), "connected on COM1")
+    End Sub
+
+    <Fact>
+    Public Sub ExitAsksWhileReadingAndTheWindowKeepsItsPlace()
+        Open()
+        Station.Location = New Point(123, 77)
+        Station.MenuReadTagButton.PerformClick()
+        Station.ReadTagsStartStopButton.PerformClick()
+        WhenOpened("MessageBoxForm", Sub(Box) Box.DialogResult = DialogResult.No)
+        Station.ExitMenuItem.PerformClick()
+        Assert.False(Station.IsDisposed)
+        WhenOpened("MessageBoxForm", Sub(Box) Box.DialogResult = DialogResult.Yes)
+        Station.ExitMenuItem.PerformClick()
+        Assert.True(Station.IsDisposed)
+
+        Open()
+        Assert.Equal(New Point(123, 77), Station.Location)
     End Sub
 
 End Class

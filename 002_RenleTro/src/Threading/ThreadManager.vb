@@ -30,10 +30,14 @@ Namespace Threading
         Protected MustOverride Sub ThreadMain()
 
         ''' <summary>
-        ''' Starts the worker thread unless it runs already.
+        ''' Starts the worker thread unless it runs already; a worker that was asked to end is waited
+        ''' for first.
         ''' </summary>
         Public Sub Start()
-            If IsRunning Then Return
+            If IsRunning Then
+                If Not mTerminate.WaitOne(0) Then Return
+                mThread.Join()
+            End If
             mTerminate.Reset()
             mThread = New System.Threading.Thread(AddressOf ThreadMain)
             mThread.IsBackground = True

@@ -26,9 +26,6 @@ Partial Public Class M5eControl
     ''' </summary>
     Public Sub ClearInstance()
         Disconnect(True)
-        SyncLock mInstanceLock
-            If mInstance Is Me Then mInstance = Nothing
-        End SyncLock
     End Sub
 
     Public Property PortNo() As String
@@ -96,10 +93,16 @@ Partial Public Class M5eControl
     End Function
 
     ''' <summary>
-    ''' Ends the worker, which disconnects the reader; waits for it when Wait is set.
+    ''' Ends the worker and waits until it has disconnected the reader. Release also releases the
+    ''' shared instance.
     ''' </summary>
-    Public Function Disconnect(ByVal Wait As Boolean) As Boolean
-        Return [Stop](If(Wait, Timeout.Infinite, 0))
+    Public Function Disconnect(ByVal Release As Boolean) As Boolean
+        Disconnect = [Stop](Timeout.Infinite)
+        If Release Then
+            SyncLock mInstanceLock
+                If mInstance Is Me Then mInstance = Nothing
+            End SyncLock
+        End If
     End Function
 
     ''' <summary>

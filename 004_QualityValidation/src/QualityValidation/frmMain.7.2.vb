@@ -110,8 +110,9 @@ Partial Public Class frmMain
         ValidateFailCountLabel.SetBounds(110, 180, 100, 24)
         TagValidationTab.Controls.AddRange(New Control() {Caption1Label, ValidateItemNumberTextBox, ValidateTagsStartStopButton, ScanningLabel, TagDataLabel, ValidateFullTagDataLabel, Caption2Label, ValidatePassCountLabel, Caption3Label, ValidateFailCountLabel})
 
-        'ReadTagsTab: one row per distinct tag
+        'ReadTagsTab: one row per distinct tag; the list grows with the window
         ReadTagsTab.Text = "Read Tags"
+        ReadTagsTab.Size = New Size(692, 392)
         TagIdColumn.Text = "Tag ID"
         TagIdColumn.Width = 330
         DescriptionColumn.Text = "Description"
@@ -123,19 +124,19 @@ Partial Public Class frmMain
         _tagListView.CheckBoxes = True
         _tagListView.FullRowSelect = True
         _tagListView.Anchor = AnchorStyles.Top Or AnchorStyles.Bottom Or AnchorStyles.Left Or AnchorStyles.Right
-        _tagListView.SetBounds(10, 10, 660, 300)
+        _tagListView.SetBounds(10, 10, 672, 330)
         ReadTagsStartStopButton.Text = "Start"
         ReadTagsStartStopButton.Anchor = AnchorStyles.Bottom Or AnchorStyles.Left
-        ReadTagsStartStopButton.SetBounds(10, 320, 100, 32)
+        ReadTagsStartStopButton.SetBounds(10, 350, 100, 32)
         ClearInventoryButton.Text = "Clear"
         ClearInventoryButton.Anchor = AnchorStyles.Bottom Or AnchorStyles.Left
-        ClearInventoryButton.SetBounds(120, 320, 100, 32)
+        ClearInventoryButton.SetBounds(120, 350, 100, 32)
         Caption4Label.Text = "Tags"
         Caption4Label.Anchor = AnchorStyles.Bottom Or AnchorStyles.Left
-        Caption4Label.SetBounds(240, 326, 50, 24)
+        Caption4Label.SetBounds(240, 356, 50, 24)
         ReadTagCountLabel.Text = "0"
         ReadTagCountLabel.Anchor = AnchorStyles.Bottom Or AnchorStyles.Left
-        ReadTagCountLabel.SetBounds(290, 326, 80, 24)
+        ReadTagCountLabel.SetBounds(290, 356, 80, 24)
         ReadTagsTab.Controls.AddRange(New Control() {_tagListView, ReadTagsStartStopButton, ClearInventoryButton, Caption4Label, ReadTagCountLabel})
 
         MainTabs.Dock = DockStyle.Fill
