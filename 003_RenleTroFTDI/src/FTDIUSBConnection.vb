@@ -390,12 +390,13 @@ Public Class FTDIUSBConnection
   ''' <remarks>If the Port is not Connected, Attempts a Connection.</remarks>
   Public Overloads Function Connect(ByVal FTDIUSB As FTDIUSBPort) As Boolean
 
-    ' The port passed in is only tested and never stored. If it is not connected, Connect() uses
-    ' this object's own serial number or location.
+    ' A connected port passed in becomes this connection's port and is set up by Connect(). If it
+    ' is not connected, Connect() uses this object's own serial number or location.
     If FTDIUSB Is Nothing Then Return False
     If Not FTDIUSB.IsConnected Then Return Connect()
 
-    Return True
+    mFTDIStream = FTDIUSB
+    Return Connect()
 
   End Function
 
@@ -577,7 +578,7 @@ Public Class FTDIUSBConnection
         Dim BytesRead As Integer = mFTDIStream.Read(Buffer, 0, DataLength)
 
         ' Notify the Buffer of Recieved Data
-        BufferDataRecieved(Me, Buffer, DataLength)
+        BufferDataRecieved(Me, Buffer, BytesRead)
 
       End If
 

@@ -242,10 +242,11 @@ Public Class FTDIUSBPort
         If m_Thread IsNot Nothing Then
             If m_Thread.IsAlive Then
                 m_Thread.Abort()
+                m_Thread.Join()
             End If
         End If
-        ' Runs whether or not the monitor thread was alive. A successful close clears the handle,
-        ' so IsConnected then reports False.
+        ' Runs whether or not the monitor thread was alive, once it has ended. A successful close
+        ' clears the handle, so IsConnected then reports False.
         Dim CloseStatus As StatusCode = FTDI.Close(m_Handle)
     End Sub
 
@@ -340,13 +341,12 @@ Public Class FTDIUSBPort
             Dim TransferBuffer(CInt(NumBytes) - 1) As Byte
             m_LastStatusCode = FT_Read(m_Handle, TransferBuffer, NumBytes, BytesRead)
             If m_LastStatusCode = StatusCode.OK Then
-                ' Copies only when the read reports OK. The return value is still the requested
-                ' size, not BytesRead.
-                System.Buffer.BlockCopy(TransferBuffer, 0, buffer, offset, NumBytes)
+                ' Copies only when the read reports OK, and only the bytes read.
+                System.Buffer.BlockCopy(TransferBuffer, 0, buffer, offset, CInt(BytesRead))
             End If
         End If
 
-        Return CInt(NumBytes)
+        Return If(m_LastStatusCode = StatusCode.OK, CInt(BytesRead), 0)
 
     End Function
 

@@ -21,6 +21,7 @@ Public Class Reader
     ' Tag buffer of the last inventory: each tag with the data its embedded read gave
     Private ReadOnly mBuffer As New List(Of KeyValuePair(Of FieldTag, UInt16()))
     Private mReadIndex As Integer
+    Private mReadCycles As Integer
 
     Public Const Temperature As Byte = 31
 
@@ -115,8 +116,9 @@ Public Class Reader
             Case Cmd.OP_DIRECT_MSG_GET_CURRENT_USER_MODE_FLAG
                 Reply.WriteByte(mUserMode)
             Case Cmd.OP_DIRECT_MSG_GET_READER_STATISTICS_FLAG
+                ' Any statistic is given as the number of read cycles run so far
                 Request.ReadByte()
-                Reply.WriteBytes({0, Request.ReadByte(), 0})
+                Reply.WriteBytes({0, Request.ReadByte(), CByte(Math.Min(mReadCycles, 255))})
             Case Cmd.OP_DIRECT_MSG_GET_AVAILABLE_PROTOCOLS_FLAG
                 Reply.WriteUInt16(ApplicationProtocol.Gen2)
             Case Cmd.OP_DIRECT_MSG_GET_AVAILABLE_REGIONS_FLAG
@@ -140,7 +142,10 @@ Public Class Reader
             Case Cmd.OP_DIRECT_MSG_READ_TAG_DATA_FLAG
                 Request.ReadUInt16()
                 Dim Bank As Byte = Request.ReadByte(), Pointer As UInt32 = Request.ReadUInt32(), Count As Byte = Request.ReadByte()
+                Dim Password As UInt32 = Request.ReadUInt32()
                 If mField.Tags.Count = 0 Then Return StatusCode.NoTagsFound
+                ' A tag with an access password answers only when it is given
+                If Password <> ((CUInt(mField.Tags(0).Reserved(2)) << 16) Or mField.Tags(0).Reserved(3)) Then Return StatusCode.MemoryLocked
                 Dim Memory() As UInt16 = mField.Tags(0).Bank(Bank)
                 If Pointer + Count > Memory.Length Then Return StatusCode.MemoryOverrun
                 Reply.WriteUInt16(Memory.Skip(CInt(Pointer)).Take(Count).ToArray())
@@ -177,9 +182,10 @@ Public Class Reader
                 If Not mFlash.ContainsKey(Sector) OrElse Address + Bytes.Length > mFlash(Sector).Length Then Return StatusCode.InvalidParameterValue
                 Bytes.CopyTo(mFlash(Sector), CInt(Address))
             Case Cmd.OP_DIRECT_MSG_FAC_CMD_ERASE_FLASH_SECTOR
-                For Each Sector As Byte() In mFlash.Values
-                    Array.Clear(Sector, 0, Sector.Length)
-                Next
+                Request.ReadUInt32()
+                Dim Address As UInt32 = Request.ReadUInt32(), Sector As Byte = Request.ReadByte()
+                If Not mFlash.ContainsKey(Sector) OrElse Address > mFlash(Sector).Length Then Return StatusCode.InvalidParameterValue
+                Array.Clear(mFlash(Sector), CInt(Address), mFlash(Sector).Length - CInt(Address))
             Case Cmd.OP_DIRECT_MSG_FAC_CMD_GET_SECTOR_SIZE
                 Dim Sector As Byte = Request.ReadByte()
                 If Not mFlash.ContainsKey(Sector) Then Return StatusCode.InvalidParameterValue
@@ -193,13 +199,15 @@ Public Class Reader
 
     Private Function ReadParameter(ByVal Request As ByteReader, ByVal Length As Integer, ByVal Reply As ByteWriter) As UInt16
         If Length = 0 Then
-            ' The current tag protocol
-            Reply.WriteUInt16(mProtocol)
-            Reply.WriteByte(0)
+            ' The frequency hop table
+            Reply.WriteUInt32Array(mHopTable)
             Return 0
         End If
         Dim First As Byte = Request.ReadByte()
         Select Case First
+            Case GET_CURRENT_PROTOCOL_PARAM
+                Reply.WriteUInt16(mProtocol)
+                Reply.WriteByte(0)
             Case GET_READ_TX_POWER_PARAM, GET_WRITE_TX_POWER_PARAM
                 Reply.WriteByte(0)
                 Reply.WriteUInt16(If(First = GET_READ_TX_POWER_PARAM, mReadPower, mWritePower))
@@ -242,6 +250,7 @@ Public Class Reader
             Count = Request.ReadByte()
         End If
         Threading.Thread.Sleep(Math.Min(CInt(Timeout), 1000))
+        mReadCycles += 1
         mBuffer.Clear()
         mReadIndex = 0
         For Each Tag As FieldTag In mField.Tags

@@ -1,7 +1,8 @@
 ' Stand-in for a SQL Server connection, the destination of RenleTro.Data.Misc.CopyTable.
 ' SQL Server can't be had here: this IDbConnection keeps the data in SQLite (Mono.Data.Sqlite).
 ' It takes SQL Server's "set identity_insert <table> on" (SQLite keeps given values of an
-' INTEGER PRIMARY KEY anyway) and, like SqlClient, parameter names given without "@".
+' INTEGER PRIMARY KEY anyway), and refuses it, as SQL Server does, for a table with no such identity
+' column; like SqlClient, it takes parameter names given without "@".
 ' Every other statement is handed to SQLite as it is.
 Imports System.Text.RegularExpressions
 Imports Mono.Data.Sqlite
@@ -73,7 +74,7 @@ Public Class SqlServerConnection
     Private Class SqlServerCommand
         Implements IDbCommand
 
-        Private Shared ReadOnly IdentityInsert As New Regex("^\s*set\s+identity_insert\s+\S+\s+(on|off)\s*$", RegexOptions.IgnoreCase)
+        Private Shared ReadOnly IdentityInsert As New Regex("^\s*set\s+identity_insert\s+(\S+)\s+(on|off)\s*$", RegexOptions.IgnoreCase)
         Private ReadOnly mCommand As SqliteCommand
 
         Public Sub New(ByVal Command As SqliteCommand)
@@ -145,7 +146,14 @@ Public Class SqlServerConnection
         End Function
 
         Public Function ExecuteNonQuery() As Integer Implements IDbCommand.ExecuteNonQuery
-            If IdentityInsert.IsMatch(mCommand.CommandText) Then Return 0
+            Dim Identity As Match = IdentityInsert.Match(mCommand.CommandText)
+            If Identity.Success Then
+                Dim Columns As SqliteCommand = mCommand.Connection.CreateCommand()
+                Columns.CommandText = "select count(*) from pragma_table_info(@table) where pk = 1 and upper(type) = 'INTEGER'"
+                Columns.Parameters.AddWithValue("@table", Identity.Groups(1).Value)
+                If CLng(Columns.ExecuteScalar()) = 0 Then Throw New InvalidOperationException("Table '" & Identity.Groups(1).Value & "' does not have the identity property.")
+                Return 0
+            End If
             Return Named().ExecuteNonQuery()
         End Function
 

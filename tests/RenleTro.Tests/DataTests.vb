@@ -42,11 +42,11 @@ Public Class DataTests
         Assert.Equal("Data Source=x; Connect Timeout=30", SetSqlConnectTimeout("Data Source=x; Connect Timeout=30", 30))
     End Sub
 
-    Private Function Destination(ByVal Check As String) As SqlServerDestination.SqlServerConnection
+    Private Function Destination(ByVal Check As String, Optional ByVal Id As String = "id integer primary key") As SqlServerDestination.SqlServerConnection
         Dim Connection As New SqlServerDestination.SqlServerConnection(Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N") & ".db"))
         Connection.Open()
         Using Cmd As IDbCommand = Connection.CreateCommand()
-            Cmd.CommandText = "create table copied (id integer primary key, name varchar(8) " & Check & ", made datetime)"
+            Cmd.CommandText = "create table copied (" & Id & ", name varchar(8) " & Check & ", made datetime)"
             Cmd.ExecuteNonQuery()
         End Using
         Return Connection
@@ -78,6 +78,9 @@ Public Class DataTests
         Dim Good = Destination("")
         Assert.True(CopyTable(Source, "select * from copied where id < 10", Good, "copied"))
         Assert.Equal({"7 seven 2024-02-03", "9 nine null"}, Rows(Good))
+        Dim NoIdentity = Destination("", "id int")
+        Assert.True(CopyTable(Source, "select * from copied where id < 10", NoIdentity, "copied"))
+        Assert.Equal({"7 seven 2024-02-03", "9 nine null"}, Rows(NoIdentity))
 
         Dim Refusing = Destination("check (name <> 'bad')")
         Assert.False(CopyTable(Source, Refusing, "copied"))

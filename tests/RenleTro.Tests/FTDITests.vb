@@ -55,6 +55,8 @@ Public Class FTDITests
             Assert.True(Port.SetBaudRate(115200) And Port.SetTimeouts(100, 100) And Port.ResetDevice())
             Assert.False(Port.SetDataCharacteristics(6, D2XX.Stop_Bits.STOP_BIT_1, D2XX.Parity.NONE))
             Assert.Equal(D2XX.StatusCode.INVALID_PARAMETER, Port.LastStatusCode)
+            Dim Given As New FTDIUSBConnection("FTA00001", 9600, D2XX.Data_Bits.BITS_8, D2XX.Parity.NONE, D2XX.Stop_Bits.STOP_BIT_1)
+            Assert.True(Given.Connect(Port) And Given.Transmit({1}, 1))
         End Using
 
         Dim Connection As New FTDIUSBConnection("FTB00002", 9600, D2XX.Data_Bits.BITS_8, D2XX.Parity.EVEN, D2XX.Stop_Bits.STOP_BITS_2, D2XX.Flow_Control.XON_XOFF)

@@ -37,6 +37,9 @@ Public Class MercuryReaderTests
             Assert.True(Reader.SetCurrentRegion(RegionCodes.EU) And Reader.SetReadTxPower(2150) And Reader.SetProtocolConfiguration(ProtocolValue.Gen2, ProtocolValue.Gen2Target, 1, 1))
             Assert.True(Reader.GetCurrentRegion(Region) And Reader.GetReadTxPower(Power) And Reader.GetProtocolConfiguration(ProtocolValue.Gen2, ProtocolValue.Gen2Target, Value) And Reader.GetCurrentTemperature(Temperature))
             Assert.Equal({"EU", "2150", "1", "31"}, {Region.ToString(), Power.ToString(), Value.ToString(), Temperature.ToString()})
+            Dim Protocol As ApplicationProtocol, Tx, Rx As Antennas
+            Assert.True(Reader.SetFrequencyHopTable({915250UI}) And Reader.GetCurrentTagProtocol(Protocol) And Reader.SetSingleTagAntennaPort(Antennas.Ant2, Antennas.Ant1) And Reader.GetAntennaConfiguration(Tx, Rx))
+            Assert.Equal({5, 2, 1}, {CInt(Protocol), CInt(Tx), CInt(Rx)})
 
             Dim Count As Byte, Tags As List(Of RFIDTag) = Nothing
             Assert.True(Reader.ReadTagMultiple(Count, 50) AndAlso Reader.GetTagsInBuffer(MetaDataFlags.ALL, Tags))
@@ -45,6 +48,8 @@ Public Class MercuryReaderTests
             Assert.Equal(&H3107US, Tags(1).Gen2PC)
             Assert.True(Reader.ReadTagMultipleWithData(MemoryBank.TID, 0, 6, Count, 50) AndAlso Reader.GetTagsInBuffer(MetaDataFlags.ALL, Tags))
             Assert.Equal("E2003412013AFE0000000002", Tags(1).TID)
+            Assert.True(Reader.GetReaderStatistics(StatisticsFlag.RFOnTime, Value))
+            Assert.Equal(2, Value)
 
             Dim ByTID As New SelectFilter(SelectContents.TID, False, False, 0, 96, {&HE2, &H0, &H34, &H12, &H1, &H3A, &HFE, 0, 0, 0, 0, 2})
             Assert.True(Reader.C1G2WriteMemoryBank(2, MemoryBank.EPC, 0, ByTID, {&HCA24US, 1, 2, 3, 4, 5}))
@@ -60,6 +65,9 @@ Public Class MercuryReaderTests
             Assert.DoesNotContain("E2003412013AFE0000000002", File.ReadAllText(Simulator.FieldFile))
             Assert.True(Reader.ReadTagMultiple(Count, 50))
             Assert.Equal(1, Count)
+            Dim Words() As UInt16 = Nothing
+            Assert.True(Reader.C1G2WriteMemoryBank(2, MemoryBank.RESERVED, 0, {&HAAAAUS, &HBBBBUS}) And Reader.ReadTagData(MemoryBank.USER, 0, 2, &HAAAABBBBUI, Words))
+            Assert.False(Reader.ReadTagData(MemoryBank.USER, 0, 2, 0, Words))
         End Using
     End Sub
 
@@ -69,6 +77,8 @@ Public Class MercuryReaderTests
             Dim Reader As MercuryComm = Program.Connect("tcp:127.0.0.1:" & Simulator.Port)
             Dim Flash() As UInt16 = Nothing, Size As UInt32?, Current As ProgramCodes
             Assert.True(Reader.WriteFlashSector(0, 16, FlashMemorySector.FIRMWARE_SECTOR_D, {1, 2, 3, 4}) And Reader.ReadFlash(FlashMemorySector.FIRMWARE_SECTOR_D, 16, 2, Flash))
+            Assert.Equal({&H102US, &H304US}, Flash)
+            Assert.True(Reader.ModifyFlashSector(0, 0, FlashMemorySector.FIRMWARE_SECTOR_C, {}) And Reader.ReadFlash(FlashMemorySector.FIRMWARE_SECTOR_D, 16, 2, Flash))
             Assert.Equal({&H102US, &H304US}, Flash)
             Assert.True(Reader.GetSectorSize(FlashMemorySector.FIRMWARE_SECTOR_D, Size) And Reader.VerifyImageCRC())
             Assert.Equal(4096UI, Size.Value)
@@ -90,6 +100,9 @@ Public Class MercuryReaderTests
         Assert.Equal(&H97, Parsed.Command)
         Assert.Equal(Second, Chunk)
         Assert.Equal({31}, MercuryRspFrame.TryCreate(MercuryFrame.TryParse(Chunk, True)).Payload.Select(Function(B) CInt(B)))
+        Assert.Equal(Second.Length, New MercuryRspFrame(&H72, 0, {31}).Length)
+        Second(4) = 30
+        Assert.Null(MercuryFrame.TryParse(Second, True))
     End Sub
 
 End Class

@@ -66,7 +66,8 @@ Public Module Misc
                 ParamNames.Add(ParamName)
             Next
             ' Identity insert is switched on inside the same transaction and connection as the
-            ' inserts, so identity values from the source are kept rather than regenerated.
+            ' inserts, so identity values from the source are kept rather than regenerated. A table
+            ' with no identity column refuses it, and its rows are copied as they are.
             Dim Tran As IDbTransaction = Destination.BeginTransaction()
             Try
                 Dim InsTrnsfmtd4SQLsrvr As IDbCommand = Destination.CreateCommand
@@ -74,7 +75,10 @@ Public Module Misc
                 InsTrnsfmtd4SQLsrvr.Transaction = Tran
                 InsTrnsfmtd4SQLsrvr.CommandText = _
                     String.Format("set identity_insert {0} on", DstTableName)
-                InsTrnsfmtd4SQLsrvr.ExecuteNonQuery()
+                Try
+                    InsTrnsfmtd4SQLsrvr.ExecuteNonQuery()
+                Catch ex As Exception
+                End Try
                 InsCmd.CommandText = String.Format( _
                     "INSERT INTO {0} ( {1} ) VALUES ( {2} )", _
                     DstTableName, _

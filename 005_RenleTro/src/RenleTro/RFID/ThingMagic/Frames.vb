@@ -88,10 +88,10 @@ Namespace RenleTro.RFID.ThingMagic
         Public ReadOnly Property Length() As Byte
             Get
                 If mStatusAvailable Then
-                    Return CByte(OVERHEAD_LENGTH_NON_STATUS + mData.Length + 1)
+                    Return CByte(OVERHEAD_LENGTH_NON_STATUS + mData.Length)
                 End If
 
-                Return CByte(OVERHEAD_LENGTH_NON_STATUS + mData.Length)
+                Return CByte(MIN_DATA_LENGTH + mData.Length)
             End Get
         End Property
 
@@ -125,10 +125,10 @@ Namespace RenleTro.RFID.ThingMagic
         '----------------------------------------------------------------------
         Public Overrides Function ToString() As String
             Dim Msg As String = Nothing
-            Msg = String.Format("<FRAME:LEN=%d:CMD=%02x", OVERHEAD_LENGTH_NON_STATUS, Me.DataLength, Me.mCmdCode)
+            Msg = String.Format("<FRAME:LEN={1}:CMD={2:x2}", OVERHEAD_LENGTH_NON_STATUS, Me.DataLength, Me.mCmdCode)
 
             If mStatusAvailable Then
-                Msg = String.Concat(String.Concat(Msg, "", ""), String.Format(":STATUS=%04x", mStatus))
+                Msg = String.Concat(String.Concat(Msg, "", ""), String.Format(":STATUS={0:x4}", mStatus))
             End If
 
             If mData IsNot Nothing Then
@@ -224,11 +224,12 @@ Namespace RenleTro.RFID.ThingMagic
             If len8 > br.Position - br.InstantPosition - 2 Then Return Nothing
             frame.mData = br.ReadBytes(len8)
             Dim crc As UInt16 = br.ReadUInt16()
+            If crc <> CalcCRC(Data, 1, CInt(br.InstantPosition) - 3) Then frame = Nothing
             Dim lenToCrc As Integer = CInt(br.Position - br.InstantPosition)
             Dim firstPart() As Byte = New Byte(lenToCrc - 1) {}
             If lenToCrc > 0 Then Array.Copy(Data, CInt(br.InstantPosition), firstPart, 0, lenToCrc)
-            ' On success the caller's buffer is replaced, and RxData relies on this to keep
-            ' parsing the rest.
+            ' The caller's buffer is replaced by the rest, and RxData relies on this to keep
+            ' parsing it. A frame whose CRC does not match is dropped and Nothing returned.
             Data = firstPart
             Return frame
         End Function

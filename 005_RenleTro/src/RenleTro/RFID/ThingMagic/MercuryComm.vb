@@ -768,6 +768,13 @@ Partial Public Class MercuryComm
             End If
         End With
 
+        ' Password, start address and sector byte, as in WriteFlashSector
+        Dim bw As New ByteWriter(False) ' Big Endian
+        bw.WriteUInt32(Password)
+        bw.WriteUInt32(StartAddress)
+        bw.WriteByte(Sector)
+        Cmd.Payload = bw.ToBytes
+
         'Go and send the message
         If TxCmdRxRsp(Cmd, Rsp) Then
             Success = (MercuryRspFrame.STATUS_SUCCESS = Rsp.Status)
@@ -1028,9 +1035,8 @@ Partial Public Class MercuryComm
         bw.WriteByte(WordCount)
         Cmd.Payload = bw.ToBytes
 
-        ' The host waits the fixed DEFAULTTIMEOUT here. Timeout_ms goes only to the reader, unlike
-        ' ReadTagMultiple, which adds it to the wait.
-        If TxCmdRxRsp(Cmd, Rsp) Then
+        ' As in ReadTagMultiple, the host waits Timeout_ms plus DEFAULTTIMEOUT.
+        If TxCmdRxRsp(Cmd, Rsp, Timeout_ms + DEFAULTTIMEOUT) Then
             If Rsp IsNot Nothing Then
                 ' Longer payloads are accepted and only the tag count byte is read from them.
                 ' NumTagsRead is not reset first, so it keeps the caller's value on failure.
@@ -1078,12 +1084,13 @@ Partial Public Class MercuryComm
         Dim Rsp As MercuryRspFrame = Nothing
 
         Dim bw As New RenleTro.Utility.ByteWriter(False) ' Big Endian
-        ' Request layout is the 16-bit metadata flags, bank byte, 32-bit word pointer and
-        ' word-count byte.
+        ' Request layout is the 16-bit metadata flags, bank byte, 32-bit word pointer,
+        ' word-count byte and 32-bit access password.
         bw.WriteUInt16(C1G2.MF_HEX)
         bw.WriteByte(MemBank)
         bw.WriteUInt32(WordPointer)
         bw.WriteByte(WordCount)
+        bw.WriteUInt32(AccessPassword)
         Cmd.Payload = bw.ToBytes
 
         If TxCmdRxRsp(Cmd, Rsp) Then
@@ -1983,7 +1990,7 @@ Partial Public Class MercuryComm
     ''' <param name="RxPort"></param>
     ''' <returns></returns>
     ''' <remarks></remarks>
-    Public Function GetAntennaConfiguration(ByVal TxPort As Antennas, ByVal RxPort As Antennas) As Boolean
+    Public Function GetAntennaConfiguration(ByRef TxPort As Antennas, ByRef RxPort As Antennas) As Boolean
         Dim Success As Boolean = False
         Dim Cmd As MercuryCmdFrame
         Cmd = New MercuryCmdFrame(MercuryCmdFrame.OP_DIRECT_MSG_GET_READER_PARAMETER_FLAG)
@@ -1997,6 +2004,11 @@ Partial Public Class MercuryComm
 
         'Go and send the message
         If TxCmdRxRsp(Cmd, Rsp) Then
+            ' The reply holds the selected transmit and receive ports.
+            If Rsp.Payload.Length = 2 Then
+                TxPort = CType(Rsp.Payload(0), Antennas)
+                RxPort = CType(Rsp.Payload(1), Antennas)
+            End If
             Success = (Rsp.Status = MercuryRspFrame.STATUS_SUCCESS)
         End If
 
@@ -2098,6 +2110,7 @@ Partial Public Class MercuryComm
         Dim Cmd As MercuryCmdFrame
         Cmd = New MercuryCmdFrame(MercuryCmdFrame.OP_DIRECT_MSG_GET_READER_PARAMETER_FLAG)
         Dim Rsp As MercuryRspFrame = Nothing
+        Cmd.Payload = New Byte() {GET_CURRENT_PROTOCOL_PARAM}
 
         'Go and send the message
         If TxCmdRxRsp(Cmd, Rsp) Then
@@ -2419,6 +2432,8 @@ Partial Public Class MercuryComm
 
         'Go and send the message
         If TxCmdRxRsp(Cmd, Rsp) Then
+            ' The reply is option, flag and value; Value is unchanged on a length mismatch.
+            If Rsp.Payload.Length = 3 Then Value = Rsp.Payload(OS_UNSIGNED_CODE)
             Success = (MercuryRspFrame.STATUS_SUCCESS = Rsp.Status)
         End If
 

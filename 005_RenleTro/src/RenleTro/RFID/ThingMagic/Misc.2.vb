@@ -13,6 +13,7 @@ Namespace RenleTro.RFID.ThingMagic
         Public Const GET_READ_TX_POWER_PARAM As Byte = &H12
         Public Const GET_WRITE_TX_POWER_PARAM As Byte = &H13
         Public Const GET_LBT_TIME_PARAM As Byte = &H14
+        Public Const GET_CURRENT_PROTOCOL_PARAM As Byte = &H15
         Public Const CODE_DIAGNOSTIC_PARAMETER As Byte = 1
         ''' <summary>
         ''' The value byte of a reader or protocol parameter reply (option or protocol, key, value).
