@@ -64,6 +64,8 @@ Public Class TagEncodingTests
         Assert.Equal(Placard, FromData)
         Assert.Equal(CByte(12), New CALVENEXBayTag("A", "B7", 3, 12, 45, 1).Shelf)
         Assert.Equal("EMP12345", New CALVENEXEmployee("EMP12345").EmployeeNumber)
+        Assert.Equal("A12", New CALVENEXEmployee("A12").EmployeeNumber)
+        Assert.True(CALVENEXBayTag.IsValidGen2PC(CALVENEXBayTag.DefaultPC))
     End Sub
 
 End Class

@@ -451,7 +451,7 @@ Public Class CALVENEXBayTag
                 If MelleLioTag.IsSpiderTagFromGen2PC(Gen2PC) Then
                     Return False
                 Else
-                    Dim EcpBit As Byte = ExtractAFIFromGen2PC(Gen2PC)
+                    Dim EcpBit As Byte = CByte((Gen2PC >> 8) And 1)
                     Select Case EcpBit
                         Case 1
                             Return True

@@ -412,14 +412,14 @@ Namespace RenleTro.CabineTRACK.CALVENEX
                 Throw AddressExceptionOutOfRange(EncodingScheme, "BadgeId", BadgeId, "8")
             End If
 
-            If Not Regex.IsMatch(BadgeId, UriRegexPattern_BadgeId) Then
+            If Not Regex.IsMatch(BadgeId, "^" + UriRegexPattern_BadgeId + "$") Then
                 Throw AddressExceptionOutOfRange(EncodingScheme, "BadgeId", BadgeId, "(0-9A-Z){1,8}")
             End If
 
             Dim br As Utility.ByteReader
-            ' Left-pads to eight characters, so "A12" becomes "00000A12", then reads those eight
-            ' ASCII bytes as one UInt64.
-            Dim bytes() As Byte = Encoding.ASCII.GetBytes(BadgeId.PadLeft(MaxBadgeIdRefLength, "0"c))
+            ' Left-pads to eight characters with NUL, so "A12" becomes bytes 00 00 00 00 00 41 31 32,
+            ' then reads those eight ASCII bytes as one UInt64.
+            Dim bytes() As Byte = Encoding.ASCII.GetBytes(BadgeId.PadLeft(MaxBadgeIdRefLength, ChrW(0)))
             br = New Utility.ByteReader(bytes)
             Dim res As UInt64 = br.ReadUInt64()
             Return res
@@ -431,10 +431,9 @@ Namespace RenleTro.CabineTRACK.CALVENEX
             Dim res As New Utility.ByteWriter()
             res.Write(EncodedBadgeId And MaxBadgeIdNumericValue)
 
-            ' Trim and the null-character removal do not strip '0' characters, so any padding
-            ' added by EncodeBadgeId is kept in the returned text.
+            ' The null-character removal strips the padding added by EncodeBadgeId.
             val = Encoding.UTF8.GetString(res.AsArray(), 0, res.AsArray().Length).Trim().Replace(vbNullChar, "")
-            If Not Regex.IsMatch(val, UriRegexPattern_BadgeId) Then
+            If Not Regex.IsMatch(val, "^" + UriRegexPattern_BadgeId + "$") Then
                 Throw AddressExceptionOutOfRange(EncodingScheme, "EncodedBadgeId", EncodedBadgeId, UriRegexPattern_BadgeId)
             End If
 

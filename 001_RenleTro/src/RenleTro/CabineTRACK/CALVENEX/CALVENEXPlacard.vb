@@ -306,7 +306,7 @@ Namespace RenleTro.CabineTRACK.CALVENEX
                 ElseIf (ColorCode.Length > 4) Then
                     Reason = "ColorCode Length is greater than 4 characters"
                     Return False
-                ElseIf (Not Regex.IsMatch(ColorCode, UriRegexPatternColorCode)) Then
+                ElseIf (Not Regex.IsMatch(ColorCode, "^" + UriRegexPatternColorCode + "$")) Then
                     Reason = String.Empty
                     Return False
                 Else
@@ -336,7 +336,7 @@ Namespace RenleTro.CabineTRACK.CALVENEX
                 Throw [Error](EncodingScheme, "Field1", ColorCode, "555 - Color Code String Length is less than 1")
             ElseIf (ColorCode.Length > MaxColorCodeRefLength) Then
                 Throw [Error](EncodingScheme, "Field1", ColorCode, "566 - Color Code String Length is greater than 4")
-            ElseIf (Not Regex.IsMatch(ColorCode, UriRegexPatternColorCode)) Then
+            ElseIf (Not Regex.IsMatch(ColorCode, "^" + UriRegexPatternColorCode + "$")) Then
                 Throw [Error](EncodingScheme, "Field1", ColorCode, "23")
             Else
                 Dim reader As Utl.ByteReader
@@ -358,7 +358,7 @@ Namespace RenleTro.CabineTRACK.CALVENEX
             ' characters decodes to its original length. "RED" comes back as "RED", not as four
             ' characters.
             Dim value As String = Encoding.ASCII.GetString(writer.GetBytes(), 0, writer.GetBytes().Length).ToUpper().Replace(vbNullChar, "")
-            If (Not Regex.IsMatch(value, UriRegexPatternColorCode)) Then
+            If (Not Regex.IsMatch(value, "^" + UriRegexPatternColorCode + "$")) Then
                 Throw [Error](EncodingScheme, ENCODING_FEILD_NAME_LOOKUP, EncodedColorCode, "25 - Decoded string incorrect formatted")
             End If
             Return value
