@@ -88,8 +88,8 @@ Public Class SerialNumberStore
     Protected Function WriteLastTagSNLog(ByVal TagSN As TagSNLog) As Boolean
         Try
             Dim byteArray As Byte() = LastTagSNLogBytes
-            byteArray(BytesStore_rundat.YearShift0) = TagSN.ShiftDate.Year >> 8
-            byteArray(BytesStore_rundat.YearShift8) = TagSN.ShiftDate.Year And &HFF
+            byteArray(BytesStore_rundat.YearShift8) = TagSN.ShiftDate.Year >> 8
+            byteArray(BytesStore_rundat.YearShift0) = TagSN.ShiftDate.Year And &HFF
             byteArray(BytesStore_rundat.MonthShift0) = TagSN.ShiftDate.Month And &HFF
             byteArray(BytesStore_rundat.DayShift0) = TagSN.ShiftDate.Day And &HFF
             byteArray(BytesStore_rundat.SerialNumberShift8) = TagSN.SerialNumber >> 8

@@ -18,9 +18,9 @@ Public Module Globals
         lLastInputInfo.cbSize = Len(lLastInputInfo)
         lLastInputInfo.dwTime = 0
         If GetLastInputInfo(lLastInputInfo) Then
-            'dwTime is uint, and Environment.TickCount is int, 
-            'so overflow is possible here, and expected.
-            tickIdle = TimeSpan.FromMilliseconds(CLng(Environment.TickCount) - CLng(lLastInputInfo.dwTime))
+            'dwTime is uint, and Environment.TickCount is int, so the difference
+            'is taken modulo 2^32 and stays right when either wraps.
+            tickIdle = TimeSpan.FromMilliseconds((CLng(Environment.TickCount) - CLng(lLastInputInfo.dwTime)) And &HFFFFFFFFL)
         End If
         GetIdleTimeSpan = tickIdle
     End Function
@@ -29,9 +29,9 @@ Public Module Globals
         Dim lLastInputInfo As New LASTINPUTINFO
         lLastInputInfo.cbSize = Len(lLastInputInfo)
         If GetLastInputInfo(lLastInputInfo) Then
-            'dwTime is uint, and Environment.TickCount is int, 
-            'so overflow is possible here, and expected.
-            GetLastUserInputTime = DateTime.Now.Subtract(TimeSpan.FromMilliseconds(CLng(Environment.TickCount) - CLng(lLastInputInfo.dwTime)))
+            'dwTime is uint, and Environment.TickCount is int, so the difference
+            'is taken modulo 2^32 and stays right when either wraps.
+            GetLastUserInputTime = DateTime.Now.Subtract(TimeSpan.FromMilliseconds((CLng(Environment.TickCount) - CLng(lLastInputInfo.dwTime)) And &HFFFFFFFFL))
         End If
     End Function
 

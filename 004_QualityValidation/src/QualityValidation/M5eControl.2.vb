@@ -348,7 +348,8 @@ Public Class M5eControl
     Protected mPollReaderEvent As ManualResetEvent = New ManualResetEvent(False)
 
     ''' <summary>
-    ''' Auto-reset. Each signal releases one StopXWithWait call and then clears.
+    ''' Auto-reset. Each StopXWithWait call clears its event before it queues the stop, so only
+    ''' that stop releases it.
     ''' </summary>
     Protected mReadTagStopped As AutoResetEvent = New AutoResetEvent(False)
     Protected mWriteTagStopped As AutoResetEvent = New AutoResetEvent(False)
@@ -396,6 +397,7 @@ Public Class M5eControl
     Public Function StopReadTagWithWait(Optional ByVal Timeout_ms As Integer = 1500) As Boolean
         Dim resFlag As Boolean = False
 
+        mReadTagStopped.Reset()
         StopReadTag()
 
         If mReadTagStopped.WaitOne(Timeout_ms, False) Then
@@ -421,6 +423,7 @@ Public Class M5eControl
     Public Function StopWriteTagWithWait(Optional ByVal Timeout_ms As Integer = 1500) As Boolean
         Dim resFlag As Boolean = False
 
+        mWriteTagStopped.Reset()
         StopWriteTag()
 
         If mWriteTagStopped.WaitOne(Timeout_ms, False) Then
@@ -480,6 +483,7 @@ Public Class M5eControl
     Public Function StopKillTagWithWait(Optional ByVal Timeout_ms As Integer = 1500) As Boolean
         Dim resFlag As Boolean = False
 
+        mKillTagStopped.Reset()
         StopKillTag()
 
         If mKillTagStopped.WaitOne(Timeout_ms, False) Then

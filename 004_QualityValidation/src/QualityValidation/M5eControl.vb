@@ -243,8 +243,8 @@ Public Class M5eControl
     End Function
 
     Protected mTagToKill As String
-    Protected Const KILL_PASSWORD As UInt32 = &H0UI
-    Protected Shared ReadOnly KILL_PASSWORD_ARRAY() As UInt16 = {&H0US, &H0US}
+    Protected Const KILL_PASSWORD As UInt32 = &H1UI
+    Protected Shared ReadOnly KILL_PASSWORD_ARRAY() As UInt16 = {&H0US, &H1US}
 
     ''' <summary>
     ''' Gets or sets the Starting Q used when reading a tag.
@@ -982,7 +982,7 @@ Public Class M5eControl
         End If
 
         If OperationsCompleted Then
-            OperationsCompleted = mM5eComm.SetProtocolParameter(ProtocolValue.StartingQ, &H5, 0, Nothing)
+            OperationsCompleted = mM5eComm.SetProtocolParameter(ProtocolValue.StartingQ, &H5, 0, mGen2StartingQ)
         End If
 
         If OperationsCompleted Then
@@ -1395,10 +1395,10 @@ Public Class M5eControl
 #Region " User Memory "
 
     ''' <summary>
-    ''' Uses mFB, which only TryConnectWithID assigns.
+    ''' Uses mFB, which only TryConnectWithID assigns; without it (a COM port reader) it fails.
     ''' </summary>
     Private Function ReadUserAreaSize(ByRef UserAreaSize As UInt32) As Boolean
-        Return mFB.FTDIDevice.EEUserAreaSize(UserAreaSize)
+        Return mFB IsNot Nothing AndAlso mFB.FTDIDevice.EEUserAreaSize(UserAreaSize)
     End Function
 
     ''' <summary>Reads user area</summary>
@@ -1409,7 +1409,7 @@ Public Class M5eControl
         ' empty.
         Dim UADataBuffer(CInt(mUASize) - 1) As Byte
         Dim bytesRead As UInt32 = 0
-        If mFB.FTDIDevice.EEReadUserArea(UADataBuffer, bytesRead) Then
+        If mFB IsNot Nothing AndAlso mFB.FTDIDevice.EEReadUserArea(UADataBuffer, bytesRead) Then
             RaiseEvent ReadUserMemoryResponse(Me, New UAReadEventArgs(True, UADataBuffer, bytesRead))
             readResult = True
         Else
@@ -1422,7 +1422,7 @@ Public Class M5eControl
     Private Function ExecuteCtrlWriteUserMemory(ByVal UserAreaDataBuffer() As Byte) As Boolean
         Dim writeResult As Boolean = False
 
-        If mUASize > 0 Then
+        If mUASize > 0 AndAlso mFB IsNot Nothing Then
             ' The buffer is padded with zeros or truncated to exactly the user area size. For
             ' example, 10 bytes with mUASize 64 gain 54 zero bytes. The event carries this resized
             ' buffer.

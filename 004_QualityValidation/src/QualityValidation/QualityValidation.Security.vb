@@ -79,7 +79,7 @@ Public Module Security
         Return Convert.ToBase64String(hash)
     End Function
     Public Function EncryptStringHMACRIPEMD160(ByVal PlainTextString As String, ByVal Salt As String) As String
-        Dim i_sha As HMACSHA1 = New HMACSHA1(i_enc.GetBytes(Salt))
+        Dim i_sha As HMACRIPEMD160 = New HMACRIPEMD160(i_enc.GetBytes(Salt))
         Dim chrs() As Byte = i_enc.GetBytes(PlainTextString)
         Dim hash() As Byte = i_sha.ComputeHash(chrs)
         Return Convert.ToBase64String(hash)

@@ -75,7 +75,7 @@ Public Module Security
     Function EncryptStringHMACRIPEMD160(ByVal PlainTextString As String, ByVal Salt As String) As String
 
         Dim byteSource As Byte() = System.Text.Encoding.UTF8.GetBytes(PlainTextString)
-        Dim objProvider As System.Security.Cryptography.HMACSHA1 = New System.Security.Cryptography.HMACSHA1(System.Text.Encoding.UTF8.GetBytes(Salt))
+        Dim objProvider As System.Security.Cryptography.HMACRIPEMD160 = New System.Security.Cryptography.HMACRIPEMD160(System.Text.Encoding.UTF8.GetBytes(Salt))
         Dim byteHash As Byte() = objProvider.ComputeHash(byteSource)
         Dim EncryptedString As String = System.BitConverter.ToString(byteHash)
         Return EncryptedString

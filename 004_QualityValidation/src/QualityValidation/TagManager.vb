@@ -120,7 +120,8 @@ Public Class TagManager
             CurSerialNumber = SnLog.SerialNumber
         End If
 
-        If SerialNumberLimitReached Then
+        ' The limit is judged on the serial of the day the tag is made for.
+        If CurSerialNumber = 9999 Then
             Throw New Exception("SerialNumberLimitReached true")
         End If
         ' For example, stored 500 gives a tag with serial 501.

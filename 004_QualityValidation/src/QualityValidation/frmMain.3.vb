@@ -143,9 +143,11 @@ Partial Public Class frmMain
             ' Null characters are stripped before splitting so zero padding after the text in the
             ' user area does not end up in the last field.
             userData = Encoding.ASCII.GetString(e.UserAreaDataBuffer).Replace(ControlChars.NullChar, String.Empty)
-            ' Only the presence of a comma is checked here. The fields below are indexed 0 to 5,
-            ' so at least six comma-separated fields are expected.
-            If userData.Contains(",") Then
+            ' The fields below are indexed 0 to 5, so at least six comma-separated fields are
+            ' needed, each number in the range it is read into; anything else is reported below as
+            ' not in the expected format.
+            Dim fields() As String = userData.Split(","c)
+            If fields.Length >= 6 AndAlso {0, 1, 2, 4}.All(Function(i) Byte.TryParse(fields(i), Nothing)) AndAlso UShort.TryParse(fields(5), Nothing) Then
                 Dim userDataArray = userData.Split(","c)
                 ' CByte accepts whole numbers from 0 to 255. For example, "12" gives 12, while
                 ' "256" or a non-numeric field throws.

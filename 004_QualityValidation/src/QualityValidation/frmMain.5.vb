@@ -18,7 +18,7 @@ Partial Public Class frmMain
                 ' the fully faded color.
                 Dim lastValidated As DateTime = If(TypeOf item.Tag Is DateTime, DirectCast(item.Tag, DateTime), DateTime.MinValue)
                 Dim span As TimeSpan = (DateTime.Now - lastValidated)
-                Dim elapsed As Integer = CInt(span.TotalMilliseconds)
+                Dim elapsed As Integer = CInt(Math.Min(span.TotalMilliseconds, Integer.MaxValue))
 
                 If elapsed >= ResourceData.ReadInt32(2808) Then
                     ' Elapsed time is capped so the green and blue offsets stay bounded however

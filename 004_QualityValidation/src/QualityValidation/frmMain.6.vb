@@ -209,7 +209,7 @@ Partial Public Class frmMain
                 Dim tagText As String = TagTextProxy.Invoke(tag)
                 SingletonHolder0702.Invoke(tagLabel, tagText)
             Else
-                SingletonHolder0702.Invoke(statusLabel, StringTable.ReadString(5282))
+                SingletonHolder0702.Invoke(tagLabel, StringTable.ReadString(5282))
             End If
             SingletonHolder0702.Invoke(statusLabel, Nothing)
             InstanceHolder096.Invoke(statusLabel, InstanceHolder147.Execute())

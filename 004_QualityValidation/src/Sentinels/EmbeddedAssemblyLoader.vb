@@ -210,7 +210,7 @@ Friend NotInheritable Class EmbeddedAssemblyLoader
                         Dim assemblyShortName As String = GetShortAssemblyName(requestedAssemblyFullName)
                         Dim assemblyFilePath As String = WriteAssemblyToTempFile(embeddedAssemblyImage, resourceSuffix, assemblyShortName, StringTable.ReadString(11898))
                         If symbolsImage IsNot Nothing Then
-                            Dim symbolsFilePath As String = WriteAssemblyToTempFile(embeddedAssemblyImage, resourceSuffix, assemblyShortName, StringTable.ReadString(11907))
+                            Dim symbolsFilePath As String = WriteAssemblyToTempFile(symbolsImage, resourceSuffix, assemblyShortName, StringTable.ReadString(11907))
                         End If
                         retVal = [Assembly].LoadFrom(assemblyFilePath)
                     End If
