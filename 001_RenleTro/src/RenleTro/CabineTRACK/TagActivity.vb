@@ -147,7 +147,7 @@ Namespace RenleTro.CabineTRACK
 
         ' Tag ids in the rfid URI form are rewritten to the RFID URN prefix before output.
         If TagId.StartsWith(Constants.UriTag.UriRfid, StringComparison.OrdinalIgnoreCase) Then
-            TagId = TagId.Replace(Constants.UriTag.UriRfid, Constants.UriRfid.RfIdUrnPrefix)
+            TagId = Constants.UriRfid.RfIdUrnPrefix & TagId.Substring(Constants.UriTag.UriRfid.Length)
         End If
 
         XmlWriter.WriteAttributeString(GrammarXml.XmlAttribute.TagId, TagId)

@@ -158,7 +158,7 @@ Friend NotInheritable Class ChannelBridge
     responseText = Nothing
     Dim result As String = ExecuteQuery(settingsMessageText, responseText)
 
-    Return (responseText Is Nothing)
+    Return (responseText IsNot Nothing)
 
   End Function
 
@@ -200,7 +200,7 @@ Friend NotInheritable Class ChannelBridge
     ' Send the message
     ExecuteQuery(epc, observationMessageText)
 
-    Return (observationMessageText Is Nothing)
+    Return (observationMessageText IsNot Nothing)
 
   End Function
 

@@ -127,8 +127,8 @@ Namespace Rfid.Records
             ' The reply is read from the ByRef argument; the return value is the same string.
             SendAndReceive(xml, resp)
 
-            ' Return True if Reply is Empty
-            Return String.IsNullOrEmpty(resp)
+            ' Return True if a successful reply came back
+            Return Not String.IsNullOrEmpty(resp)
 
         End Function
 
@@ -149,8 +149,8 @@ Namespace Rfid.Records
             Dim r As String = Nothing
             SendAndReceive(xml, r)
 
-            ' Return True if Reply is Empty
-            Return String.IsNullOrEmpty(r)
+            ' Return True if a successful reply came back
+            Return Not String.IsNullOrEmpty(r)
 
         End Function
 

@@ -88,6 +88,7 @@ Partial Friend NotInheritable Class DatabaseAccess
         Dim sqlText As String = InstanceHolder82.Invoke(sqlTemplate, badgeNumber)
         Dim closeConnection As Boolean = (PackedResource.ReadInt(2604) And &HFF) <> 0
 
+        Dim reader As IDataReader = Nothing
         Try
 
             Select Case CInt(InstanceHolder53.Run(connection))
@@ -98,7 +99,7 @@ Partial Friend NotInheritable Class DatabaseAccess
 
             Dim command As IDbCommand = InstanceHolder118.Run(connection)
             InstanceHolder40.Run(command, sqlText)
-            Dim reader As IDataReader = InstanceHolder62.Run(command)
+            reader = InstanceHolder62.Run(command)
 
             If InstanceHolder126.Run(reader) Then
                 user = CalvenexUserFactory.Invoke()
@@ -118,6 +119,7 @@ Partial Friend NotInheritable Class DatabaseAccess
             LogWriter.Invoke(CType(level, RenleTro.Logger.LogLevel), message, logArgs)
             LogFlusher.Invoke()
         Finally
+            If reader IsNot Nothing Then reader.Close()
 
             If closeConnection Then
                 InstanceHolder49.Run(connection)
@@ -135,6 +137,7 @@ Partial Friend NotInheritable Class DatabaseAccess
         Dim sqlText As String = InstanceHolder82.Invoke(sqlTemplate, SingletonHolder07.Invoke(lookupValue, PackedResource.ReadInt(2648), PackedResource.ReadInt(2652) <> 0))
         Dim closeConnection As Boolean = PackedResource.ReadInt(2656) <> 0
 
+        Dim reader As IDataReader = Nothing
         Try
 
             Select Case CInt(InstanceHolder53.Run(connection))
@@ -145,7 +148,7 @@ Partial Friend NotInheritable Class DatabaseAccess
 
             Dim command As IDbCommand = InstanceHolder118.Run(connection)
             InstanceHolder40.Run(command, sqlText)
-            Dim reader As IDataReader = InstanceHolder62.Run(command)
+            reader = InstanceHolder62.Run(command)
 
             Try
 
@@ -177,6 +180,8 @@ Partial Friend NotInheritable Class DatabaseAccess
             logArgs(PackedResource.ReadInt(2692)) = ex
             LogWriter.Invoke(CType(level, RenleTro.Logger.LogLevel), message, logArgs)
             LogFlusher.Invoke()
+        Finally
+            If reader IsNot Nothing Then reader.Close()
         End Try
 
         Return PackedResource.ReadInt(2696) <> 0

@@ -59,6 +59,8 @@ Namespace Rfid.Records
             ' raised after the record is constructed, item keeps the partly filled record while
             ' False is returned, so callers should go by the return value and not by item being
             ' non-Nothing.
+            'Create the data reader.
+            Dim reader As IDataReader = Nothing
             Try
                 ' Only a Closed connection is opened here. A connection in any other state is used
                 ' as it is, and this method never closes it, because the caller owns it.
@@ -68,9 +70,6 @@ Namespace Rfid.Records
                     'Since we had to open it, we have to close it.
                     openedConnection = True
                 End If
-
-                'Create the data reader.
-                Dim reader As IDataReader
 
                 'Create the command.
                 Dim command = connection.CreateCommand()
@@ -221,6 +220,7 @@ Namespace Rfid.Records
                 ' receives False, the same result as when no row was found.
                 Logger.PrintStackTrace()
             Finally
+                If reader IsNot Nothing Then reader.Close()
                 ' Finally also runs on the Return True path. A connection opened by this method is
                 ' therefore closed before the result reaches the caller, and a connection the
                 ' caller had already opened stays open.

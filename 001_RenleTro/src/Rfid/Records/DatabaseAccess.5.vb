@@ -22,6 +22,7 @@ Partial Friend NotInheritable Class DatabaseAccess
         'Get whether we should close the connection on exit of this function.
         Dim closeConnection As Boolean = (PackedResource.ReadInt(3184) And &HFF) <> 0
 
+        Dim reader As IDataReader = Nothing
         Try
 
             If CInt(InstanceHolder53.CallInstance(connection)) = PackedResource.ReadInt(3188) Then
@@ -34,7 +35,7 @@ Partial Friend NotInheritable Class DatabaseAccess
             Dim command As IDbCommand = InstanceHolder118.CallInstance(connection)
             InstanceHolder040.CallInstance(command, sql)
 
-            Dim reader As IDataReader = InstanceHolder062.CallInstance(command)
+            reader = InstanceHolder062.CallInstance(command)
 
             If InstanceHolder126.CallInstance(reader) Then
 
@@ -143,6 +144,7 @@ Partial Friend NotInheritable Class DatabaseAccess
             Return PackedResource.ReadInt(3432) <> 0
 
         Finally
+            If reader IsNot Nothing Then reader.Close()
 
             If closeConnection Then
 
@@ -170,6 +172,7 @@ Partial Friend NotInheritable Class DatabaseAccess
         'Get whether we should close the connection on exit of this function.
         Dim closeConnection As Boolean = (PackedResource.ReadInt(3448) And &HFF) <> 0
 
+        Dim reader As IDataReader = Nothing
         Try
 
             If CInt(InstanceHolder53.CallInstance(connection)) = PackedResource.ReadInt(3452) Then
@@ -182,7 +185,7 @@ Partial Friend NotInheritable Class DatabaseAccess
             Dim command As IDbCommand = InstanceHolder118.CallInstance(connection)
             InstanceHolder040.CallInstance(command, sql)
 
-            Dim reader As IDataReader = InstanceHolder062.CallInstance(command)
+            reader = InstanceHolder062.CallInstance(command)
 
             If InstanceHolder126.CallInstance(reader) Then
 
@@ -207,6 +210,7 @@ Partial Friend NotInheritable Class DatabaseAccess
             Return PackedResource.ReadInt(3484) <> 0
 
         Finally
+            If reader IsNot Nothing Then reader.Close()
 
             If closeConnection Then
 

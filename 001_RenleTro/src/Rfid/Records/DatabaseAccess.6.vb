@@ -27,6 +27,7 @@ Partial Friend NotInheritable Class DatabaseAccess
                         PackedResource.ReadInt(3500) <> 0))
 
         Dim closeConnection As Boolean = (PackedResource.ReadInt(3504) And &HFF) <> 0
+        Dim reader As System.Data.IDataReader = Nothing
         Try
             If InstanceHolder53.InvokeOn(connection) _
                 = PackedResource.ReadInt(3508) Then
@@ -42,7 +43,7 @@ Partial Friend NotInheritable Class DatabaseAccess
             InstanceHolder040.InvokeOn(command, query)
 
 
-            Dim reader As System.Data.IDataReader = _
+            reader = _
                 InstanceHolder062.InvokeOn(command)
 
 
@@ -124,6 +125,7 @@ Partial Friend NotInheritable Class DatabaseAccess
 
             LogFlusher.Invoke()
         Finally
+            If reader IsNot Nothing Then reader.Close()
             If closeConnection Then
                 InstanceHolder49.InvokeOn(connection)
             End If
@@ -150,6 +152,7 @@ Partial Friend NotInheritable Class DatabaseAccess
                                     itemName)
 
         Dim closeConnection As Boolean = (PackedResource.ReadInt(3560) And &HFF) <> 0
+        Dim reader As System.Data.IDataReader = Nothing
         Try
             If InstanceHolder53.InvokeOn(connection) _
                 = PackedResource.ReadInt(3564) Then
@@ -165,7 +168,7 @@ Partial Friend NotInheritable Class DatabaseAccess
             InstanceHolder040.InvokeOn(command, query)
 
 
-            Dim reader As System.Data.IDataReader = _
+            reader = _
                 InstanceHolder062.InvokeOn(command)
 
 
@@ -247,6 +250,7 @@ Partial Friend NotInheritable Class DatabaseAccess
 
             LogFlusher.Invoke()
         Finally
+            If reader IsNot Nothing Then reader.Close()
             If closeConnection Then
                 InstanceHolder49.InvokeOn(connection)
             End If
@@ -262,6 +266,7 @@ Partial Friend NotInheritable Class DatabaseAccess
         itemNames = Nothing
 
         Dim closeConnection As Boolean = (PackedResource.ReadInt(3616) And &HFF) <> 0
+        Dim reader As System.Data.IDataReader = Nothing
         Try
             If InstanceHolder53.InvokeOn(connection) _
                 = PackedResource.ReadInt(3620) Then
@@ -281,7 +286,7 @@ Partial Friend NotInheritable Class DatabaseAccess
                                        PackedStrings.ReadString(10344))
 
 
-            Dim reader As System.Data.IDataReader = _
+            reader = _
                 InstanceHolder062.InvokeOn(command)
 
 
@@ -311,6 +316,7 @@ Partial Friend NotInheritable Class DatabaseAccess
 
             LogFlusher.Invoke()
         Finally
+            If reader IsNot Nothing Then reader.Close()
             If closeConnection Then
                 InstanceHolder49.InvokeOn(connection)
             End If
@@ -340,6 +346,7 @@ Partial Friend NotInheritable Class DatabaseAccess
         End If
 
         Dim closeConnection As Boolean = (PackedResource.ReadInt(3652) And &HFF) <> 0
+        Dim reader As System.Data.IDataReader = Nothing
         Try
             If InstanceHolder53.InvokeOn(connection) _
                 = PackedResource.ReadInt(3656) Then
@@ -357,7 +364,7 @@ Partial Friend NotInheritable Class DatabaseAccess
             InstanceHolder040.InvokeOn(command, query)
 
 
-            Dim reader As System.Data.IDataReader = _
+            reader = _
                 InstanceHolder062.InvokeOn(command)
 
             Do While InstanceHolder126.InvokeOn(reader)
@@ -441,6 +448,7 @@ Partial Friend NotInheritable Class DatabaseAccess
 
             LogFlusher.Invoke()
         Finally
+            If reader IsNot Nothing Then reader.Close()
             If closeConnection Then
                 InstanceHolder49.InvokeOn(connection)
             End If

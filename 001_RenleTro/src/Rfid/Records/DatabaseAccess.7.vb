@@ -22,6 +22,7 @@ Partial Friend NotInheritable Class DatabaseAccess
         Dim query As String = String.Format(See.Database.Query.CALVENEX.SELECT_PAINTED_ITEM_QUERY_FORMAT, "@queryComponent", "@querySelected")
         Dim closeConnection As Boolean = False
 
+        Dim reader As IDataReader = Nothing
         Try
             ' The connection is opened here only if the caller passed it closed, and the Finally
             ' block closes only what was opened here. A connection the caller already opened stays
@@ -35,7 +36,7 @@ Partial Friend NotInheritable Class DatabaseAccess
             comm.CommandText = query
             AddStringParameter(comm, "@queryComponent", queryComponent)
             AddStringParameter(comm, "@querySelected", querySelected)
-            Dim reader As IDataReader = comm.ExecuteReader
+            reader = comm.ExecuteReader
             If reader.Read Then
                 item = New CALVENEX.PaintedItemRecord
                 With item
@@ -58,6 +59,7 @@ Partial Friend NotInheritable Class DatabaseAccess
             Logger.Write(Logger.LogLevel.Error, "Managers Failed to Execute Get Item Query, Query Istruction {0}", ex)
 
         Finally
+            If reader IsNot Nothing Then reader.Close()
             If closeConnection Then
                 dataContext.Close()
             End If
@@ -96,6 +98,7 @@ Partial Friend NotInheritable Class DatabaseAccess
         Dim query As String = See.Database.Query.CALVENEX.SELECT_MASTER_ITEM_LOCATION_QUERY
         Dim closeConnection As Boolean = False
 
+        Dim reader As IDataReader = Nothing
         Try
             If dataContext.State = ConnectionState.Closed Then
                 dataContext.Open()
@@ -104,7 +107,7 @@ Partial Friend NotInheritable Class DatabaseAccess
 
             Dim comm As IDbCommand = dataContext.CreateCommand
             comm.CommandText = query
-            Dim reader As IDataReader = comm.ExecuteReader
+            reader = comm.ExecuteReader
             While reader.Read
                 Dim rcd As New CALVENEX.MasterItemRecord
                 With rcd
@@ -126,6 +129,7 @@ Partial Friend NotInheritable Class DatabaseAccess
             Logger.Write(Logger.LogLevel.Error, "Managers Failed to Execute Get Master Item Location Query, Query Istruction {0}", ex)
 
         Finally
+            If reader IsNot Nothing Then reader.Close()
 
             If closeConnection Then
                 dataContext.Close()
@@ -150,6 +154,7 @@ Partial Friend NotInheritable Class DatabaseAccess
         Dim query As String = See.Database.Query.CALVENEX.SELECT_MASTER_ITEM_QUERY
         Dim closeConnection As Boolean = False
 
+        Dim reader As IDataReader = Nothing
         Try
             If dataContext.State = ConnectionState.Closed Then
                 dataContext.Open()
@@ -158,7 +163,7 @@ Partial Friend NotInheritable Class DatabaseAccess
 
             Dim comm As IDbCommand = dataContext.CreateCommand
             comm.CommandText = query
-            Dim reader As IDataReader = comm.ExecuteReader
+            reader = comm.ExecuteReader
             While reader.Read
                 Dim rcd As New CALVENEX.MasterItemRecord
                 With rcd
@@ -178,6 +183,7 @@ Partial Friend NotInheritable Class DatabaseAccess
             Logger.Write(Logger.LogLevel.Error, "Managers Failed to Execute Get Master Item Per Location Query, Query Istruction {0}", ex)
 
         Finally
+            If reader IsNot Nothing Then reader.Close()
             If closeConnection Then
                 dataContext.Close()
             End If
@@ -196,6 +202,7 @@ Partial Friend NotInheritable Class DatabaseAccess
         Dim query As String = See.Database.Query.CALVENEX.SELECT_MASTER_ITEM_COMPONENT_QUERY
         Dim closeConnection As Boolean = False
 
+        Dim reader As IDataReader = Nothing
         Try
             If dataContext.State = ConnectionState.Closed Then
                 dataContext.Open()
@@ -204,7 +211,7 @@ Partial Friend NotInheritable Class DatabaseAccess
 
             Dim comm As IDbCommand = dataContext.CreateCommand
             comm.CommandText = query
-            Dim reader As IDataReader = comm.ExecuteReader
+            reader = comm.ExecuteReader
             While reader.Read
                 Dim rcd As New CALVENEX.MasterItemRecord
                 With rcd
@@ -224,6 +231,7 @@ Partial Friend NotInheritable Class DatabaseAccess
             Logger.Write(Logger.LogLevel.Error, "Managers Failed to Execute Get Master Item Per Component Item Query, Query Istruction {0}", ex)
 
         Finally
+            If reader IsNot Nothing Then reader.Close()
             If closeConnection Then
                 dataContext.Close()
             End If

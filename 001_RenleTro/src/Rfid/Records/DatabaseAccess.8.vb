@@ -23,6 +23,7 @@ Partial Friend NotInheritable Class DatabaseAccess
         ' Only a connection opened here is closed again. A connection the caller passed in already
         ' open stays open for its next use.
         Dim closeAfterFetch As Boolean = False
+        Dim reader As IDataReader = Nothing
         Try
             ' open the specified database provider
             If cn.State = ConnectionState.Closed Then
@@ -34,7 +35,6 @@ Partial Friend NotInheritable Class DatabaseAccess
                 closeAfterFetch = True
             End If
 
-            Dim reader As IDataReader
             Dim command As IDbCommand = GetCommand(cn)
             ' set the command text
             SetCommandText(command, cmdText)
@@ -61,6 +61,7 @@ Partial Friend NotInheritable Class DatabaseAccess
         Catch ex As Exception
             Log(LogLevel.Error, "RFIDMastListFetch: {0}", ex)
         Finally
+            If reader IsNot Nothing Then reader.Close()
             ' see if the current database connection need to be closed
             If closeAfterFetch Then CloseConnection(cn)
         End Try
@@ -74,6 +75,7 @@ Partial Friend NotInheritable Class DatabaseAccess
         ' touching the list.
         records = Nothing
         Dim closeAfterFetch As Boolean = False
+        Dim reader As IDataReader = Nothing
         Try
             ' open the specified database provider
             If cn.State = ConnectionState.Closed Then
@@ -87,7 +89,6 @@ Partial Friend NotInheritable Class DatabaseAccess
 
             records = New List(Of String)
 
-            Dim reader As IDataReader
             Dim command As IDbCommand = GetCommand(cn)
             ' set the command text
             SetCommandText(command, My.Resources.RFID_Data_Get_ItemIDs)
@@ -104,6 +105,7 @@ Partial Friend NotInheritable Class DatabaseAccess
         Catch ex As Exception
             Log(LogLevel.Error, "RFIDItemIDGet: {0}", ex)
         Finally
+            If reader IsNot Nothing Then reader.Close()
             ' see if the current database connection need to be closed
             If closeAfterFetch Then CloseConnection(cn)
         End Try
@@ -113,6 +115,7 @@ Partial Friend NotInheritable Class DatabaseAccess
     Public Function TryGetColumnNames(ByVal cn As IDbConnection, ByVal pid As String, ByRef records As List(Of String)) As Boolean
         records = Nothing
         Dim closeAfterFetch As Boolean = False
+        Dim reader As IDataReader = Nothing
         Try
             ' open the specified database provider
             If cn.State = ConnectionState.Closed Then
@@ -126,7 +129,6 @@ Partial Friend NotInheritable Class DatabaseAccess
 
             records = New List(Of String)
 
-            Dim reader As IDataReader
             Dim command As IDbCommand = GetCommand(cn)
             ' set the command text
             SetCommandText(command, My.Resources.RFID_Data_Components_Get_By_ProductGroup)
@@ -149,6 +151,7 @@ Partial Friend NotInheritable Class DatabaseAccess
         Catch ex As Exception
             Log(LogLevel.Error, "RFIDItemIDGet: {0}", ex)
         Finally
+            If reader IsNot Nothing Then reader.Close()
             ' see if the current database connection need to be closed
             If closeAfterFetch Then CloseConnection(cn)
         End Try
@@ -167,12 +170,14 @@ Partial Friend NotInheritable Class DatabaseAccess
         _isBusy = True
         Dim connection As SqlCeConnection
         Dim tableNames As List(Of String) = Nothing
+        Dim result As Boolean = False
         connection = New SqlCeConnection(_sqlCeConnectionString)
         connection.Open()
 
         ' When the names cannot be read, no script runs, because a missing table cannot be told
-        ' apart from an existing one.
+        ' apart from an existing one, and the check fails.
         If TryGetTableNames(connection, tableNames) Then
+            result = True
             For Each script As KeyValuePair(Of String, String) In _schemaScripts
                 ' Exact, case-sensitive match between the name read back and the value stored with
                 ' the script.
@@ -188,12 +193,15 @@ Partial Friend NotInheritable Class DatabaseAccess
                     Catch ex As Exception
                         Log(LogLevel.Error, "EnsureSchema: {0}", ex)
                         _isBusy = False
+                        result = False
                     End Try
                 End If
             Next
         End If
 
-        Return False
+        connection.Close()
+        _isBusy = False
+        Return result
     End Function
 
     ''' <summary>
@@ -221,7 +229,7 @@ Partial Friend NotInheritable Class DatabaseAccess
             ApplySchemaScripts(connection)
             connection.Close()
 
-            _isBusy = True
+            _isBusy = False
             Return True
         Catch ex As Exception
             Log(LogLevel.Error, "TryCreateDatabase: {0}", ex)

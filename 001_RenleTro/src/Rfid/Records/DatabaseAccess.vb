@@ -109,6 +109,7 @@ Partial Friend NotInheritable Class DatabaseAccess
                      .Add(RFIDItemBaseSchema, gc_RFIDItemBase)
                      .Add(RFIDProcessCodeSchema, gc_RFIDProcessCode)
                      .Add(RFIDKronosBadgeNoSchema, gc_RFIDKronosBadgeNo)
+                     .Add(RFIDBadgeNoRightsSchema, gc_RFIDBadgeNoRights)
                      .Add(RFIDReadLocationSchema, gc_RFIDReadLocation)
               End With
               Me._sqlServerConnectionString = HostDBConnectionString
@@ -127,7 +128,7 @@ Partial Friend NotInheritable Class DatabaseAccess
        ''' simple method which assumes there is a connection to the HOST DB and will simply update the cache from the HOSt DB.
        ''' </summary>
        Public Function SyncTables() As Boolean
-              Dim success As Boolean = False
+              Dim success As Boolean = True
               ' The file is checked again here because it can be missing even after the
               ' constructor ran, and it is recreated before any table is copied.
               If Not IO.File.Exists(_cacheFilePath) Then
@@ -143,8 +144,9 @@ Partial Friend NotInheritable Class DatabaseAccess
                      If Not _isBusy Then
                             EnsureSchema()
                      End If
-                     ' Tables are visited in the sorted order of the list keys.
-                     For Each tableName As String In _schemaScripts.Keys
+                     ' Tables are visited in the sorted order of the list keys; each value is the
+                     ' table name.
+                     For Each tableName As String In _schemaScripts.Values
                             If CacheHostTable(hostConn, frc, tableName) Then
                                    ' This records the time of the most recent table copy that
                                    ' returned True. The lookups below report it as the age of any
@@ -152,6 +154,8 @@ Partial Friend NotInheritable Class DatabaseAccess
                                    _cachedTimestamp = DateTime.Now
 
                                    success = success And TableUpdate
+                            Else
+                                   success = False
                             End If
                      Next
                      Return success

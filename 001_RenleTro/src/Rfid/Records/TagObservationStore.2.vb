@@ -62,6 +62,7 @@ Partial Class TagObservationStore
                         TypeCast.GetString(reader("table_name"), "", True) _
                     )
                 Loop
+                CloseDataReader(reader)
                 ret = True
 
             Catch ex As Exception
@@ -108,6 +109,7 @@ Partial Class TagObservationStore
                         TypeCast.GetString(reader("column_name"), "", True) _
                     )
                 Loop
+                CloseDataReader(reader)
                 ret = True
 
             Catch ex As Exception
@@ -176,6 +178,10 @@ Partial Class TagObservationStore
                     End If
 
                 Next
+
+            Else
+
+                ret = False
 
             End If
 

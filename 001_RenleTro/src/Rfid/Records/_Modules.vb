@@ -15,6 +15,7 @@ Partial Friend NotInheritable Class DatabaseAccess
         ' with no matching property are ignored.
         Const query As String = "Select * From RFIDItemBase"
         Dim openedHere As Boolean = False
+        Dim reader As IDataReader = Nothing
         Try
             'Open the connection if it is in the wrong state
             If connection.State = ConnectionState.Closed Then
@@ -32,7 +33,7 @@ Partial Friend NotInheritable Class DatabaseAccess
             'to populate the record set. Let's try to do it
             Dim command As IDbCommand = connection.CreateCommand()
             command.CommandText = query
-            Dim reader As IDataReader = command.ExecuteReader()
+            reader = command.ExecuteReader()
 
             'Now build the records
             While reader.Read()
@@ -99,6 +100,7 @@ Partial Friend NotInheritable Class DatabaseAccess
             Call Logger.WriteLine(Logger.LogLevel.NORMAL, "Exception raised when reading item base: {0}", ex)
 
         Finally
+            If reader IsNot Nothing Then reader.Close()
             ' A connection the caller passed in already open is left open for the caller.
             If openedHere Then
                 'We opened the connection in this method

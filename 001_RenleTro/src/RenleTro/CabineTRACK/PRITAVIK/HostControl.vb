@@ -57,7 +57,7 @@ Public Class HostControl
     Public Sub Restart(ByVal Host As String, ByVal Port As Integer, ByVal HostDbConnectionString As String)
         m_PRITAVIK.Close()
         m_PRITAVIK = New ChannelBridge(Host, Port)
-        m_PRITAVIKDbManager.ConnectionString = HostDbConnectionString
+        If m_PRITAVIKDbManager IsNot Nothing Then m_PRITAVIKDbManager.ConnectionString = HostDbConnectionString
     End Sub
 
     Public Event ConnectionStatusChanged As ConnectionStatusChangedDelegate

@@ -69,9 +69,9 @@ Public Class TagObservation
         Set(ByVal value As String)
             If (value IsNot Nothing) Then
                 mEPCData = value
-                TagId = Nothing
+                mTagId = Nothing
                 ' Try to encode the TagId from the EPCData - Returns null if not possible  
-                TryParse(value, Me.TagId)
+                TryParse(value, mTagId)
             Else
                 mEPCData = Nothing
                 mTagId = Nothing
@@ -197,6 +197,7 @@ Public Class TagObservation
         TagObs.ObsType = ObsType
         TagObs.RunNumber = RunNumber
         TagObs.Warehouse = Warehouse
+        TagObs.RsnCode = RsnCode
         Return TagObs
     End Function
     Public Overrides Function XmlSerialize() As String
