@@ -149,17 +149,18 @@ End Class
 Public Class OptionsAndExitTests
     Inherits StationTests
 
-    Private Sub ChangeOptions(ByVal Password As String, ByVal Change As Action(Of frmOptions))
+    'Returns the watch for the options dialog, which stays on when the password is refused
+    Private Function ChangeOptions(ByVal Password As String, ByVal Change As Action(Of frmOptions)) As Timer
         WhenOpened("frmEnterPassword", Sub(Dialog)
                                            CType(Dialog, frmEnterPassword).txtPassword.Text = Password
                                            CType(Dialog, frmEnterPassword).btnOK.PerformClick()
                                        End Sub)
-        WhenOpened("frmOptions", Sub(Dialog)
-                                     Change(CType(Dialog, frmOptions))
-                                     CType(Dialog, frmOptions).btnOK.PerformClick()
-                                 End Sub)
+        ChangeOptions = WhenOpened("frmOptions", Sub(Dialog)
+                                                     Change(CType(Dialog, frmOptions))
+                                                     CType(Dialog, frmOptions).btnOK.PerformClick()
+                                                 End Sub)
         Station.OptionsMenuItem.PerformClick()
-    End Sub
+    End Function
 
     <Fact>
     Public Sub OptionsNeedThePasswordAndChangeReaderAndPower()
@@ -174,7 +175,7 @@ Public Class OptionsAndExitTests
                                          Box.DialogResult = DialogResult.OK
                                      End Sub)
         Dim Opened As Boolean = False
-        ChangeOptions("wrong", Sub(Dialog) Opened = True)
+        ChangeOptions("wrong", Sub(Dialog) Opened = True).Stop()
         Assert.Equal("Invalid Password", Refused)
         Assert.False(Opened)
         Application.OpenForms.Cast(Of Form)().FirstOrDefault(Function(Dialog) Dialog.GetType().Name = "frmOptions")?.Close()

@@ -132,7 +132,7 @@ Namespace RenleTro.RFID.ThingMagic
             End If
 
             If mData IsNot Nothing Then
-                Msg = String.Concat(Msg, mData.AsString(":DATA=", ">"))
+                Msg = String.Concat(Msg, ":DATA=", mData.AsString("", ""), ">")
             End If
 
             Return Msg
