@@ -68,7 +68,7 @@ Public Class TagManager
 
     Public ReadOnly Property SerialNumberLimitReached As Boolean
         Get
-            ' Build refuses to make a tag once the stored serial is 9999.
+            ' The stored serial has reached 9999; Build judges the same limit on the day it makes a tag for.
             Return (mTagSN.SerialNumber = 9999)
         End Get
     End Property

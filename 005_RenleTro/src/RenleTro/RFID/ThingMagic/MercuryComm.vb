@@ -2433,7 +2433,7 @@ Partial Public Class MercuryComm
         'Go and send the message
         If TxCmdRxRsp(Cmd, Rsp) Then
             ' The reply is option, flag and value; Value is unchanged on a length mismatch.
-            If Rsp.Payload.Length = 3 Then Value = Rsp.Payload(OS_UNSIGNED_CODE)
+            If Rsp.Payload.Length = MercuryRspFrame.SIZE_DIRECT_MSG_GET_READER_PARAMETER_PROTO_RSP Then Value = Rsp.Payload(OS_UNSIGNED_CODE)
             Success = (MercuryRspFrame.STATUS_SUCCESS = Rsp.Status)
         End If
 
