@@ -346,7 +346,7 @@ Public Class CALVENEXBayTag
             Dim SgtinUri As String = StringEx.Combine(Gen2PC.ToString(""), ".", Utility.ArrayEx.AsString(Of UInt16)(EPCData, "", ""))
             Dim Epc As RFID.EPCglobal.TDS.EPCEncoding = Nothing
 
-            RFID.EPCglobal.BitDecoderManager.TryDecode(SgtinUri, Epc)
+            RFID.EPCglobal.TDS.EPCEncoding.TryParseTagHex(SgtinUri, Epc)
             Return Epc
         Catch ex As Exception
             Return Nothing
@@ -356,7 +356,7 @@ Public Class CALVENEXBayTag
     Public Overloads Shared Function TryConvertTagHexToEPCEncoding(ByVal TagHex As String) As RenleTro.RFID.EPCglobal.TDS.EPCEncoding
         Try
             Dim Epc As RenleTro.RFID.EPCglobal.TDS.EPCEncoding = Nothing
-            RFID.EPCglobal.BitDecoderManager.TryDecode(TagHex, Epc)
+            RFID.EPCglobal.TDS.EPCEncoding.TryParseTagHex(TagHex, Epc)
             Return Epc
         Catch ex As Exception
             Return Nothing
@@ -366,7 +366,7 @@ Public Class CALVENEXBayTag
     Public Overloads Shared Function TryConvertRawURIToEPCEncoding(ByVal RawURI As String) As RenleTro.RFID.EPCglobal.TDS.EPCEncoding
         Try
             Dim Epc As RenleTro.RFID.EPCglobal.TDS.EPCEncoding = Nothing
-            RFID.EPCglobal.BitDecoderEncoder.Decode(RawURI, Epc)
+            RFID.EPCglobal.TDS.EPCEncoding.TryParseRawURI(RawURI, Epc)
             Return Epc
         Catch ex As Exception
             Return Nothing

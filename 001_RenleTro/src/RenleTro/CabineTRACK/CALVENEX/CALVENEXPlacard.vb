@@ -1,6 +1,5 @@
 Imports System.Text
 Imports System.Text.RegularExpressions
-Imports Ra = RenleTro.RFID
 Imports Ep = RenleTro.RFID.EPCglobal
 Imports Tds = RenleTro.RFID.EPCglobal.TDS
 Imports Utl = RenleTro.Utility
@@ -359,7 +358,7 @@ Namespace RenleTro.CabineTRACK.CALVENEX
             ' characters.
             Dim value As String = Encoding.ASCII.GetString(writer.GetBytes(), 0, writer.GetBytes().Length).ToUpper().Replace(vbNullChar, "")
             If (Not Regex.IsMatch(value, "^" + UriRegexPatternColorCode + "$")) Then
-                Throw [Error](EncodingScheme, ENCODING_FEILD_NAME_LOOKUP, EncodedColorCode, "25 - Decoded string incorrect formatted")
+                Throw [Error](EncodingScheme, ENCODING_FIELD_NAME_LOOKUP, EncodedColorCode, "25 - Decoded string incorrect formatted")
             End If
             Return value
         End Function
@@ -386,7 +385,7 @@ Namespace RenleTro.CabineTRACK.CALVENEX
         ''' This must be called before tag readers can recognise placard tags through the converter.
         ''' </summary>
         Public Shared Sub Register()
-            Ra.TagDataConverter.RegisterFactory(mInstance)
+            Tds.NonEPCTagFactory.Register(mInstance)
         End Sub
         Public Overrides Function IsValidAFI(AFI As Byte) As Boolean
             Select Case AFI

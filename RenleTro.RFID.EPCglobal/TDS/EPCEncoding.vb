@@ -20,7 +20,7 @@ Namespace RenleTro.RFID.EPCglobal.TDS
         ''' </summary>
         Public Const POLY_ITEM_AFI As Byte = 7
         Public Const POLY_ITEM_SUBHEADER As Byte = 7
-        Public Const ENCODING_FEILD_NAME_LOOKUP As String = "EncodedValue"
+        Public Const ENCODING_FIELD_NAME_LOOKUP As String = "EncodedValue"
 
 #End Region
 
