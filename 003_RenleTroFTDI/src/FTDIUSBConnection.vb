@@ -6,7 +6,7 @@ Imports RenleTro.Logger
 ''' <summary>
 ''' Connection to a device through an FTDI USB serial port. It keeps the port settings and
 ''' reapplies them on every successful connect. Received bytes are passed to the shared
-''' ByteStreamIO layer through BufferDataRecieved.
+''' ByteStreamIO layer through BufferDataReceived.
 ''' </summary>
 Public Class FTDIUSBConnection
   Inherits Communications.ByteStreamIO
@@ -578,7 +578,7 @@ Public Class FTDIUSBConnection
         Dim BytesRead As Integer = mFTDIStream.Read(Buffer, 0, DataLength)
 
         ' Notify the Buffer of Recieved Data
-        BufferDataRecieved(Me, Buffer, BytesRead)
+        BufferDataReceived(Me, Buffer, BytesRead)
 
       End If
 

@@ -43,7 +43,7 @@ Public Class Reader
                 Status = StatusCode.WrongMessageLength
             End Try
             If Status <> 0 Then Data = New ByteWriter()
-            Return New MercuryRspFrame(Request.Command, Status, Data.ToArray())
+            Return New MercuryRspFrame(Request.Command, Status, Data.ToBytes())
         End SyncLock
     End Function
 
@@ -309,7 +309,7 @@ Public Class Reader
         Record.WriteUInt16(Tag.PC)
         Record.WriteUInt16(Tag.EPC)
         Record.WriteUInt16(Tag.EPCCRC())
-        Return Record.ToArray()
+        Return Record.ToBytes()
     End Function
 
     ''' <summary>
@@ -342,7 +342,7 @@ Public Class Reader
         Dim Bank As Byte = Request.ReadByte()
         Request.ReadUInt32()
         Dim Selected As List(Of FieldTag) = SelectTags(Options, Request)
-        Dim Words() As UInt16 = Request.ReadUWordArray(CInt(Request.Position - Request.InstantPosition) \ 2)
+        Dim Words() As UInt16 = Request.ReadUWordArray(CInt(Request.Length - Request.Position) \ 2)
         If Selected.Count = 0 Then Return StatusCode.NoTagsFound
         If Selected.Count > 1 Then Return StatusCode.WriteFailed
         If Not Selected(0).Write(Bank, CInt(Pointer), Words) Then Return StatusCode.MemoryOverrun

@@ -517,7 +517,7 @@ Public Class CALVENEXBayTag
         w.Write(CByte(EncodedWarehouse And &HFF))
         ' Only the low 8 bits are used. NUL characters are removed, so a zero field decodes to an
         ' empty string, which fails the pattern below and throws instead of returning "".
-        Dim V As String = Replace(Trim(Encoding.UTF8.GetString(w.GetData(), 0, w.GetData().Length)), vbNullChar, "")
+        Dim V As String = Replace(Trim(Encoding.UTF8.GetString(w.ToBytes(), 0, w.ToBytes().Length)), vbNullChar, "")
 
         If StringEx.IsRegexMatch(V, UriRegexPatternWarehouse) = False Then
             Throw Utility.MakeArgumentException("CALVENEX-BayTag", "Warehouse", EncodedWarehouse, "Decoded value is not a match for expression.")
@@ -551,7 +551,7 @@ Public Class CALVENEXBayTag
         w.Write(CUShort(EncodedAisle And &HFFFF))
         ' Trim removes spaces and Replace removes NUL padding. Anything left that is not exactly
         ' two characters from 0-9A-Z throws.
-        V = Replace(Trim(Encoding.UTF8.GetString(w.GetData(), 0, w.GetData().Length)), vbNullChar, "")
+        V = Replace(Trim(Encoding.UTF8.GetString(w.ToBytes(), 0, w.ToBytes().Length)), vbNullChar, "")
 
         If StringEx.IsRegexMatch(V, UriRegexPatternAisle) = False Then
             Throw Utility.MakeArgumentException("CALVENEX-BayTag", "Aisle", EncodedAisle, "Decoded value is not a match for expression.")

@@ -432,7 +432,7 @@ Namespace RenleTro.CabineTRACK.CALVENEX
             res.Write(EncodedBadgeId And MaxBadgeIdNumericValue)
 
             ' The null-character removal strips the padding added by EncodeBadgeId.
-            val = Encoding.UTF8.GetString(res.AsArray(), 0, res.AsArray().Length).Trim().Replace(vbNullChar, "")
+            val = Encoding.UTF8.GetString(res.ToBytes(), 0, res.ToBytes().Length).Trim().Replace(vbNullChar, "")
             If Not Regex.IsMatch(val, "^" + UriRegexPattern_BadgeId + "$") Then
                 Throw AddressExceptionOutOfRange(EncodingScheme, "EncodedBadgeId", EncodedBadgeId, UriRegexPattern_BadgeId)
             End If

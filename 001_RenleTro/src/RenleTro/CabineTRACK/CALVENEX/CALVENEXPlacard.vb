@@ -344,7 +344,7 @@ Namespace RenleTro.CabineTRACK.CALVENEX
                 ' then read as one 32-bit value.
                 Dim bytes As Byte() = New ASCIIEncoding().GetBytes(ColorCode.PadLeft(MaxColorCodeRefLength, ControlChars.NullChar))
                 reader = New Utl.ByteReader(bytes)
-                Dim value As UInteger = reader.ReadU32()
+                Dim value As UInteger = reader.ReadUInt32()
                 Return value
             End If
         End Function
@@ -352,11 +352,11 @@ Namespace RenleTro.CabineTRACK.CALVENEX
             Dim writer As New Utl.ByteWriter()
             ' Masking keeps only the low 32 bits of the field value, so the CUInt conversion
             ' cannot overflow even when the ULong holds more.
-            writer.WriteU32(CUInt(EncodedColorCode And MaxColorCodeNumericValue))
+            writer.WriteUInt32(CUInt(EncodedColorCode And MaxColorCodeNumericValue))
             ' The NUL padding added when encoding is stripped here, so a code shorter than four
             ' characters decodes to its original length. "RED" comes back as "RED", not as four
             ' characters.
-            Dim value As String = Encoding.ASCII.GetString(writer.GetBytes(), 0, writer.GetBytes().Length).ToUpper().Replace(vbNullChar, "")
+            Dim value As String = Encoding.ASCII.GetString(writer.ToBytes(), 0, writer.ToBytes().Length).ToUpper().Replace(vbNullChar, "")
             If (Not Regex.IsMatch(value, "^" + UriRegexPatternColorCode + "$")) Then
                 Throw [Error](EncodingScheme, ENCODING_FIELD_NAME_LOOKUP, EncodedColorCode, "25 - Decoded string incorrect formatted")
             End If

@@ -67,7 +67,7 @@ Namespace RenleTro.RFID.ThingMagic
             If mStatusAvailable Then bw.WriteUInt16(mStatus)
             bw.WriteBytes(mData)
 
-            Dim bytes As Byte() = bw.ToByteArray()
+            Dim bytes As Byte() = bw.ToBytes()
             ' The CRC covers length, command, status and data but not the delimiter, which is only
             ' added afterwards. For example, a command with 2 data bytes is CRC'd over 4 bytes and
             ' sent as 7.
@@ -78,7 +78,7 @@ Namespace RenleTro.RFID.ThingMagic
             f.WriteBytes(bytes)
             f.WriteUInt16(crc16)
 
-            Return f.ToByteArray()
+            Return f.ToBytes()
         End Function
 
         '====================
@@ -221,13 +221,13 @@ Namespace RenleTro.RFID.ThingMagic
             frame.mCmdCode = br.ReadByte()
             If IsReply Then frame.mStatus = br.ReadUInt16()
 
-            If len8 > br.Position - br.InstantPosition - 2 Then Return Nothing
+            If len8 > br.Length - br.Position - 2 Then Return Nothing
             frame.mData = br.ReadBytes(len8)
             Dim crc As UInt16 = br.ReadUInt16()
-            If crc <> CalcCRC(Data, 1, CInt(br.InstantPosition) - 3) Then frame = Nothing
-            Dim lenToCrc As Integer = CInt(br.Position - br.InstantPosition)
+            If crc <> CalcCRC(Data, 1, CInt(br.Position) - 3) Then frame = Nothing
+            Dim lenToCrc As Integer = CInt(br.Length - br.Position)
             Dim firstPart() As Byte = New Byte(lenToCrc - 1) {}
-            If lenToCrc > 0 Then Array.Copy(Data, CInt(br.InstantPosition), firstPart, 0, lenToCrc)
+            If lenToCrc > 0 Then Array.Copy(Data, CInt(br.Position), firstPart, 0, lenToCrc)
             ' The caller's buffer is replaced by the rest, and RxData relies on this to keep
             ' parsing it. A frame whose CRC does not match is dropped and Nothing returned.
             Data = firstPart

@@ -127,7 +127,7 @@ Namespace RenleTro.RFID.ThingMagic
 
                 End Select
 
-                Return .ToArray
+                Return .ToBytes
 
             End With
 

@@ -56,7 +56,7 @@ Namespace RenleTro.RFID.ThingMagic.C1G2
       Get
         Dim bw As New ByteWriter
         bw.Write(EPC)
-        Return bw.ToArray
+        Return bw.ToBytes
       End Get
     End Property
 
@@ -67,7 +67,7 @@ Namespace RenleTro.RFID.ThingMagic.C1G2
         bw.Write(Gen2PC)
         bw.Write(EPC)
 
-        Return bw.ToArray
+        Return bw.ToBytes
       End Get
     End Property
 

@@ -60,7 +60,7 @@ Namespace Communications
             While Connected
                 Try
                     Dim Count As Integer = mPort.Read(Buffer, 0, Buffer.Length)
-                    If Count > 0 Then BufferDataRecieved(Me, ArrayEx.GetSubset(Buffer, 0, Count), Count)
+                    If Count > 0 Then BufferDataReceived(Me, ArrayEx.GetSubset(Buffer, 0, Count), Count)
                 Catch ex As TimeoutException
                 Catch ex As Exception
                     If Connected Then Logger.Log(Logger.LogLevel.Warning, "SerialConnection({0}): {1}", mPort.PortName, ex.Message)

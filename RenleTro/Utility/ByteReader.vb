@@ -12,9 +12,9 @@ Namespace Utility
         End Sub
 
         ''' <summary>
-        ''' The end of the data: Position - InstantPosition bytes are left to read.
+        ''' The end of the data: Length - Position bytes are left to read.
         ''' </summary>
-        Public ReadOnly Property Position() As Long
+        Public ReadOnly Property Length() As Long
             Get
                 Return mData.Length
             End Get
@@ -23,7 +23,7 @@ Namespace Utility
         ''' <summary>
         ''' The index of the next byte to read.
         ''' </summary>
-        Public ReadOnly Property InstantPosition() As Long
+        Public ReadOnly Property Position() As Long
             Get
                 Return mIndex
             End Get
@@ -63,10 +63,6 @@ Namespace Utility
 
         Public Function ReadUInt32() As UInt32
             Return CUInt(ReadValue(4))
-        End Function
-
-        Public Function ReadU32() As UInt32
-            Return ReadUInt32()
         End Function
 
         Public Function ReadUInt64() As UInt64

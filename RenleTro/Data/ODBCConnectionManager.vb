@@ -372,11 +372,11 @@ Namespace Data
                     "ODBC Database Error [TID:{0}]: {1}", System.Threading.Thread.CurrentThread.ManagedThreadId, odbcEx.Errors.Count)
 
                 Dim i As Integer = 0
-                For Each odbcerra As OdbcError In odbcEx.Errors
+                For Each odbcErr As OdbcError In odbcEx.Errors
 
                     Logger.Log(Logger.LogLevel.ERR, _
                                "--- SQLError #{0}: NativeError:{1}, SQLState:{2}, Message:""{3}""", _
-                               i, odbcerra.NativeError, odbcerra.SQLState, odbcerra.Message)
+                               i, odbcErr.NativeError, odbcErr.SQLState, odbcErr.Message)
 
                     i += 1
                 Next

@@ -28,7 +28,7 @@ Namespace Communications
         ''' <summary>
         ''' Called by the link with the bytes it has just received.
         ''' </summary>
-        Protected Sub BufferDataRecieved(ByVal sender As ByteStreamIO, ByVal Data() As Byte, ByVal Length As Integer)
+        Protected Sub BufferDataReceived(ByVal sender As ByteStreamIO, ByVal Data() As Byte, ByVal Length As Integer)
             RaiseEvent OnDataRx(sender, Data, Length)
         End Sub
 

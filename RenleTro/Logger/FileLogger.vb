@@ -57,7 +57,7 @@ Public Class FileLogger
             ' bad characters, no access) is caught, and the previous directory is kept.
             Dir = IO.Path.GetFullPath(Dir)
             If (Not IO.Directory.Exists(Dir)) Then
-                Dim di As IO.DirectoryInfo = IO.Directory.CreateDirectory(Dir)
+                IO.Directory.CreateDirectory(Dir)
             End If
             ' Assigned only once the directory exists or was just created.
             mLogFileDir = Dir
@@ -68,7 +68,6 @@ Public Class FileLogger
     'Returns true if it succeeded
     Protected Friend Overrides Function LogMessage(ByVal Timestamp As DateTime, ByVal Level As LogLevel, ByVal Fmt As String, ByVal ParamArray Params() As Object) As Boolean
         Try
-            Dim s As String = String.Format(Fmt, Params)
             'NOTE: Don't log exceptions here because it may cause infinite recursion
             Return LogMessageToFile(Timestamp, GetLogMessage(Timestamp, Level, Fmt, Params))
         Catch ex As Exception
@@ -92,7 +91,7 @@ Public Class FileLogger
             ' The directory is checked on every write, so it is recreated if it was deleted after
             ' being set.
             If (Not IO.Directory.Exists(mLogFileDir)) Then
-                Dim di As IO.DirectoryInfo = IO.Directory.CreateDirectory(mLogFileDir)
+                IO.Directory.CreateDirectory(mLogFileDir)
             End If
             'Do this within a lock in case a previous thread is still doing it (we have observed app hangs before that seemed to be caused by two threads trying to write to this same file - this SHOULD prevent that)
             SyncLock mLogFileLockObj
@@ -135,17 +134,13 @@ Public Class FileLogger
 
             'Build the company & app related parts of the path
             Dim SubPath As String = CoName
-            Dim SubPath2 As String = CoName
             ' Characters that GetInvalidPathChars reports are stripped from the company name only.
             ' AppName is used as given.
             For Each c As Char In System.IO.Path.GetInvalidPathChars
                 SubPath = SubPath.Replace(c, "")
-                SubPath2 = SubPath2.Replace(c, "")
             Next
             SubPath += "\" + AppName
             SubPath += "\logs"
-            SubPath2 += "\" + AppName
-            SubPath2 += "\logs"
 
             'Combine the application data (MyApp) path with that (best alternative to the sub path would be the non-roaming version of MyApp which would be MyApp-Local)
             sLogFilePath = Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) 'Folder.MyApp

@@ -76,32 +76,8 @@ Namespace Utility
             WriteValue(Value, 8, mLittleEndian)
         End Sub
 
-        Public Sub WriteU32(ByVal Value As UInt32)
-            WriteUInt32(Value)
-        End Sub
-
-        Public Function ToArray() As Byte()
-            Return mData.ToArray()
-        End Function
-
         Public Function ToBytes() As Byte()
-            Return ToArray()
-        End Function
-
-        Public Function ToByteArray() As Byte()
-            Return ToArray()
-        End Function
-
-        Public Function GetBytes() As Byte()
-            Return ToArray()
-        End Function
-
-        Public Function AsArray() As Byte()
-            Return ToArray()
-        End Function
-
-        Public Function GetData() As Byte()
-            Return ToArray()
+            Return mData.ToArray()
         End Function
     End Class
 End Namespace

@@ -46,7 +46,7 @@ Public Module Misc
             SelCmd.CommandText = SourceSql
             Dim SelRdr = SelCmd.ExecuteReader
             Dim InsCmd As IDbCommand = Destination.CreateCommand
-            Dim ParamPlaceHolders As New List(Of String)
+            Dim ColumnNames As New List(Of String)
             Dim ParamNames As New List(Of String)
             ' One parameter is made per result column, in column order, and the INSERT lists
             ' columns in that same order.
@@ -62,7 +62,7 @@ Public Module Misc
                     Param.DbType = DbType.DateTime
                 End If
                 InsCmd.Parameters.Add(Param)
-                ParamPlaceHolders.Add(ColumnName)
+                ColumnNames.Add(ColumnName)
                 ParamNames.Add(ParamName)
             Next
             ' Identity insert is switched on inside the same transaction and connection as the
@@ -70,19 +70,19 @@ Public Module Misc
             ' with no identity column refuses it, and its rows are copied as they are.
             Dim Tran As IDbTransaction = Destination.BeginTransaction()
             Try
-                Dim InsTrnsfmtd4SQLsrvr As IDbCommand = Destination.CreateCommand
-                InsTrnsfmtd4SQLsrvr.Connection = Destination
-                InsTrnsfmtd4SQLsrvr.Transaction = Tran
-                InsTrnsfmtd4SQLsrvr.CommandText = _
+                Dim IdentityInsertCmd As IDbCommand = Destination.CreateCommand
+                IdentityInsertCmd.Connection = Destination
+                IdentityInsertCmd.Transaction = Tran
+                IdentityInsertCmd.CommandText = _
                     String.Format("set identity_insert {0} on", DstTableName)
                 Try
-                    InsTrnsfmtd4SQLsrvr.ExecuteNonQuery()
+                    IdentityInsertCmd.ExecuteNonQuery()
                 Catch ex As Exception
                 End Try
                 InsCmd.CommandText = String.Format( _
                     "INSERT INTO {0} ( {1} ) VALUES ( {2} )", _
                     DstTableName, _
-                    String.Join(", ", ParamPlaceHolders.ToArray), _
+                    String.Join(", ", ColumnNames.ToArray), _
                     String.Join(", ", ParamNames.ToArray))
                 InsCmd.Connection = Destination
                 InsCmd.Transaction = Tran

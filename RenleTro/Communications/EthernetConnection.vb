@@ -62,7 +62,7 @@ Namespace Communications
             Try
                 Dim Count As Integer = mClient.GetStream().Read(Buffer, 0, Buffer.Length)
                 While Count > 0
-                    BufferDataRecieved(Me, ArrayEx.GetSubset(Buffer, 0, Count), Count)
+                    BufferDataReceived(Me, ArrayEx.GetSubset(Buffer, 0, Count), Count)
                     Count = mClient.GetStream().Read(Buffer, 0, Buffer.Length)
                 End While
             Catch ex As Exception

@@ -55,7 +55,7 @@ Public NotInheritable Class AppLogger
         SyncLock Loggers
             ' Removing a logger that is not in the list does nothing.
             If (VBUtils.FindInCollection(Loggers, Logger)) Then
-                Dim Result As Boolean = Loggers.Remove(Logger)
+                Loggers.Remove(Logger)
             End If
         End SyncLock
     End Sub
@@ -110,7 +110,6 @@ Public Class DebugLogger
     'Returns true if it succeeded
     Protected Friend Overrides Function LogMessage(ByVal Timestamp As DateTime, ByVal Level As LogLevel, ByVal Fmt As String, ByVal ParamArray Params() As Object) As Boolean
         Try
-            Dim s As String = String.Format(Fmt, Params)
             'NOTE: Don't log exceptions here because it may cause infinite recursion
             Debug.WriteLine(GetLogMessage(Timestamp, Level, Fmt, Params))
             Return True
