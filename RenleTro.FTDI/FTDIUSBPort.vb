@@ -24,8 +24,8 @@ Public Class FTDIUSBPort
     ''' Raised on the monitor thread, not the caller's thread. RxBytes is the receive queue size at
     ''' the moment of the check, and more bytes may have arrived since.
     ''' </summary>
-    Public Delegate Sub DataRecievedDelegate(ByVal sender As FTDIUSBPort, ByVal RxBytes As UInt32)
-    Public Event DataReceived As DataRecievedDelegate
+    Public Delegate Sub DataReceivedDelegate(ByVal sender As FTDIUSBPort, ByVal RxBytes As UInt32)
+    Public Event DataReceived As DataReceivedDelegate
 
     Private m_LastStatusCode As StatusCode
     Private m_Handle As IntPtr = IntPtr.Zero
@@ -523,8 +523,8 @@ Public Class FTDIUSBPort
     ''' <remarks>This function is called in a separate thread.</remarks>
     Private Sub MonitorEvents()
 
-        Dim BytesAvailable As UInt32 = CType(Nothing, UInt32)
-        Dim Status As StatusCode = CType(Nothing, FTDI.StatusCode)
+        Dim BytesAvailable As UInt32
+        Dim Status As StatusCode
 
         'default to not stopped
         m_IsTransitioning = False

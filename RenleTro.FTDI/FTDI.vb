@@ -73,10 +73,6 @@ Partial Public Class FTDI
                     Dim ftSetDataCharacteristics As SetDataCharacteristicsDelegate = CType(Marshal.GetDelegateForFunctionPointer(pFT_SetDataCharacteristics, GetType(SetDataCharacteristicsDelegate)), SetDataCharacteristicsDelegate)
                     Dim ftSetFlowControl As SetFlowControlDelegate = CType(Marshal.GetDelegateForFunctionPointer(pFT_SetFlowControl, GetType(SetFlowControlDelegate)), SetFlowControlDelegate)
                     Dim ftSetBaudRate As SetBaudRateDelegate = CType(Marshal.GetDelegateForFunctionPointer(pFT_SetBaudRate, GetType(SetBaudRateDelegate)), SetBaudRateDelegate)
-                    Dim s1, s2, s3 As Byte
-                    Dim g1 As UInt16
-                    Dim g2, g3 As Byte
-                    Dim b1 As UInt32
                     ' Reset the handle to zero so a failed open that leaves it untouched skips
                     ' the setup below.
                     ftHandle = New IntPtr
@@ -85,23 +81,16 @@ Partial Public Class FTDI
                     ' the handle stays zero.
                     If ftHandle <> IntPtr.Zero Then
                         ' Initialise the device and set up all the default driver settings.
-                        s1 = CByte(Data_Bits.BITS_8)
-                        s2 = CByte(Stop_Bits.STOP_BITS_1)
-                        s3 = CByte(Parity.NONE)
                         ' Each setup call overwrites ftStatus, so the caller sees only the
                         ' baud-rate status. An earlier failure is lost when the last call
                         ' succeeds.
-                        ftStatus = ftSetDataCharacteristics(ftHandle, s1, s2, s3)
+                        ftStatus = ftSetDataCharacteristics(ftHandle, Data_Bits.BITS_8, Stop_Bits.STOP_BITS_1, Parity.NONE)
 
-                        g1 = CUShort(Flow_Control.NONE)
-                        ' These are the XON and XOFF characters, which the driver uses only in
-                        ' XON/XOFF mode. With flow control disabled they are zero.
-                        g2 = CByte(0)
-                        g3 = CByte(0)
-                        ftStatus = ftSetFlowControl(ftHandle, g1, g2, g3)
+                        ' The XON and XOFF characters, which the driver uses only in XON/XOFF
+                        ' mode. With flow control disabled they are zero.
+                        ftStatus = ftSetFlowControl(ftHandle, Flow_Control.NONE, 0, 0)
 
-                        b1 = CUInt(BaudRates.FT_BAUD_9600)
-                        ftStatus = ftSetBaudRate(ftHandle, b1)
+                        ftStatus = ftSetBaudRate(ftHandle, BaudRates.FT_BAUD_9600)
                     End If
 
                     ' Returning inside SyncLock still releases the lock.
@@ -142,28 +131,15 @@ Partial Public Class FTDI
                     Dim ftSetDataCharacteristics As SetDataCharacteristicsDelegate = CType(Marshal.GetDelegateForFunctionPointer(pFT_SetDataCharacteristics, GetType(SetDataCharacteristicsDelegate)), SetDataCharacteristicsDelegate)
                     Dim ftSetFlowControl As SetFlowControlDelegate = CType(Marshal.GetDelegateForFunctionPointer(pFT_SetFlowControl, GetType(SetFlowControlDelegate)), SetFlowControlDelegate)
                     Dim ftSetBaudRate As SetBaudRateDelegate = CType(Marshal.GetDelegateForFunctionPointer(pFT_SetBaudRate, GetType(SetBaudRateDelegate)), SetBaudRateDelegate)
-                    Dim s1, s2, s3 As Byte
-                    Dim g1 As UInt16
-                    Dim g2, g3 As Byte
-                    Dim b1 As UInt32
                     ftHandle = New IntPtr
                     ' A handle left at zero means the serial number matched no openable
                     ' device. The open status is returned without any setup.
                     ftStatus = ftOpenEx(serialnumber, OpenProc.BY_SERIAL_NUMBER, ftHandle)
                     If ftHandle <> IntPtr.Zero Then
                         ' Initialise the device and set up all the default driver settings.
-                        s1 = CByte(Data_Bits.BITS_8)
-                        s2 = CByte(Stop_Bits.STOP_BITS_1)
-                        s3 = CByte(Parity.NONE)
-                        ftStatus = ftSetDataCharacteristics(ftHandle, s1, s2, s3)
-
-                        g1 = CUShort(Flow_Control.NONE)
-                        g2 = CByte(0)
-                        g3 = CByte(0)
-                        ftStatus = ftSetFlowControl(ftHandle, g1, g2, g3)
-
-                        b1 = CUInt(BaudRates.FT_BAUD_9600)
-                        ftStatus = ftSetBaudRate(ftHandle, b1)
+                        ftStatus = ftSetDataCharacteristics(ftHandle, Data_Bits.BITS_8, Stop_Bits.STOP_BITS_1, Parity.NONE)
+                        ftStatus = ftSetFlowControl(ftHandle, Flow_Control.NONE, 0, 0)
+                        ftStatus = ftSetBaudRate(ftHandle, BaudRates.FT_BAUD_9600)
                     End If
                     ' As with OpenByLocation, this status comes from the last setup call only.
                     Return ftStatus

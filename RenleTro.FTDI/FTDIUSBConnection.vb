@@ -66,7 +66,7 @@ Public Class FTDIUSBConnection
       mFTDIStream.SetTimeouts(CUInt(mTimoutReadTime), CUInt(mTimeoutWriteTime))
 
       ' Add A Recieve Data Delegate
-      AddHandler mFTDIStream.DataReceived, AddressOf OnDataRecieved_Delegate
+      AddHandler mFTDIStream.DataReceived, AddressOf OnPortDataReceived
 
       Connected = True
 
@@ -291,7 +291,7 @@ Public Class FTDIUSBConnection
         mFTDIStream.SetTimeouts(CUInt(mTimoutReadTime), CUInt(mTimeoutWriteTime))
 
         ' Add A Recieve Data Delegate
-        AddHandler mFTDIStream.DataReceived, AddressOf OnDataRecieved_Delegate
+        AddHandler mFTDIStream.DataReceived, AddressOf OnPortDataReceived
 
         ' A port that is already open is reconfigured in place and no new port is opened. These
         ' CUInt conversions sit outside the Try, so an overflowing baud rate throws to the
@@ -357,7 +357,7 @@ Public Class FTDIUSBConnection
         mFTDIStream.SetTimeouts(CUInt(mTimoutReadTime), CUInt(mTimeoutWriteTime))
 
         ' Add A Recieve Data Delegate
-        AddHandler mFTDIStream.DataReceived, AddressOf OnDataRecieved_Delegate
+        AddHandler mFTDIStream.DataReceived, AddressOf OnPortDataReceived
 
         ' Connected is set only after every setting and the receive handler have been applied.
         Connected = True
@@ -559,7 +559,7 @@ Public Class FTDIUSBConnection
   ''' <param name="sender">The USB Port that has Performed the Event</param>
   ''' <param name="Length">The Length of Data to Read</param>
   ''' <remarks>Used when Data is Available at the Serial Port</remarks>
-  Private Sub OnDataRecieved_Delegate(ByVal sender As FTDIUSBPort, ByVal Length As UInteger)
+  Private Sub OnPortDataReceived(ByVal sender As FTDIUSBPort, ByVal Length As UInteger)
 
     ' Runs from the port's data-received callback. Exceptions are caught so they do not
     ' propagate back into that callback.
@@ -586,7 +586,7 @@ Public Class FTDIUSBConnection
 
       ' The received data for this callback is dropped after the log entry, and nothing retries
       ' the read.
-      Log(LogLevel.DEBUG, "An Exception occurred in FTDIUSBConnection.OnDataRecieved_Delegate(). Exception: {0}", ex.Message)
+      Log(LogLevel.DEBUG, "An Exception occurred in FTDIUSBConnection.OnPortDataReceived(). Exception: {0}", ex.Message)
 
     End Try
 
