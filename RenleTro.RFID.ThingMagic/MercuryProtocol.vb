@@ -56,8 +56,8 @@ Namespace RenleTro.RFID.ThingMagic
         Public Sub ConnectEthernet(ByVal IPAddress As String, Optional ByVal Port As Integer = 4000)
             ' Detaches the previous connection so it stops feeding RxData.
             Disconnect()
-            Dim conexn As EthernetConnection = New EthernetConnection(IPAddress, Port)
-            Connect(conexn)
+            Dim Connection As EthernetConnection = New EthernetConnection(IPAddress, Port)
+            Connect(Connection)
         End Sub
 
         ''' <summary>
@@ -65,8 +65,8 @@ Namespace RenleTro.RFID.ThingMagic
         ''' </summary>
         Public Sub ConnectSerial(ByVal ComPort As String, ByVal BaudRate As Integer, Optional ByVal Parity As System.IO.Ports.Parity = IO.Ports.Parity.None, Optional ByVal DataBits As Integer = 8, Optional ByVal StopBits As System.IO.Ports.StopBits = IO.Ports.StopBits.One)
             Disconnect()
-            Dim conexn As SerialConnection = New SerialConnection(ComPort, BaudRate, Parity, DataBits, StopBits)
-            Connect(conexn)
+            Dim Connection As SerialConnection = New SerialConnection(ComPort, BaudRate, Parity, DataBits, StopBits)
+            Connect(Connection)
         End Sub
 
         Public Sub Disconnect()

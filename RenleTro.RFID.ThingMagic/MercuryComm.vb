@@ -6,7 +6,7 @@ Imports RenleTro.Logger
 Imports System.IO.Ports
 Namespace RenleTro.RFID.ThingMagic
 ''' <summary>
-''' Driver for one reader on one link held in _mProtocol. Each command method builds a
+''' Driver for one reader on one link held in mProtocol. Each command method builds a
 ''' MercuryCmdFrame payload, sends it through TxCmdRxRsp and returns True only when a response
 ''' arrived with STATUS_SUCCESS. Apart from argument checks and a closed link, failures are logged
 ''' and returned as False rather than thrown.
@@ -25,7 +25,7 @@ Partial Public Class MercuryComm
 #Region "Members"
     ''' The communications channel to use, i.e., SerialResponseFrameHandlers, USB, etc...
     ''' Things will change when we start working with smaller devices...
-    Protected _mProtocol As New MercuryProtocol
+    Protected mProtocol As New MercuryProtocol
     ''' Keep track of the name of the port
     Protected mPortName As String
     ''' Holds the BaudRate
@@ -248,8 +248,8 @@ Partial Public Class MercuryComm
         Get
             ' All three checks must hold. mConnectionStatus falls to False after a failed send or
             ' a missing response, so this can read False while the port is still open.
-            If _mProtocol Is Nothing Then Return False
-            If Not _mProtocol.IsConnected Then Return False
+            If mProtocol Is Nothing Then Return False
+            If Not mProtocol.IsConnected Then Return False
             If mConnectionStatus = False Then Return False
             Return True
         End Get
@@ -278,7 +278,7 @@ Partial Public Class MercuryComm
     ''' <remarks></remarks>
     Private Function ConnectStartFW() As Boolean
 
-        If _mProtocol.IsConnected Then
+        If mProtocol.IsConnected Then
             ' Adds a fixed 100 ms pause between opening the link and the first query.
             System.Threading.Thread.Sleep(100)
             ' One query both checks that the reader answers with these port settings and learns
@@ -297,7 +297,7 @@ Partial Public Class MercuryComm
                 Dim temp_b2 = GetBootLoaderVersion()
             Else
                 ' Had issues connecting to the reader.  Can't determine the state.  Must have wrong baud rate, parity, etc...
-                _mProtocol.Disconnect()
+                mProtocol.Disconnect()
             End If
         Else
             ' If the link did not open, nothing is sent and the connect reports False.
@@ -314,13 +314,13 @@ Partial Public Class MercuryComm
     Public Sub Connect(ByVal ByteStreamObject As RenleTro.Communications.ByteStreamIO)
         ' There is no already-connected check on this path. The connect result is discarded, so
         ' callers read IsConnected afterwards.
-        _mProtocol.Connect(ByteStreamObject)
+        mProtocol.Connect(ByteStreamObject)
         ConnectStartFW()
     End Sub
 
     Public Sub ConnectEthernet(ByVal IPAddress As String, Port As Integer)
         ' The connect result is discarded, so callers read IsConnected afterwards.
-        _mProtocol.ConnectEthernet(IPAddress, Port)
+        mProtocol.ConnectEthernet(IPAddress, Port)
         Dim b = ConnectStartFW()
     End Sub
 
@@ -334,7 +334,7 @@ Partial Public Class MercuryComm
         If IsConnected Then Throw New Exception(ALREADY_CONNECTED_ERROR)
 
         ' The stored handshake setting is not among the arguments passed to ConnectSerial.
-        _mProtocol.ConnectSerial(mPortName, mBaudRate, mParity, mDataBits, mStopBits)
+        mProtocol.ConnectSerial(mPortName, mBaudRate, mParity, mDataBits, mStopBits)
         ConnectStartFW()
 
     End Sub
@@ -387,8 +387,8 @@ Partial Public Class MercuryComm
         Try
             ' Any exception from the break or close is swallowed, so this may be called when
             ' already disconnected.
-            _mProtocol.Disconnect()
-            _mProtocol.Disconnect()
+            mProtocol.Disconnect()
+            mProtocol.Disconnect()
         Catch ex As Exception
         End Try
 
@@ -917,7 +917,7 @@ Partial Public Class MercuryComm
                     ' READ_TAG_SINGLE_TAG_DATA_LENGTH. When UWORDSIZE is 2 and the payload is 14
                     ' bytes longer than that constant, 7 words are read. The final 16-bit value is
                     ' the EPC CRC.
-                    NumWords = (Rsp.PayloadLength - MercuryRspFrame.READ_TAG_SINGLE_TAG_DATA_LENGTH) \ MercuryRspFrame.UWORDSIZE
+                    NumWords = (Rsp.DataLength - MercuryRspFrame.READ_TAG_SINGLE_TAG_DATA_LENGTH) \ MercuryRspFrame.UWORDSIZE
                     EPCTagData.EPC = br.ReadUWordArray(NumWords)
                     EPCTagData.EPCCRC = br.ReadUInt16()
                 End If
@@ -2563,7 +2563,7 @@ Partial Public Class MercuryComm
         ' A closed link is the only case that throws to the caller. A failed send, a missing
         ' response or an exception during the exchange is logged and gives False. There is no
         ' retry.
-        If Not _mProtocol.IsConnected() Then Throw New Exception(NOT_CONNECTED_ERROR)
+        If Not mProtocol.IsConnected() Then Throw New Exception(NOT_CONNECTED_ERROR)
 
         TxCmdRxRsp = False
 
@@ -2587,14 +2587,14 @@ Partial Public Class MercuryComm
     ''' <returns>True if sent good</returns>
     ''' <remarks></remarks>
     Protected Function TxCmd(ByVal Cmd As MercuryCmdFrame) As Boolean
-        If Not _mProtocol.IsConnected() Then Throw New Exception(NOT_CONNECTED_ERROR)
+        If Not mProtocol.IsConnected() Then Throw New Exception(NOT_CONNECTED_ERROR)
         TxCmd = False
 
         Try
             ' The command is logged before it is sent, so the log shows it even when the write
             ' fails.
             Log(LogLevel.Information, SENDING_CMD, Cmd)
-            Dim Status = _mProtocol.TxCommand(Cmd)
+            Dim Status = mProtocol.TxCommand(Cmd)
             If Status Then
                 TxCmd = True
             Else
@@ -2617,7 +2617,7 @@ Partial Public Class MercuryComm
     ''' <param name="TimeOut_ms">How long to wait for a ret</param>
     ''' <remarks></remarks>
     Protected Function RxRsp(ByRef Rsp As MercuryRspFrame, ByVal TimeOut_ms As Integer) As Boolean
-        If Not _mProtocol.IsConnected() Then Throw New Exception(NOT_CONNECTED_ERROR)
+        If Not mProtocol.IsConnected() Then Throw New Exception(NOT_CONNECTED_ERROR)
 
         RxRsp = False
 
@@ -2630,7 +2630,7 @@ Partial Public Class MercuryComm
         ' TxCmdRxRsp can rely on Rsp being set.
         Rsp = Nothing
         Try
-            Rsp = MercuryRspFrame.TryCreate(_mProtocol.RxResponse(TimeOut_ms))
+            Rsp = MercuryRspFrame.TryCreate(mProtocol.RxResponse(TimeOut_ms))
             If Not Rsp Is Nothing Then
                 ' Any frame, even one carrying an error status, marks the link as good again. This
                 ' undoes a failure recorded by an earlier send or receive.
@@ -2667,8 +2667,8 @@ Partial Public Class MercuryComm
         ' break is sent first.
         If Not Me.disposedValue Then
             If disposing Then
-                If _mProtocol IsNot Nothing Then
-                    _mProtocol.Disconnect()
+                If mProtocol IsNot Nothing Then
+                    mProtocol.Disconnect()
                 End If
             End If
         End If

@@ -101,10 +101,13 @@ Namespace RenleTro.RFID.ThingMagic
             End Get
         End Property
 
-        Public ReadOnly Property Data() As Byte()
+        Public Property Payload() As Byte()
             Get
                 Return mData
             End Get
+            Set(ByVal Value As Byte())
+                SetData(Value)
+            End Set
         End Property
 
         Public Sub SetData(ByVal Data() As Byte)

@@ -1,27 +1,5 @@
 Namespace RenleTro.RFID.ThingMagic
 
-    Partial Public Class MercuryFrame
-
-        ''' <summary>
-        ''' The data bytes of the frame (another name of Data and SetData).
-        ''' </summary>
-        Public Property Payload() As Byte()
-            Get
-                Return mData
-            End Get
-            Set(ByVal Value As Byte())
-                SetData(Value)
-            End Set
-        End Property
-
-        Public ReadOnly Property PayloadLength() As Integer
-            Get
-                Return DataLength
-            End Get
-        End Property
-
-    End Class
-
     ''' <summary>
     ''' The opcodes of the reader's serial protocol.
     ''' </summary>
