@@ -9,7 +9,7 @@ Public Class DataTests
     <Fact>
     Public Sub OdbcStoreWritesReadsAndLogsFailures()
         Dim LogDir As String = Path.Combine(Path.GetTempPath(), "odbc-" & Guid.NewGuid().ToString("N"))
-        Dim LogFile As New FileLogger(LogLevel.Debug, LogDir, "L2")
+        Dim LogFile As New FileLogger(LogLevel.Debug, LogDir, "DataTests")
         AppLogger.Add(LogFile)
         Dim Store As New ReadingStore
         Try

@@ -19,7 +19,7 @@ Public Class LoggerTests
     <Fact>
     Public Sub MessageReachesDayFileAndDebugLoggerAndLevelFilters()
         Dim Dir As String = Path.Combine(Path.GetTempPath(), "logtest-" & Guid.NewGuid().ToString("N"))
-        Dim File As New FileLogger(LogLevel.Warning, Dir, "L1")
+        Dim File As New FileLogger(LogLevel.Warning, Dir, "LoggerTests")
         Dim Capture As New CaptureListener
         Trace.Listeners.Add(Capture)
         AppLogger.Clear()
@@ -33,7 +33,7 @@ Public Class LoggerTests
             Trace.Listeners.Remove(Capture)
         End Try
 
-        Dim DayFile As String = Path.Combine(Dir, "L1-" & DateTime.Now.ToString("yyyy-MM-dd") & ".log")
+        Dim DayFile As String = Path.Combine(Dir, "LoggerTests-" & DateTime.Now.ToString("yyyy-MM-dd") & ".log")
         Assert.Equal(DayFile, File.CurrentLogFileName)
         Dim Lines As String() = IO.File.ReadAllLines(DayFile)
         Assert.Equal(2, Lines.Length)
