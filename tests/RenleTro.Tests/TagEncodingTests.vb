@@ -63,8 +63,8 @@ Public Class TagEncodingTests
         Dim FromData As EPCEncoding = CALVENEXPlacard.TryConvertTagDataToEPCEncoding(CALVENEXPlacard.DefaultPC, Placard.ToWordArray())
         Assert.Equal(Placard, FromData)
         Assert.Equal(CByte(12), New CALVENEXBayTag("A", "B7", 3, 12, 45, 1).Shelf)
-        Assert.Equal("EMP12345", New CALVENEXEmployee("EMP12345").EmployeeNumber)
-        Assert.Equal("A12", New CALVENEXEmployee("A12").EmployeeNumber)
+        Assert.Equal("EMP12345", New CALVENEXEmployee("EMP12345").BadgeId)
+        Assert.Equal("A12", New CALVENEXEmployee("A12").BadgeId)
         Assert.True(CALVENEXBayTag.IsValidGen2PC(CALVENEXBayTag.DefaultPC))
     End Sub
 

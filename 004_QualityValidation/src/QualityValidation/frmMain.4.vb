@@ -176,14 +176,14 @@ Partial Public Class frmMain
                     Dim emEPC As CALVENEXEmployee = TryCast(eData, CALVENEXEmployee)
 
                     If Not (emEPC Is Nothing) Then
-                        tagDataStr = String.Format("Employee: {0}", emEPC.EmployeeNumber)
+                        tagDataStr = String.Format("Employee: {0}", emEPC.BadgeId)
                     Else
 
                         'Try a Bay tag
                         Dim bayTag As CALVENEXBayTag = TryCast(eData, CALVENEXBayTag)
 
                         If Not bayTag Is Nothing Then
-                            tagDataStr = String.Format("Bay: {0}", bayTag.BayNumber)
+                            tagDataStr = String.Format("Bay: {0}", bayTag.Bay)
 
                         End If
                     End If

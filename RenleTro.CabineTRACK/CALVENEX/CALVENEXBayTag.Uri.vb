@@ -3,15 +3,6 @@ Namespace RenleTro.CabineTRACK.CALVENEX
 Partial Public Class CALVENEXBayTag
 
     ''' <summary>
-    ''' The program's name of the bay.
-    ''' </summary>
-    Public ReadOnly Property BayNumber() As Byte
-        Get
-            Return Bay
-        End Get
-    End Property
-
-    ''' <summary>
     ''' The URI body: header, sub-header, warehouse, aisle, bay, shelf, slot and antenna config, as
     ''' UriRegexPatternTagBody reads it.
     ''' </summary>

@@ -389,11 +389,11 @@ Public Class CALVENEXBayTag
             ' "1.2.A.B7.03.12.045.001".
             Dim Body As String = Section(4)
 
-            Dim Ms(0) As Char : Ms(0) = "."c
+            Dim Separators(0) As Char : Separators(0) = "."c
             ' The regex has already fixed eight dot-separated fields of digits or uppercase
             ' characters, so the CByte and CUShort conversions below get only digit strings. Each
             ' fits its type because of the digit counts.
-            Dim SubSection() As String = Body.Split(Ms)
+            Dim SubSection() As String = Body.Split(Separators)
             ' The pattern allows only "1" as the header and only "2" as the subheader, which
             ' matches the Min/Max header constants.
             Dim Header As Byte = CByte(SubSection(0))
@@ -451,8 +451,8 @@ Public Class CALVENEXBayTag
                 If MelleLioTag.IsSpiderTagFromGen2PC(Gen2PC) Then
                     Return False
                 Else
-                    Dim EcpBit As Byte = CByte((Gen2PC >> 8) And 1)
-                    Select Case EcpBit
+                    Dim EpcBit As Byte = CByte((Gen2PC >> 8) And 1)
+                    Select Case EpcBit
                         Case 1
                             Return True
                         Case Else

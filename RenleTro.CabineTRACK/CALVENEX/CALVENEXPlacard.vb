@@ -3,7 +3,7 @@ Imports System.Text.RegularExpressions
 Imports Ep = RenleTro.RFID.EPCglobal
 Imports Tds = RenleTro.RFID.EPCglobal.TDS
 Imports Utl = RenleTro.Utility
-Imports Nap = RenleTro.CabineTRACK.MelleLio
+Imports MelleLio = RenleTro.CabineTRACK.MelleLio
 
 Namespace RenleTro.CabineTRACK.CALVENEX
     ''' <summary>
@@ -13,7 +13,7 @@ Namespace RenleTro.CabineTRACK.CALVENEX
     ''' </remarks>
     <CLSCompliant(False)> _
     Public Class CALVENEXPlacard
-        Inherits Nap.MelleLioTag
+        Inherits MelleLio.MelleLioTag
         Implements IComparable(Of CALVENEXPlacard)
         Implements IEquatable(Of CALVENEXPlacard)
 
@@ -125,20 +125,20 @@ Namespace RenleTro.CabineTRACK.CALVENEX
         ''' </summary>
         ''' <remarks></remarks>
         Public Sub New(ColorCode As String)
-            MyBase.New(NumBits, Nap.MelleLioTagHeader.TDS_CALVENEX_PLACARD_HEADER, MinHeaderValue, MinSubHeaderValue)
+            MyBase.New(NumBits, MelleLio.MelleLioTagHeader.TDS_CALVENEX_PLACARD_HEADER, MinHeaderValue, MinSubHeaderValue)
             Me.ColorCode = ColorCode
         End Sub
         Protected Friend Sub New(Gen2PC As UInt16, EPCData As UInt16())
             MyBase.New()
             ' Only the header derived from the PC is checked here. The sub-type code is not
             ' examined; IsValidGen2PC checks both.
-            Dim headervalue As Byte = Nap.MelleLioTagHeader.GetHeaderValue(Gen2PC)
-            If (headervalue <> Nap.MelleLioTagHeader.TDS_CALVENEX_PLACARD_HEADER) Then
+            Dim headervalue As Byte = MelleLio.MelleLioTagHeader.GetHeaderValue(Gen2PC)
+            If (headervalue <> MelleLio.MelleLioTagHeader.TDS_CALVENEX_PLACARD_HEADER) Then
                 Throw New ArgumentException(String.Format("Gen2PC {0} identifies Tag Type {1}, not an CALVENEX Placard Tag Type", Gen2PC, headervalue), "Gen2PC")
             End If
             ' The header is verified before TagInit, so a PC belonging to another tag type throws
             ' ArgumentException and never initialises this instance.
-            TagInit(Nap.MelleLioTagHeader.TDS_CALVENEX_PLACARD_HEADER, Gen2PC, EPCData)
+            TagInit(MelleLio.MelleLioTagHeader.TDS_CALVENEX_PLACARD_HEADER, Gen2PC, EPCData)
         End Sub
 
         Public Property ColorCode As String
@@ -162,7 +162,7 @@ Namespace RenleTro.CabineTRACK.CALVENEX
         End Function
         Public Function CompareTo(obj As Object) As Integer
             ' Any object that is not an MelleLioTag reaches Compare as Nothing.
-            Return Compare(Me, TryCast(obj, Nap.MelleLioTag))
+            Return Compare(Me, TryCast(obj, MelleLio.MelleLioTag))
         End Function
         Public Function CompareTo(other As CALVENEXPlacard) As Integer Implements IComparable(Of CALVENEXPlacard).CompareTo
             Return Compare(Me, other)
@@ -170,8 +170,8 @@ Namespace RenleTro.CabineTRACK.CALVENEX
         Public Overloads Function Equals(other As CALVENEXPlacard) As Boolean Implements IEquatable(Of CALVENEXPlacard).Equals
             Return (Compare(Me, other) = 0)
         End Function
-        Public Overloads Shared Function Compare(v1 As Nap.MelleLioTag, v2 As Nap.MelleLioTag) As Integer
-            Return Nap.MelleLioTag.Compare(v1, v2)
+        Public Overloads Shared Function Compare(v1 As MelleLio.MelleLioTag, v2 As MelleLio.MelleLioTag) As Integer
+            Return MelleLio.MelleLioTag.Compare(v1, v2)
         End Function
         Public Overloads Shared Function TryConvertTagDataToCALVENEXPlacard(Data As UInt16()) As CALVENEXPlacard
             If (Data Is Nothing) Then Return Nothing
@@ -189,15 +189,15 @@ Namespace RenleTro.CabineTRACK.CALVENEX
             If (EPCData.Length <> 6) Then Return Nothing
             ' TryCast returns Nothing when the generic conversion produces some other tag type or
             ' no tag at all.
-            Return TryCast(Nap.MelleLioTag.TryConvertTagDataToMelleLioTag(Gen2PC, EPCData), CALVENEXPlacard)
+            Return TryCast(MelleLio.MelleLioTag.TryConvertTagDataToMelleLioTag(Gen2PC, EPCData), CALVENEXPlacard)
         End Function
         Public Shared Function TryConvertRawURItoCALVENEXPlacard(RawURI As String) As CALVENEXPlacard
             If (String.IsNullOrEmpty(RawURI)) Then Return Nothing
-            Return TryCast(Nap.MelleLioTag.TryConvertRawURItoMelleLioTag(RawURI), CALVENEXPlacard)
+            Return TryCast(MelleLio.MelleLioTag.TryConvertRawURItoMelleLioTag(RawURI), CALVENEXPlacard)
         End Function
         Public Shared Function TryConvertTagHexToCALVENEXPlacard(HexString As String) As CALVENEXPlacard
             If (String.IsNullOrEmpty(HexString)) Then Return Nothing
-            Return TryCast(Nap.MelleLioTag.TryConvertTagHexToMelleLioTag(HexString), CALVENEXPlacard)
+            Return TryCast(MelleLio.MelleLioTag.TryConvertTagHexToMelleLioTag(HexString), CALVENEXPlacard)
         End Function
         Public Shared Function TryConvertTagDataToEPCEncoding(Gen2PC As UInt16, EPCData As UInt16()) As Tds.EPCEncoding
             Try
@@ -239,16 +239,16 @@ Namespace RenleTro.CabineTRACK.CALVENEX
         Public Shared Function ParseTagEncodingURI(Uri As String) As CALVENEXPlacard
             ' A short URI such as "calvenex-placard:1.0.RED" gets the scheme prepended, so both
             ' forms are then checked against the single full pattern.
-            If (Regex.IsMatch(Uri, UriRegexPatternTagShort)) Then Uri = Nap.SCHEME_TAG_IMPL + Nap.SCHEME_TAG_SEP + Uri
+            If (Regex.IsMatch(Uri, UriRegexPatternTagShort)) Then Uri = MelleLio.SCHEME_TAG_IMPL + MelleLio.SCHEME_TAG_SEP + Uri
             ' In this pattern only the prefix is case-insensitive. The body, including the colour
             ' code, must be upper-case to match.
             If (Regex.Match(Uri, UriRegexPatternTag).Success) Then
-                Dim Parts As String() = Uri.Split(New Char() {Nap.SCHEME_TAG_SEP})
+                Dim Parts As String() = Uri.Split(New Char() {MelleLio.SCHEME_TAG_SEP})
                 Dim sBody As String = Parts(4)
-                Parts = sBody.Split(New Char() {Nap.MelleLioTagHeader.BODY_SEP})
-                Dim header As Byte = Byte.Parse(Parts(Nap.MelleLioTagHeader.HEADER_INDEX))
-                Dim subheader As Byte = Byte.Parse(Parts(Nap.MelleLioTagHeader.SUB_HEADER_INDEX))
-                Dim fieldone As String = Parts(Nap.MelleLioTagHeader.TAG_ENCODING_PARTS_INDEX_FIELD1)
+                Parts = sBody.Split(New Char() {MelleLio.MelleLioTagHeader.BODY_SEP})
+                Dim header As Byte = Byte.Parse(Parts(MelleLio.MelleLioTagHeader.HEADER_INDEX))
+                Dim subheader As Byte = Byte.Parse(Parts(MelleLio.MelleLioTagHeader.SUB_HEADER_INDEX))
+                Dim fieldone As String = Parts(MelleLio.MelleLioTagHeader.TAG_ENCODING_PARTS_INDEX_FIELD1)
                 Try
                     ' The constructor runs the colour code through the encoding checks again, so a
                     ' failure there still surfaces as an exception to the caller.
@@ -272,13 +272,13 @@ Namespace RenleTro.CabineTRACK.CALVENEX
             End Try
         End Function
         Public Shared Function IsValidGen2PC(Gen2PC As UInt16) As Boolean
-            Select Case Nap.MelleLioTagHeader.GetHeaderValue(Gen2PC)
-                Case Nap.MelleLioTagHeader.TDS_CALVENEX_PLACARD_HEADER
+            Select Case MelleLio.MelleLioTagHeader.GetHeaderValue(Gen2PC)
+                Case MelleLio.MelleLioTagHeader.TDS_CALVENEX_PLACARD_HEADER
                     'Check the sub type code identifying this tag as an "CALVENEX Placard Tag Type"
-                    If (Nap.MelleLioSubTypeTagHeader.HasSubTypeCode(Gen2PC)) Then
-                        Dim SubTypeCode As Byte = Nap.MelleLioSubTypeTagHeader.GetSubTypeCode(Gen2PC)
+                    If (MelleLio.MelleLioSubTypeTagHeader.HasSubTypeCode(Gen2PC)) Then
+                        Dim SubTypeCode As Byte = MelleLio.MelleLioSubTypeTagHeader.GetSubTypeCode(Gen2PC)
                         Select Case SubTypeCode
-                            Case Nap.MelleLioSubTypeTagHeader.TDS_CALVENEX_PLACARD_SUBTYPECODE
+                            Case MelleLio.MelleLioSubTypeTagHeader.TDS_CALVENEX_PLACARD_SUBTYPECODE
                                 Return True
                             Case Else
                                 Return False
@@ -389,7 +389,7 @@ Namespace RenleTro.CabineTRACK.CALVENEX
         End Sub
         Public Overrides Function IsValidAFI(AFI As Byte) As Boolean
             Select Case AFI
-                Case Nap.MelleLioTagHeader.TDS_CALVENEX_PLACARD_HEADER
+                Case MelleLio.MelleLioTagHeader.TDS_CALVENEX_PLACARD_HEADER
                     Return True
                 Case Else
                     Return False

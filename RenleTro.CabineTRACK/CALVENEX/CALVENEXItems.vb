@@ -134,7 +134,7 @@ Namespace RenleTro.CabineTRACK.CALVENEX
             ' New tags always get the minimum header and subheader, and 1 is the only value
             ' allowed for each.
             MyBase.New(NumBits, POLY_ITEM_AFI, MinHeaderValue, MinSubHeaderValue)
-            SetTagId(EmployeeBadgeId)
+            BadgeId = EmployeeBadgeId
         End Sub
 
 
