@@ -128,7 +128,7 @@ Public Class MainWindowTests
         Open()
         Station.MenuReadTagButton.PerformClick()
         Station.ReadTagsStartStopButton.PerformClick()
-        Dim Rows = Function() Station._tagListView.Items.Cast(Of ListViewItem)()
+        Dim Rows = Function() Station.InventoryListView.Items.Cast(Of ListViewItem)()
         Assert.True(WaitFor(Function() Rows().Count = 4 AndAlso Rows().All(Function(Row) CInt(Row.SubItems(2).Text) >= 2)), "four rows read twice")
         Assert.Equal({"BAYTAG ((calvenex-baytag|12551|A|B7|3|12|45.1))", "EMPLOYEE ((CALVENEX-Employee:1.1.EMP12345))", "PLACARD ((1.0.RED))", "W1234567 11.11.11.2024-5-17.1.501"},
                      Rows().Select(Function(Row) Row.SubItems(1).Text).OrderBy(Function(Text) Text))

@@ -28,15 +28,6 @@ Partial Public Class M5eControl
         Disconnect(True)
     End Sub
 
-    Public Property PortNo() As String
-        Get
-            Return ComPort
-        End Get
-        Set(ByVal value As String)
-            ComPort = value
-        End Set
-    End Property
-
     ''' <summary>
     ''' The COM port or USB serial number the reader is reached through.
     ''' </summary>
@@ -45,14 +36,6 @@ Partial Public Class M5eControl
             Return If(String.IsNullOrEmpty(mSerialNumber), mComPort, mSerialNumber)
         End Get
     End Property
-
-    Public Sub ConfigAntenna(ByVal Antenna As Antennas)
-        Me.Antenna = Antenna
-    End Sub
-
-    Public Sub ConfigAntennas(ByVal Antennas As Antennas)
-        Me.Antenna = Antennas
-    End Sub
 
     ''' <summary>
     ''' Uses CurrentReader: the serial number of an attached FTDI USB reader, or else a COM port.

@@ -317,7 +317,7 @@ Public Class M5eControl
         End Set
     End Property
 
-    Protected mTagToWrite As String
+    Protected mTagToKill As String
     Protected mTagDataToWrite() As UInt16
     Protected mTagRewrite As Boolean
     Protected mFinishTagReq As FinishTagRequest
@@ -329,7 +329,7 @@ Public Class M5eControl
     Protected mCurrentState As CtrlState = CtrlState.Idle
 
     ''Reader Process TimeOut Items
-    Protected mProcessTimeOutTimer As System.Threading.Timer = New System.Threading.Timer(AddressOf chRFIDProcessTimeoutTimerCallback, Nothing, Timeout.Infinite, Timeout.Infinite)
+    Protected mProcessTimeOutTimer As System.Threading.Timer = New System.Threading.Timer(AddressOf RFIDProcessTimeoutTimerCallback, Nothing, Timeout.Infinite, Timeout.Infinite)
     ''' <summary>
     ''' The Start methods set this on the caller thread, and it is read when the start event is
     ''' dequeued. A second Start call before that replaces the first one's timeout. Timeout.Infinite
@@ -358,7 +358,7 @@ Public Class M5eControl
     Protected Const ThreadSleep As Integer = 250
 
     ''' <summary>
-    ''' 921600 is listed first so the preferred rate is tried first; chInitializeReader switches the
+    ''' 921600 is listed first so the preferred rate is tried first; InitializeReader switches the
     ''' reader to it when another rate answered.
     ''' </summary>
     Protected BaudRateList As List(Of Integer) = New List(Of Integer)(New Integer() {921600, 19200, 38400, 57600, 115200, 230400, 460800})
@@ -381,7 +381,7 @@ Public Class M5eControl
     End Sub
 
     ''' <summary>
-    ''' Data is boxed as UInt16, which matches the DirectCast to UShort in chExecuteEvent.
+    ''' Data is boxed as UInt16, which matches the DirectCast to UShort in ExecuteCtrlEvent.
     ''' </summary>
     Public Sub ReadTag(ByVal Timeout_ms As UInt16)
         mEventQueue.Enqueue(New CtrlEvent(CtrlEventId.ReadTag, Timeout_ms))
@@ -502,13 +502,13 @@ Public Class M5eControl
     Public Shared Function DetectReader(ByVal ComPort As String) As Boolean
         Dim resFlag As Boolean = False
 
-        Dim mComm As MercuryComm = New MercuryComm()
+        Dim Comm As MercuryComm = New MercuryComm()
 
         Try
-            mComm.Connect(ComPort)
-            resFlag = mComm.IsConnected
-            mComm.Disconnect()
-            mComm = Nothing
+            Comm.Connect(ComPort)
+            resFlag = Comm.IsConnected
+            Comm.Disconnect()
+            Comm = Nothing
 
         Catch ex As Exception
             resFlag = False
@@ -545,8 +545,8 @@ Public Class M5eControl
                 ' ends the loop on this pass.
                 If TerminateEvent.WaitOne(0, False) Then
                     bExitThread = True
-                    Dim bWriteTagCleared As Boolean = mWriteTagEvent.Reset()
-                    Dim bPollReaderCleared As Boolean = mPollReaderEvent.Reset()
+                    mWriteTagEvent.Reset()
+                    mPollReaderEvent.Reset()
 
                     Continue Do
                 End If
@@ -554,10 +554,10 @@ Public Class M5eControl
                 ' Queued events do not run while disconnected; they wait until initialization
                 ' succeeds.
                 If Not IsConnected Then
-                    chInitializeReader()
+                    InitializeReader()
                 Else
                     While Not mEventQueue.IsEmpty
-                        chExecuteEvent(mEventQueue.Dequeue())
+                        ExecuteCtrlEvent(mEventQueue.Dequeue())
                     End While
 
                     ' WaitAny returns the lowest signalled index, so terminate outranks queued
@@ -574,12 +574,12 @@ Public Class M5eControl
                         Case 2 'mWriteTagEvent
                             Dim TagData() As UInt16 = Nothing
                             Dim WriteErrorMsg As String = Nothing
-                            If TryGetWriteTagDataFromList(mTagDataToWrite, TagData, WriteErrorMsg) Then
+                            If TryWriteTagEPC(mTagDataToWrite, TagData, WriteErrorMsg) Then
                                 mEventQueue.Enqueue(New CtrlEvent(CtrlEventId.TagWritten, TagData))
                             Else
                                 mEventQueue.Enqueue(New CtrlEvent(CtrlEventId.TagWriteFailed, WriteErrorMsg))
                             End If
-                            Dim bWriteTagEventCleared As Boolean = mWriteTagEvent.Reset()
+                            mWriteTagEvent.Reset()
                         Case 3 'mRecodeTagEvent
                         Case 4 'mFinishRecodeTagEvent
                         ' Not reset here. The TagKilled or TagKillFailed handler queues
@@ -587,7 +587,7 @@ Public Class M5eControl
                         Case 5 'mKillTagEvent
                             Dim KillErrorMsg As String = Nothing
                             Dim TagData() As UInt16 = Nothing
-                            If TryGetWriteTagDataFromList(mTagToWrite, TagData, KillErrorMsg) Then
+                            If TryKillTag(mTagToKill, TagData, KillErrorMsg) Then
                                 mEventQueue.Enqueue(New CtrlEvent(CtrlEventId.TagKilled, TagData))
                             Else
                                 mEventQueue.Enqueue(New CtrlEvent(CtrlEventId.TagKillFailed, KillErrorMsg))
@@ -596,7 +596,7 @@ Public Class M5eControl
                         ' Stays set for a whole read session, so an inventory runs on every pass
                         ' until ReadTagStop or the process timeout resets it.
                         Case 6 'mPollReaderEvent
-                            chReadTagData()
+                            ReadTagData()
 
                         ' Idle health check. If the reader no longer answers, the connection is
                         ' dropped and the next pass reinitializes it.
@@ -622,26 +622,26 @@ Public Class M5eControl
 
     End Sub
 
-    Private Sub chExecuteEvent(ByVal CurrentEvent As CtrlEvent)
+    Private Sub ExecuteCtrlEvent(ByVal CurrentEvent As CtrlEvent)
         Select Case CurrentEvent.EventId
             Case CtrlEventId.ReadTagStart
-                chSetReaderOptions()
-                Dim bPollStarted As Boolean = mPollReaderEvent.Set()
+                SetReaderOptions()
+                mPollReaderEvent.Set()
                 mIsIdle = False
                 SetState(CtrlState.ReadingTag)
                 ' One-shot: with the period set to Infinite, ProcessTimeout is queued at most once
                 ' per arming.
-                Dim bRes As Boolean = mProcessTimeOutTimer.Change(mProcessTimeOut_ms, Timeout.Infinite)
+                mProcessTimeOutTimer.Change(mProcessTimeOut_ms, Timeout.Infinite)
 
             Case CtrlEventId.ReadTag
-                chReadTagData(DirectCast(CurrentEvent.Data, UShort))
+                ReadTagData(DirectCast(CurrentEvent.Data, UShort))
 
             Case CtrlEventId.ReadTagStop
-                Dim bTimerStopped As Boolean = mProcessTimeOutTimer.Change(Timeout.Infinite, 0)
-                Dim bPollStopped As Boolean = mPollReaderEvent.Reset()
+                mProcessTimeOutTimer.Change(Timeout.Infinite, 0)
+                mPollReaderEvent.Reset()
                 SetState(CtrlState.Idle)
                 mIsIdle = True
-                Dim bReadTagStopped As Boolean = mReadTagStopped.Set()
+                mReadTagStopped.Set()
 
             Case CtrlEventId.TagRead
 
@@ -654,19 +654,19 @@ Public Class M5eControl
                 mTagRewrite = (CurrentEvent.EventId = CtrlEventId.ReWriteTagStart)
                 mIsIdle = False
                 SetState(CtrlState.WritingTag)
-                chSetReaderOptions()
+                SetReaderOptions()
                 mWriteTagEvent.Set()
 
-                Dim bRes As Boolean = mProcessTimeOutTimer.Change(mProcessTimeOut_ms, Timeout.Infinite)
+                mProcessTimeOutTimer.Change(mProcessTimeOut_ms, Timeout.Infinite)
 
             Case CtrlEventId.KillTagStart
-                mTagToWrite = DirectCast(CurrentEvent.Data, String)
+                mTagToKill = DirectCast(CurrentEvent.Data, String)
                 mIsIdle = False
                 SetState(CtrlState.KillingTag)
-                chSetReaderOptions()
-                Dim bTagKillStarted As Boolean = mKillTagEvent.Set()
+                SetReaderOptions()
+                mKillTagEvent.Set()
 
-                Dim bRes As Boolean = mProcessTimeOutTimer.Change(mProcessTimeOut_ms, Timeout.Infinite)
+                mProcessTimeOutTimer.Change(mProcessTimeOut_ms, Timeout.Infinite)
 
             Case CtrlEventId.TagKilled
                 StopKillTag()
@@ -688,9 +688,9 @@ Public Class M5eControl
             ' is left unchanged, so the read continues after the write stops.
             Case CtrlEventId.WriteTagStop, CtrlEventId.ReWriteTagStop, CtrlEventId.RecodeTagStop, CtrlEventId.FinishRecodeStop
                 'Shut down M5e operation and update to new state
-                Dim bCancelStarted As Boolean = mProcessTimeOutTimer.Change(Timeout.Infinite, 0)
-                Dim bWriteTagComplete As Boolean = mWriteTagEvent.Reset()
-                Dim bRecodeTagComplete As Boolean = mRecodeTagEvent.Reset()
+                mProcessTimeOutTimer.Change(Timeout.Infinite, 0)
+                mWriteTagEvent.Reset()
+                mRecodeTagEvent.Reset()
                 mFinishRecodeTagEvent.Reset()
                 If Not mPollReaderEvent.WaitOne(0, False) Then
                     mIsIdle = True
@@ -701,8 +701,8 @@ Public Class M5eControl
                 mWriteTagStopped.Set()
 
             Case CtrlEventId.KillTagStop
-                Dim bCancelStarted As Boolean = mProcessTimeOutTimer.Change(Timeout.Infinite, 0)
-                Dim bKillTagComplete As Boolean = mKillTagEvent.Reset()
+                mProcessTimeOutTimer.Change(Timeout.Infinite, 0)
+                mKillTagEvent.Reset()
                 If Not mPollReaderEvent.WaitOne(0, False) Then
                     mIsIdle = True
                     SetState(CtrlState.Idle)
@@ -710,15 +710,15 @@ Public Class M5eControl
                     SetState(CtrlState.Gen2Inventory)
                 End If
 
-                Dim bKillTagStopped As Boolean = mKillTagStopped.Set()
+                mKillTagStopped.Set()
 
             ' The timer callback only enqueues this event, so the resets happen here on the worker
             ' thread.
             Case CtrlEventId.ProcessTimeout
                 mIsIdle = True
-                Dim bPollComplete As Boolean = mPollReaderEvent.Reset()
-                Dim bWriteTagComplete As Boolean = mWriteTagEvent.Reset()
-                Dim bRecodeTagComplete As Boolean = mRecodeTagEvent.Reset()
+                mPollReaderEvent.Reset()
+                mWriteTagEvent.Reset()
+                mRecodeTagEvent.Reset()
 
                 SetState(CtrlState.Idle)
                 RaiseEvent RFIDProcessTimeout(Me)
@@ -742,7 +742,7 @@ Public Class M5eControl
         mCurrentState = NewState
     End Sub
 
-    Private Sub chInitializeReader()
+    Private Sub InitializeReader()
         Dim BaudRate As Integer = 0
         Dim resFlag As Boolean
         Dim ErrorMsg As String = Nothing
@@ -813,21 +813,21 @@ Public Class M5eControl
     End Sub
 
     ''Private Communication Methods
-    Private Sub chSetReaderOptions()
+    Private Sub SetReaderOptions()
         'Set Tx Power
-        Dim isSuccess As Boolean = mMercuryComm.SetReadTxPower(CUShort(mTxPower_dBm * 100))
+        mMercuryComm.SetReadTxPower(CUShort(mTxPower_dBm * 100))
         ' Uses the same hundredths-of-dBm value as the transmit power: 23 dBm is sent as 2300.
         mMercuryComm.SetWriteTxPower(CUShort(mTxPower_dBm * 100))
 
         'Set antenna (plant variable)
-        isSuccess = mMercuryComm.SetMultiTagAntennaPort(mAntenna, mAntenna)
+        mMercuryComm.SetMultiTagAntennaPort(mAntenna, mAntenna)
 
         'Set GEN2 Session
         mMercuryComm.SetProtocolConfiguration(ProtocolValue.Gen2, CByte(0), Nothing, CByte(mGen2Session))
-        isSuccess = mMercuryComm.SetProtocolConfiguration(ProtocolValue.Gen2, CByte(&H12), CByte(0), Nothing)
+        mMercuryComm.SetProtocolConfiguration(ProtocolValue.Gen2, CByte(&H12), CByte(0), Nothing)
 
         'Set GEN2 Target
-        isSuccess = mMercuryComm.SetProtocolConfiguration(ProtocolValue.Gen2, CByte(1), CByte(1), CByte(mGen2Target))
+        mMercuryComm.SetProtocolConfiguration(ProtocolValue.Gen2, CByte(1), CByte(1), CByte(mGen2Target))
         mMercuryComm.SetProtocolConfiguration(ProtocolValue.Gen2, CByte(2), Nothing, CByte(0))
 
     End Sub
@@ -837,7 +837,7 @@ Public Class M5eControl
     ''' ErrorTagDoesNotExist is how the reader reports an empty field, so it is not treated as a
     ''' fault.
     ''' </summary>
-    Private Sub chReadTagData(Optional ByVal Timeout_ms As UInt16 = 500)
+    Private Sub ReadTagData(Optional ByVal Timeout_ms As UInt16 = 500)
         Dim Inventory As List(Of RFIDTag) = New List(Of RFIDTag)
         Dim Tags As List(Of RFIDTag) = New List(Of RFIDTag)
         Dim tagCnt As Byte
@@ -876,7 +876,7 @@ Public Class M5eControl
     ''' kept and 3 to 5 replaced. Rewrite therefore needs at least three words, and a shorter or
     ''' null array ends in the catch with the generic message.
     ''' </summary>
-    Private Function TryGetWriteTagDataFromList(ByVal TagData() As UInt16, ByRef NewEPC() As UInt16, ByRef ErrorMsg As String) As Boolean
+    Private Function TryWriteTagEPC(ByVal TagData() As UInt16, ByRef NewEPC() As UInt16, ByRef ErrorMsg As String) As Boolean
 
         Try
             NewEPC = New UInt16(TagData.Length - 1) {}
@@ -965,14 +965,14 @@ Public Class M5eControl
     ''' Kill overload. It needs exactly one tag in range whose ToString matches TagToKill, ignoring
     ''' case. On success, TagData holds the killed tag's EPC.
     ''' </summary>
-    Private Function TryGetWriteTagDataFromList(ByVal TagToKill As String, ByRef TagData() As UInt16, ByRef ErrorMsg As String) As Boolean
+    Private Function TryKillTag(ByVal TagToKill As String, ByRef TagData() As UInt16, ByRef ErrorMsg As String) As Boolean
 
         Try
             TagData = Nothing
             ErrorMsg = Nothing
 
             Dim numTags As Byte
-            Dim IsSuccess As Boolean = mMercuryComm.SetReadTransmitEnabled()
+            mMercuryComm.SetReadTransmitEnabled()
             Dim TagList As List(Of RFIDTag)
 
             Dim status As Boolean = False
@@ -1047,7 +1047,7 @@ Public Class M5eControl
 
     End Function
 
-    Private Sub chUpdateReaderInfo()
+    Private Sub UpdateReaderInfo()
         If Not mMercuryComm.IsConnected Then
             SetState(CtrlState.Initializing)
         Else
@@ -1148,7 +1148,7 @@ Public Class M5eControl
     ''' Runs on a thread-pool thread and only enqueues, so all state changes stay on the worker
     ''' thread.
     ''' </summary>
-    Private Sub chRFIDProcessTimeoutTimerCallback(ByVal state As Object)
+    Private Sub RFIDProcessTimeoutTimerCallback(ByVal state As Object)
         mEventQueue.Enqueue(New CtrlEvent(CtrlEventId.ProcessTimeout))
     End Sub
 

@@ -59,11 +59,11 @@ Partial Public Class frmMain
 
 
         ' Port and antennas are configured before Connect is called.
-        _reader.PortNo = sysSettings.ComPort
+        _reader.ComPort = sysSettings.ComPort
 
-        _reader.ConfigAntenna(RFID.ThingMagic.Antennas.Ant1)
+        _reader.Antenna = RFID.ThingMagic.Antennas.Ant1
 
-        _reader.ConfigAntennas(sysSettings.Antennas)
+        _reader.Antenna = sysSettings.Antennas
 
         _reader.Connect()
 
@@ -123,18 +123,17 @@ Partial Public Class frmMain
 
 #Region "Control Events"
     ''' <summary>
-    ''' Each tick while no validation scan runs flips the mode. An Idle tick starts reading and
-    ''' moves to ReadTags, and the next tick stops reading and moves back to Idle. Reading is
-    ''' therefore on for every other tick.
+    ''' Each click while no validation scan runs flips the mode. An Idle click starts reading and
+    ''' moves to ReadTags, and the next click stops reading and moves back to Idle.
     ''' </summary>
-    Private Sub OnPollTick(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub OnReadTagsStartStopClick(ByVal sender As System.Object, ByVal e As System.EventArgs)
         If Not IsConnected Then Exit Sub
 
         Select Case _runMode
             Case RunModes.Idle
                 HandleIdleState()
 
-            ' During a validation scan the poll only re-enables the start/stop button and leaves
+            ' During a validation scan a click only re-enables the start/stop button and leaves
             ' the reader running.
             Case RunModes.ValidateReadTags
                 ValidateTagsStartStopButton.Enabled = True
@@ -145,10 +144,10 @@ Partial Public Class frmMain
         End Select
     End Sub
 
-    Private Sub UpdateElapsedTime(ByVal sender As System.Object, ByVal e As System.EventArgs)
-        _tagListView.Items.Clear()
-        _scanTickCount = 0
-        ReadTagCountLabel.Text = _scanTickCount.ToString()
+    Private Sub OnClearInventoryClick(ByVal sender As System.Object, ByVal e As System.EventArgs)
+        InventoryListView.Items.Clear()
+        _readTagCount = 0
+        ReadTagCountLabel.Text = _readTagCount.ToString()
     End Sub
 
     Private Sub HandleIdleState()
@@ -166,15 +165,15 @@ Partial Public Class frmMain
         If _runMode <> RunModes.ReadTags Then Exit Sub
 
         InventoryColorTimer.Enabled = False
-        Dim bStopped As Boolean = _reader.StopReading(0)
+        _reader.StopReading(0)
         SetRunMode(RunModes.Idle)
     End Sub
 
-    Private Sub OnStopClicked(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub OnInventoryColorTick(ByVal sender As System.Object, ByVal e As System.EventArgs)
         Call RefreshTagAges()
     End Sub
 
-    Private Sub OnActionButtonClick(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub OnValidateTagsStartStopClick(ByVal sender As System.Object, ByVal e As System.EventArgs)
         If Not IsConnected Then Exit Sub
 
         Select Case _runMode
@@ -198,27 +197,27 @@ Partial Public Class frmMain
         ' The expected value is captured once here, and the text box is disabled below so it
         ' cannot change during the scan.
         _expectedValue = ValidateItemNumberTextBox.Text
-        _inactiveTicks = 0
+        _passCount = 0
         _failCount = 0
         _inventoryTagIds.Clear()
-        ValidatePassCountLabel.Text = _inactiveTicks.ToString()
+        ValidatePassCountLabel.Text = _passCount.ToString()
         ValidateFailCountLabel.Text = _failCount.ToString()
 
         SetRunMode(RunModes.ValidateReadTags)
         ValidateItemNumberTextBox.Enabled = False
         ScanningIconTimer.Enabled = True
         _reader.StartReading(0)
-        _refreshTimer.Enabled = True
+        InactiveTimer.Enabled = True
     End Sub
 
     Private Sub HandleValidateReadTags()
-        ' The refresh timer is stopped before the mode check, so it is turned off even when no
+        ' The inactive timer is stopped before the mode check, so it is turned off even when no
         ' validation scan is running.
-        _refreshTimer.Enabled = False
+        InactiveTimer.Enabled = False
         If _runMode <> RunModes.ValidateReadTags Then Exit Sub
 
         ScanningIconTimer.Enabled = False
-        Dim bStopped As Boolean = _reader.StopReading(0)
+        _reader.StopReading(0)
         ScanningLabel.BackColor = SystemColors.Control
         ScanningLabel.ForeColor = SystemColors.ControlText
         ValidateItemNumberTextBox.Enabled = True

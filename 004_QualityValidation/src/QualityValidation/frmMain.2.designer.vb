@@ -20,11 +20,11 @@ Partial Class frmMain
     Friend WithEvents TagDataLabel As System.Windows.Forms.Label
     Friend WithEvents ScanningIconTimer As System.Windows.Forms.Timer
     Friend WithEvents ScanningLabel As System.Windows.Forms.Label
-    Friend WithEvents _refreshTimer As System.Windows.Forms.Timer
+    Friend WithEvents InactiveTimer As System.Windows.Forms.Timer
     Friend WithEvents MainTabs As System.Windows.Forms.TabControl
     Friend WithEvents TagValidationTab As System.Windows.Forms.TabPage
     Friend WithEvents ReadTagsTab As System.Windows.Forms.TabPage
-    Friend WithEvents _tagListView As System.Windows.Forms.ListView
+    Friend WithEvents InventoryListView As System.Windows.Forms.ListView
     Friend WithEvents TagIdColumn As System.Windows.Forms.ColumnHeader
     Friend WithEvents DescriptionColumn As System.Windows.Forms.ColumnHeader
     Friend WithEvents CountColumn As System.Windows.Forms.ColumnHeader

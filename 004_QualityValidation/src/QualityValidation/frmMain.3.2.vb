@@ -23,7 +23,7 @@ Partial Public Class frmMain
             ' Captured before the dialog opens so that a printer toggle made inside it can be
             ' detected afterwards.
             Dim oldSettingsUsePrinter As Boolean = My.Settings.UsePrinter
-            Dim result As DialogResult = Options.ShowDialog()
+            Options.ShowDialog()
             If oldSettingsUsePrinter <> My.Settings.UsePrinter Then
                 ' The current printer is released whenever the setting flips either way.
                 GlobalPrinter.DoneWithPrinter()
@@ -41,7 +41,7 @@ Partial Public Class frmMain
                 ' reader's configuration no longer matches CurrentReader, so the block below can
                 ' rebuild it.
                 If Not IsConnected OrElse Not Config.IsCurrentReaderConfigurationValid(_reader.ReaderInfo, My.Settings.CurrentReader, True) Then
-                    Dim disconnected As Boolean = _reader.Disconnect(False)
+                    _reader.Disconnect(False)
                 End If
             End If
             ' This also runs right after the disconnect above, so a changed CurrentReader is
@@ -55,7 +55,7 @@ Partial Public Class frmMain
         Finally
             ' Options is disposed even if a reconnect step throws.
             If (Options IsNot Nothing) Then
-                CType(Options, IDisposable).Dispose()
+                Options.Dispose()
             End If
         End Try
     End Sub
@@ -72,7 +72,7 @@ Partial Public Class frmMain
                 Dim del As New M5eControl.ConnectionStatusChangedDelegate(AddressOf OnConnectionStatusChanged)
                 ' BeginInvoke does not wait, and the Return keeps the body from running on the
                 ' reader's thread; the queued call runs it once on the UI thread.
-                Dim result As IAsyncResult = BeginInvoke(del, New Object() {Connected})
+                BeginInvoke(del, New Object() {Connected})
                 Return
             End If
             UpdateStatusLabel()
@@ -94,7 +94,7 @@ Partial Public Class frmMain
                 ' The reader control fires events in non-UI threads.  We will marshal those
                 ' calls up to the UI thread here.
                 Dim del As New M5eControl.StatusChangeDelegate(AddressOf OnCtrlStateChanged)
-                Dim result As IAsyncResult = BeginInvoke(del, New Object() {Ctrl, CtrlState})
+                BeginInvoke(del, New Object() {Ctrl, CtrlState})
                 Return
             End If
             InitializeControlState()
@@ -125,7 +125,7 @@ Partial Public Class frmMain
                 ' The reader control fires events in non-UI threads.  We will marshal those
                 ' calls up to the UI thread here.
                 Dim del As New M5eControl.RFIDTagsReadDelegate(AddressOf OnRfidTagsRead)
-                Dim result As IAsyncResult = BeginInvoke(del, New Object() {Ctrl, Tags})
+                BeginInvoke(del, New Object() {Ctrl, Tags})
                 Return
             End If
             ' In Idle mode, reads are dropped without touching the list.
@@ -148,7 +148,7 @@ Partial Public Class frmMain
             ' The reader control fires events in non-UI threads.  We will marshal those
             ' calls up to the UI thread here.
             Dim del As New M5eControl.RFIDTagReadDelegate(AddressOf OnRfidTagRead)
-            Dim result As IAsyncResult = BeginInvoke(del, New Object() {Ctrl, Tag})
+            BeginInvoke(del, New Object() {Ctrl, Tag})
         End If
     End Sub
 
@@ -168,7 +168,7 @@ Partial Public Class frmMain
             End If
             ' Find matches on item Name, which is set to TagDataDesc when an item is added, so
             ' each distinct tag has one row.
-            Dim FirstItem As ListViewItem() = _tagListView.Items.Find(TagDataDesc, True)
+            Dim FirstItem As ListViewItem() = InventoryListView.Items.Find(TagDataDesc, True)
             If FirstItem IsNot Nothing AndAlso FirstItem.Length > 0 Then
                 ' One item was found matching the tag's EPC.
                 Dim item As ListViewItem = FirstItem(0)
@@ -217,12 +217,12 @@ Partial Public Class frmMain
                 Item.Tag = Now
                 Item.Checked = True
                 ' Inserting at 0 keeps the newest tag at the top.
-                Dim inserted As ListViewItem = _tagListView.Items.Insert(0, Item)
+                InventoryListView.Items.Insert(0, Item)
                 ' Increment the total tags read.
-                _scanTickCount += 1
+                _readTagCount += 1
                 ' The label counts distinct tags added to the list, not total reads, since repeat
                 ' reads of a known tag skip this branch.
-                ReadTagCountLabel.Text = _scanTickCount.ToString()
+                ReadTagCountLabel.Text = _readTagCount.ToString()
             End If
         Next
         Me.ResumeLayout()

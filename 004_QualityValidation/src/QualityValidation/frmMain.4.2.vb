@@ -10,13 +10,13 @@ Partial Public Class frmMain
     Inherits System.Windows.Forms.Form
 
     Private Sub ShowTagResults(tags As List(Of RenleTro.RFID.ThingMagic.C1G2.RFIDTag))
-        Dim glyphCount As Integer
+        Dim newTagCount As Integer
         Dim displayColor As Color = SystemColors.Control
-        glyphCount = 0
+        newTagCount = 0
 
         TagDataLabel.SetText(Nothing)
         ValidateFullTagDataLabel.SetText(Nothing)
-        Dim RFID As CALVENEX96
+        Dim ItemTag As CALVENEX96
         Dim encoding As EPCEncoding
         Dim tag As RFIDTag
         ' More than one tag in view is reported without counting anything; an empty list just
@@ -27,37 +27,36 @@ Partial Public Class frmMain
         ElseIf tags.Count = 1 Then
             ' Turning the timer off and on restarts its interval, so it only elapses after a full
             ' period with no single-tag read.
-            _refreshTimer.Enabled = False
-            _refreshTimer.Enabled = True
+            InactiveTimer.Enabled = False
+            InactiveTimer.Enabled = True
             tag = tags(0)
-            ' glyphCount becomes 1 only on the first read of a TID, so the pass and fail counts
+            ' newTagCount becomes 1 only on the first read of a TID, so the pass and fail counts
             ' add each physical tag once; repeat reads still recolour the tab but add 0.
             If Not _inventoryTagIds.Contains(tag.TID) Then
                 _inventoryTagIds.Add(tag.TID)
-                glyphCount = 1
+                newTagCount = 1
             End If
             encoding = EPCEncoding.Parse(tag.Gen2PC, tag.EPC)
-            RFID = TryCast(encoding, CALVENEX96)
-            If RFID Is Nothing Then
+            ItemTag = TryCast(encoding, CALVENEX96)
+            If ItemTag Is Nothing Then
                 TagDataLabel.SetText("Unsupported Tag")
                 displayColor = Color.Gray
-                _failCount += glyphCount
+                _failCount += newTagCount
             Else
-                ValidateFullTagDataLabel.SetText(RFID.TIDAscii)
-                TagDataLabel.SetText(RFID.ToString())
-                ' The tag passes only when its item number equals _expectedValue exactly;
-                ' _inactiveTicks holds the pass count shown below.
-                If RFID.GetTagTypeString() = _expectedValue Then
-                    _inactiveTicks += glyphCount
+                ValidateFullTagDataLabel.SetText(ItemTag.TIDAscii)
+                TagDataLabel.SetText(ItemTag.ToString())
+                ' The tag passes only when its item number equals _expectedValue exactly.
+                If ItemTag.GetTagTypeString() = _expectedValue Then
+                    _passCount += newTagCount
                     displayColor = Color.LimeGreen
                 Else
-                    _failCount += glyphCount
+                    _failCount += newTagCount
                     displayColor = Color.Gray
                 End If
             End If
         End If
 
-        ValidatePassCountLabel.SetText(_inactiveTicks.ToString())
+        ValidatePassCountLabel.SetText(_passCount.ToString())
         ValidateFailCountLabel.SetText(_failCount.ToString())
         TagValidationTab.SetBackColor(displayColor)
     End Sub
@@ -72,8 +71,8 @@ Partial Public Class frmMain
         Dim greenValue As Integer
         Dim DateLastRead As DateTime
         Dim redValue As Integer
-        Dim reFormatInterval As Double
-        For Each tag As ListViewItem In _tagListView.Items
+        Dim fadeRatio As Double
+        For Each tag As ListViewItem In InventoryListView.Items
             If tag.Tag Is Nothing Then Continue For
             If TypeOf tag.Tag Is DateTime Then
                 DateLastRead = DirectCast(tag.Tag, DateTime)
@@ -87,11 +86,11 @@ Partial Public Class frmMain
             ' giving green 102 and blue 204; at 5000 ms both reach 0.
             If lastReadMS >= 2500 Then
                 If lastReadMS > 5000 Then lastReadMS = 5000
-                reFormatInterval = (lastReadMS - 2500) / (5000 - 2500)
+                fadeRatio = (lastReadMS - 2500) / (5000 - 2500)
                 alphaValue = 255
                 redValue = 0
-                greenValue = 128 - CInt(Math.Round(128 * reFormatInterval))
-                blueValue = 255 - CInt(Math.Round(255 * reFormatInterval))
+                greenValue = 128 - CInt(Math.Round(128 * fadeRatio))
+                blueValue = 255 - CInt(Math.Round(255 * fadeRatio))
                 With tag
                     .ForeColor = Color.FromArgb(alphaValue, redValue, greenValue, blueValue)
                     ' Clearing Tag at the end of the fade makes later passes skip the item,
@@ -176,15 +175,15 @@ Partial Public Class frmMain
         Me.WindowState = My.Settings.WindowState
     End Sub
 
-    Private Function VerifyPassword(cp As String) As Boolean
+    Private Function VerifyPassword(expectedPassword As String) As Boolean
         Dim passwordAccepted As Boolean = False
-        Using tap As frmEnterPassword = New frmEnterPassword()
-            If tap.ShowDialog = Windows.Forms.DialogResult.OK Then
+        Using passwordDialog As frmEnterPassword = New frmEnterPassword()
+            If passwordDialog.ShowDialog = Windows.Forms.DialogResult.OK Then
                 ' Surrounding spaces are trimmed, but the comparison is otherwise exact and
                 ' case-sensitive.
-                Dim cr As String = Trim(tap.Password)
+                Dim enteredPassword As String = Trim(passwordDialog.Password)
 
-                If cr = cp Then
+                If enteredPassword = expectedPassword Then
                     passwordAccepted = True
                 Else
                     MessageBox.Show("The password is not valid.",
@@ -209,7 +208,7 @@ Partial Public Class frmMain
         textBox.ResumeLayout()
     End Sub
 
-    Private Sub OnWarningTick(ByVal sender As Object, ByVal e As System.EventArgs)
+    Private Sub OnScanningIconTick(ByVal sender As Object, ByVal e As System.EventArgs)
         ' Each tick swaps the label between the two colour pairs, making it flash.
         If ScanningLabel.BackColor = Color.Red Then
             ScanningLabel.BackColor = Color.LimeGreen
@@ -220,7 +219,7 @@ Partial Public Class frmMain
         End If
     End Sub
 
-    Private Sub OnRunButtonClick(ByVal sender As Object, ByVal e As System.EventArgs)
+    Private Sub OnMenuButtonClick(ByVal sender As Object, ByVal e As System.EventArgs)
         ' Clicks are ignored while a read or validate run is active.
         If _runMode <> RunModes.Idle Then Return
         Dim btn As Button = TryCast(sender, Button)

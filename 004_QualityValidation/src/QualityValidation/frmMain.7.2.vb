@@ -38,7 +38,7 @@ Partial Public Class frmMain
         Caption3Label = New Label()
         ValidateFailCountLabel = New Label()
         ReadTagsTab = New TabPage()
-        _tagListView = New ListView()
+        InventoryListView = New ListView()
         TagIdColumn = New ColumnHeader()
         DescriptionColumn = New ColumnHeader()
         CountColumn = New ColumnHeader()
@@ -48,7 +48,7 @@ Partial Public Class frmMain
         ReadTagCountLabel = New Label()
         InventoryColorTimer = New Timer(_components)
         ScanningIconTimer = New Timer(_components)
-        _refreshTimer = New Timer(_components)
+        InactiveTimer = New Timer(_components)
         SuspendLayout()
 
         'StatusBar: reader state, shift, host, version
@@ -119,12 +119,12 @@ Partial Public Class frmMain
         DescriptionColumn.Width = 250
         CountColumn.Text = "Count"
         CountColumn.Width = 60
-        _tagListView.Columns.AddRange(New ColumnHeader() {TagIdColumn, DescriptionColumn, CountColumn})
-        _tagListView.View = View.Details
-        _tagListView.CheckBoxes = True
-        _tagListView.FullRowSelect = True
-        _tagListView.Anchor = AnchorStyles.Top Or AnchorStyles.Bottom Or AnchorStyles.Left Or AnchorStyles.Right
-        _tagListView.SetBounds(10, 10, 672, 330)
+        InventoryListView.Columns.AddRange(New ColumnHeader() {TagIdColumn, DescriptionColumn, CountColumn})
+        InventoryListView.View = View.Details
+        InventoryListView.CheckBoxes = True
+        InventoryListView.FullRowSelect = True
+        InventoryListView.Anchor = AnchorStyles.Top Or AnchorStyles.Bottom Or AnchorStyles.Left Or AnchorStyles.Right
+        InventoryListView.SetBounds(10, 10, 672, 330)
         ReadTagsStartStopButton.Text = "Start"
         ReadTagsStartStopButton.Anchor = AnchorStyles.Bottom Or AnchorStyles.Left
         ReadTagsStartStopButton.SetBounds(10, 350, 100, 32)
@@ -137,7 +137,7 @@ Partial Public Class frmMain
         ReadTagCountLabel.Text = "0"
         ReadTagCountLabel.Anchor = AnchorStyles.Bottom Or AnchorStyles.Left
         ReadTagCountLabel.SetBounds(290, 356, 80, 24)
-        ReadTagsTab.Controls.AddRange(New Control() {_tagListView, ReadTagsStartStopButton, ClearInventoryButton, Caption4Label, ReadTagCountLabel})
+        ReadTagsTab.Controls.AddRange(New Control() {InventoryListView, ReadTagsStartStopButton, ClearInventoryButton, Caption4Label, ReadTagCountLabel})
 
         MainTabs.Dock = DockStyle.Fill
         MainTabs.TabPages.AddRange(New TabPage() {TagValidationTab, ReadTagsTab})
@@ -145,7 +145,7 @@ Partial Public Class frmMain
         'Timers: row fading, the scanning indicator, and the end of a validation run without reads
         InventoryColorTimer.Interval = 500
         ScanningIconTimer.Interval = 500
-        _refreshTimer.Interval = 60000
+        InactiveTimer.Interval = 60000
 
         'frmMain
         ClientSize = New Size(840, 440)
@@ -157,14 +157,14 @@ Partial Public Class frmMain
         AddHandler MenuButton.Click, AddressOf ShowContextMenu
         AddHandler OptionsMenuItem.Click, AddressOf OnOptionsClick
         AddHandler ExitMenuItem.Click, AddressOf OnFormShutdown
-        AddHandler MenuValidationButton.Click, AddressOf OnRunButtonClick
-        AddHandler MenuReadTagButton.Click, AddressOf OnRunButtonClick
-        AddHandler ValidateTagsStartStopButton.Click, AddressOf OnActionButtonClick
-        AddHandler ScanningIconTimer.Tick, AddressOf OnWarningTick
-        AddHandler _refreshTimer.Tick, AddressOf OnActionButtonClick
-        AddHandler ReadTagsStartStopButton.Click, AddressOf OnPollTick
-        AddHandler ClearInventoryButton.Click, AddressOf UpdateElapsedTime
-        AddHandler InventoryColorTimer.Tick, AddressOf OnStopClicked
+        AddHandler MenuValidationButton.Click, AddressOf OnMenuButtonClick
+        AddHandler MenuReadTagButton.Click, AddressOf OnMenuButtonClick
+        AddHandler ValidateTagsStartStopButton.Click, AddressOf OnValidateTagsStartStopClick
+        AddHandler ScanningIconTimer.Tick, AddressOf OnScanningIconTick
+        AddHandler InactiveTimer.Tick, AddressOf OnValidateTagsStartStopClick
+        AddHandler ReadTagsStartStopButton.Click, AddressOf OnReadTagsStartStopClick
+        AddHandler ClearInventoryButton.Click, AddressOf OnClearInventoryClick
+        AddHandler InventoryColorTimer.Tick, AddressOf OnInventoryColorTick
         ResumeLayout(False)
         PerformLayout()
     End Sub

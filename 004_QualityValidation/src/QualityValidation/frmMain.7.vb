@@ -79,11 +79,11 @@ Partial Public Class frmMain
   Private _activeButton As System.Windows.Forms.Button
 
   Private _expectedValue As String
-  Private _inactiveTicks As Integer
+  Private _passCount As Integer
 
   Private _inventoryTagIds As System.Collections.Generic.List(Of String)
 
-  Private _scanTickCount As Integer
+  Private _readTagCount As Integer
 
 #End Region
 
