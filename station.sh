@@ -18,5 +18,5 @@ joiner=$!
 trap 'kill $joiner $reader 2>/dev/null; pkill -f "socat pty,link=COM1" 2>/dev/null' EXIT
 
 export LD_PRELOAD=$here/stubs/ftd2xx/libFTD2XX.so FTD2XX_CONFIG=$here/stubs/ftd2xx/devices.conf MONO_IOMAP=all
-program=$here/004_QualityValidation/src/bin/Debug/net48/QualityValidation.exe
+program=$here/QualityValidation/bin/Debug/net48/QualityValidation.exe
 if [ -n "${DISPLAY:-}" ]; then mono "$program"; else xvfb-run -a mono "$program"; fi

@@ -27,7 +27,7 @@ Namespace My
         If My.Application.SaveMySettingsOnExit Then
             ' The module accessor returns this same Default instance, so this saves the shared
             ' copy.
-            Global.App.Tokens.Settings.Save()
+            Global.My.MySettingsProperty.Settings.Save()
         End If
     End Sub
 #End If
@@ -150,11 +150,11 @@ Namespace My
     End Class
 End Namespace
 
-Namespace App.Tokens
+Namespace My
     
     <Global.Microsoft.VisualBasic.HideModuleNameAttribute(),  _
      Global.System.Diagnostics.DebuggerNonUserCodeAttribute()>  _
-    Friend Module SettingsAccessor
+    Friend Module MySettingsProperty
         
         <Global.System.ComponentModel.Design.HelpKeywordAttribute("My.Settings")>  _
         Friend ReadOnly Property Settings() As Global.My.MySettings
