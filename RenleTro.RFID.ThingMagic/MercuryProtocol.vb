@@ -88,7 +88,7 @@ Namespace RenleTro.RFID.ThingMagic
                 bytes = cmd.GetFrameBytes
                 ' Any exception, including having no connection yet, makes the function return
                 ' False.
-                Return mConnection.Transmit(bytes, bytes.Length)
+                Return mConnection.Send(bytes, bytes.Length)
             Catch e As Exception
             End Try
 

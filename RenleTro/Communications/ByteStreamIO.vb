@@ -21,10 +21,6 @@ Namespace Communications
 
         Public MustOverride Function Send(ByVal Buffer As Byte(), ByVal Size As Integer) As Boolean
 
-        Public Function Transmit(ByVal Buffer As Byte(), ByVal Size As Integer) As Boolean
-            Return Send(Buffer, Size)
-        End Function
-
         ''' <summary>
         ''' Called by the link with the bytes it has just received.
         ''' </summary>

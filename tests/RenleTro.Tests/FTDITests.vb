@@ -56,7 +56,7 @@ Public Class FTDITests
             Assert.False(Port.SetDataCharacteristics(6, D2XX.Stop_Bits.STOP_BIT_1, D2XX.Parity.NONE))
             Assert.Equal(D2XX.StatusCode.INVALID_PARAMETER, Port.LastStatusCode)
             Dim Given As New FTDIUSBConnection("FTA00001", 9600, D2XX.Data_Bits.BITS_8, D2XX.Parity.NONE, D2XX.Stop_Bits.STOP_BIT_1)
-            Assert.True(Given.Connect(Port) And Given.Transmit({1}, 1))
+            Assert.True(Given.Connect(Port) And Given.Send({1}, 1))
         End Using
 
         Dim Connection As New FTDIUSBConnection("FTB00002", 9600, D2XX.Data_Bits.BITS_8, D2XX.Parity.EVEN, D2XX.Stop_Bits.STOP_BITS_2, D2XX.Flow_Control.XON_XOFF)
@@ -68,7 +68,7 @@ Public Class FTDITests
                                             Received.Set()
                                         End Sub
         Assert.True(Connection.Connect())
-        Assert.True(Connection.Transmit({1, 2, 3, 250}, 3))
+        Assert.True(Connection.Send({1, 2, 3, 250}, 3))
         While Reply.Count < 3 AndAlso Received.WaitOne(3000)
         End While
         Assert.Equal({1, 2, 3}, Reply.Select(Function(B) CInt(B)))
