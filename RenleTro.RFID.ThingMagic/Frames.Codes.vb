@@ -14,10 +14,7 @@ Namespace RenleTro.RFID.ThingMagic
         Public Const OP_DIRECT_MSG_SET_BAUDRATE As Byte = &H6
         Public Const OP_DIRECT_MSG_VERIFYIMAGECRC_FLAG As Byte = &H8
         Public Const OP_DIRECT_MSG_BOOTLDR_FLAG As Byte = &H9
-        ''' <summary>
-        ''' Get current program.
-        ''' </summary>
-        Public Const OP_DIRECT_MSG_GET_CURR_PWR_SAVE_STATUS_FLAG As Byte = &HC
+        Public Const OP_DIRECT_MSG_GET_CURRENT_PROGRAM_FLAG As Byte = &HC
         Public Const OP_DIRECT_MSG_FAC_CMD_WRITE_FLASH_SECS As Byte = &HD
         Public Const OP_DIRECT_MSG_FAC_CMD_GET_SECTOR_SIZE As Byte = &HE
         Public Const OP_DIRECT_MSG_FAC_CMD_ERASE_FLASH_SECTOR As Byte = &HF
@@ -74,7 +71,7 @@ Namespace RenleTro.RFID.ThingMagic
         Public Const OP_DIRECT_MSG_READ_TAG_MUL_RSP_FLAG As UInt16 = 0
 
         Public Const SIZE_DIRECT_MSG_GET_FILE_VER_RSP As Integer = 20
-        Public Const SIZE_DIRECT_MSG_GET_CURR_PWR_SAVE_STATUS_FLAG As Integer = 1
+        Public Const SIZE_DIRECT_MSG_GET_CURRENT_PROGRAM_RSP As Integer = 1
         Public Const SIZE_DIRECT_MSG_FAC_CMD_GET_SECTOR_SIZE_RSP As Integer = 4
         Public Const CURRENT_PROGRAM_CODE As Integer = 0
         Public Const SIZE_DIRECT_MSG_RD_TAG_MULT_RSP_FLAG As Integer = 1

@@ -422,7 +422,7 @@ Partial Public Class MercuryComm
         If TxCmdRxRsp(Cmd, Rsp) AndAlso Rsp.Payload IsNot Nothing Then
             ' Data is replaced only when the payload holds exactly NumWords words. A short or long
             ' response returns False and leaves Data unchanged.
-            If Rsp.Payload.Length() = NumWords * MercuryCmdFrame.uWORDBYTES Then
+            If Rsp.Payload.Length() = NumWords * MercuryCmdFrame.UWORDBYTES Then
                 Dim br As New ByteReader(Rsp.Payload)
                 Data = br.ReadUWordArray(NumWords)
                 Success = True
@@ -629,7 +629,7 @@ Partial Public Class MercuryComm
         Dim Success As Boolean = False
 
         Dim Cmd As MercuryCmdFrame
-        Cmd = New MercuryCmdFrame(MercuryCmdFrame.OP_DIRECT_MSG_GET_CURR_PWR_SAVE_STATUS_FLAG)
+        Cmd = New MercuryCmdFrame(MercuryCmdFrame.OP_DIRECT_MSG_GET_CURRENT_PROGRAM_FLAG)
         Dim Rsp As MercuryRspFrame = Nothing
 
         'Go and send the message
@@ -638,7 +638,7 @@ Partial Public Class MercuryComm
                 ' ProgCode is written only when the payload has the expected size. Success depends
                 ' on the status alone, so True can come back with ProgCode still holding the
                 ' caller's value.
-                If Rsp.Payload.Length = MercuryRspFrame.SIZE_DIRECT_MSG_GET_CURR_PWR_SAVE_STATUS_FLAG Then
+                If Rsp.Payload.Length = MercuryRspFrame.SIZE_DIRECT_MSG_GET_CURRENT_PROGRAM_RSP Then
                     ProgCode = Rsp.Payload(MercuryRspFrame.CURRENT_PROGRAM_CODE)
                 End If
             End If
@@ -1097,7 +1097,7 @@ Partial Public Class MercuryComm
             If Rsp IsNot Nothing Then
                 ' Data is replaced only when the payload holds exactly WordCount words. Success
                 ' still follows the status, so True can come back with Data unchanged.
-                If Rsp.Payload.Length() = WordCount * MercuryCmdFrame.uWORDBYTES Then
+                If Rsp.Payload.Length() = WordCount * MercuryCmdFrame.UWORDBYTES Then
                     Dim br As New ByteReader(Rsp.Payload)
                     Data = br.ReadUWordArray(WordCount)
                 End If

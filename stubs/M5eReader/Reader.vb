@@ -49,7 +49,7 @@ Public Class Reader
 
     Private Function Execute(ByVal Op As Byte, ByVal Request As ByteReader, ByVal Length As Integer, ByVal Reply As ByteWriter) As UInt16
         Select Case Op
-            Case Cmd.OP_DIRECT_MSG_GET_CURR_PWR_SAVE_STATUS_FLAG
+            Case Cmd.OP_DIRECT_MSG_GET_CURRENT_PROGRAM_FLAG
                 Reply.WriteByte(mProgram)
             Case Cmd.OP_DIRECT_MSG_BOOTFW_FLAG
                 mProgram = ProgramCodes.App
