@@ -66,10 +66,6 @@ Public Module SessionLog
         RenleTro.Logger.Log(Level, "{0}", String.Join(" ", {Text}.Concat(Values.Select(Function(Value) Convert.ToString(Value))).Where(Function(Part) Not String.IsNullOrEmpty(Part))))
     End Sub
 
-    Public Sub Write(ByVal Level As LogLevel, ByVal Text As String, ByVal ParamArray Values() As Object)
-        Log(Level, Text, Values)
-    End Sub
-
 End Module
 
 Public Module LogStrings

@@ -77,12 +77,12 @@ Partial Public Class frmMain
 
         ' A prompt appears only while reading. Any answer other than Yes cancels the close.
         If _runMode <> RunModes.Idle Then
-            Dim sModeName As String
-            Dim sConfirmMsg As String = If(_runMode = RunModes.ReadTags, My.Resources.ValidMain_CT_ConfirmStopBarcodeReadMode, My.Resources.ValidMain_CT_ConfirmStopTagValidationMode)
+            Dim sConfirmMsg As String
+            Dim sModeName As String = If(_runMode = RunModes.ReadTags, My.Resources.ValidMain_CT_ConfirmStopBarcodeReadMode, My.Resources.ValidMain_CT_ConfirmStopTagValidationMode)
 
-            sModeName = NAString.FormatString(My.Resources.ValidMain_CT_ConfirmStopMode, sConfirmMsg)
+            sConfirmMsg = NAString.FormatString(My.Resources.ValidMain_CT_ConfirmStopMode, sModeName)
 
-            Select Case MessageBox.Show(sModeName, Me.Text, MessageBoxButtons.YesNo, MessageBoxIcon.Question)
+            Select Case MessageBox.Show(sConfirmMsg, Me.Text, MessageBoxButtons.YesNo, MessageBoxIcon.Question)
                 Case System.Windows.Forms.DialogResult.Yes
                     Select Case _runMode
                         Case RunModes.ValidateReadTags

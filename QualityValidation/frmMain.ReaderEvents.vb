@@ -32,7 +32,7 @@ Partial Public Class frmMain
                 Else
                     SessionLog.Log(LogLevel.Info, LogStrings.ReaderOptionsPrinterDisabled)
                 End If
-                SessionLog.Write(LogLevel.Info, "", If(My.Settings.UsePrinter, "", ""))
+                SessionLog.Log(LogLevel.Info, "", If(My.Settings.UsePrinter, "", ""))
             End If
 
             'Save successful(?). Update the reader state as necessary.
@@ -160,7 +160,7 @@ Partial Public Class frmMain
         For Each Tag As RenleTro.RFID.ThingMagic.C1G2.RFIDTag In Tags
             ' When the PC and EPC match no known encoding, the raw PC and EPC text become the key
             ' instead.
-            Dim type As RenleTro.RFID.EPCglobal.TDS.EPCEncoding = EPCTagEncodingScheme.NewEncoding(Tag.Gen2PC, Tag.EPC)
+            Dim type As RenleTro.RFID.EPCglobal.TDS.EPCEncoding = EPCEncoding.Parse(Tag.Gen2PC, Tag.EPC)
             If type IsNot Nothing Then
                 TagDataDesc = type.ToString()
             Else

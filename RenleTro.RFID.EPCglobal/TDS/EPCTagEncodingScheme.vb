@@ -26,10 +26,6 @@ Namespace RenleTro.RFID.EPCglobal.TDS
             End SyncLock
         End Sub
 
-        Public Shared Function NewEncoding(ByVal Gen2PC As UInt16, ByVal EPCData() As UInt16) As EPCEncoding
-            Return EPCEncoding.Parse(Gen2PC, EPCData)
-        End Function
-
         Friend Shared Function Create(ByVal Gen2PC As UInt16, ByVal EPCData() As UInt16) As EPCEncoding
             Dim Creators() As EPCEncodingCreator
             SyncLock mCreators
