@@ -774,7 +774,7 @@ Public Class M5eControl
             ' found.
             If BaudRate <> 921600 Then
                 'Switch the reader to the preferred baud rate and reconnect on the next pass
-                If mMercuryComm.SetBaudRate(CUInt(921600)) Then
+                If mMercuryComm.SetBaudRate(BaudRates.Baud921600) Then
                     mMercuryComm.Disconnect()
                     Return
                 End If
@@ -785,7 +785,7 @@ Public Class M5eControl
             resFlag = mMercuryComm.BootFirmware()
 
             If resFlag Then
-                resFlag = mMercuryComm.SetCurrentTagProtocol(CUShort(&H5))
+                resFlag = mMercuryComm.SetCurrentTagProtocol(ApplicationProtocol.Gen2)
             End If
 
             If resFlag Then
@@ -793,11 +793,11 @@ Public Class M5eControl
             End If
 
             If resFlag Then
-                resFlag = mMercuryComm.SetReaderConfiguration(ReaderConfigCode.TransmitPowerSave, CByte(1))
+                resFlag = mMercuryComm.SetReaderConfiguration(ReaderConfigCode.TransmitPowerSave, 1)
             End If
 
             If resFlag Then
-                resFlag = mMercuryComm.SetReaderConfiguration(ReaderConfigCode.ExtendedEPC, CByte(0))
+                resFlag = mMercuryComm.SetReaderConfiguration(ReaderConfigCode.ExtendedEPC, 0)
             End If
 
             If resFlag Then
@@ -823,12 +823,12 @@ Public Class M5eControl
         mMercuryComm.SetMultiTagAntennaPort(mAntenna, mAntenna)
 
         'Set GEN2 Session
-        mMercuryComm.SetProtocolConfiguration(ProtocolValue.Gen2, CByte(0), Nothing, CByte(mGen2Session))
-        mMercuryComm.SetProtocolConfiguration(ProtocolValue.Gen2, CByte(&H12), CByte(0), Nothing)
+        mMercuryComm.SetProtocolConfiguration(ProtocolValue.Gen2, ProtocolValue.Gen2Session, Nothing, CByte(mGen2Session))
+        mMercuryComm.SetProtocolConfiguration(ProtocolValue.Gen2, ProtocolValue.StartingQ, 0, Nothing)
 
         'Set GEN2 Target
-        mMercuryComm.SetProtocolConfiguration(ProtocolValue.Gen2, CByte(1), CByte(1), CByte(mGen2Target))
-        mMercuryComm.SetProtocolConfiguration(ProtocolValue.Gen2, CByte(2), Nothing, CByte(0))
+        mMercuryComm.SetProtocolConfiguration(ProtocolValue.Gen2, ProtocolValue.Gen2Target, 1, CByte(mGen2Target))
+        mMercuryComm.SetProtocolConfiguration(ProtocolValue.Gen2, ProtocolValue.Gen2TagEncoding, Nothing, 0)
 
     End Sub
 
@@ -849,7 +849,7 @@ Public Class M5eControl
             IsSuccess = mMercuryComm.ReadTagMultiple(tagCnt, Timeout_ms)
 
             ' Metadata is fetched only when the inventory counted at least one tag.
-            If (IsSuccess) AndAlso (tagCnt > CByte(0)) Then
+            If (IsSuccess) AndAlso (tagCnt > 0) Then
                 IsSuccess = mMercuryComm.GetTagsInBuffer(MetaDataFlags.ALL, Tags)
             End If
 
@@ -889,7 +889,7 @@ Public Class M5eControl
 
             Dim status As Boolean = False
 
-            status = mMercuryComm.ReadTagMultiple(numTags, CUShort(500))
+            status = mMercuryComm.ReadTagMultiple(numTags, 500)
 
             If (Not status) Then
                 ErrorMsg = "Recode Failed: Unable to find tags within radio range to modify"
@@ -898,10 +898,10 @@ Public Class M5eControl
 
             ' Both the inventory count and the metadata list must be exactly one. Two tags in
             ' range, or differing EPCs in the metadata, both fail.
-            If (numTags = CByte(0)) Then
+            If (numTags = 0) Then
                 ErrorMsg = "Recode Failed: Unable to find tags within radio range to modify"
                 Return False
-            ElseIf (numTags > CByte(1)) Then
+            ElseIf (numTags > 1) Then
                 ErrorMsg = "Recode Failed: Too many multiple tags in the radio range to modifiy"
                 Return False
             End If
@@ -976,17 +976,17 @@ Public Class M5eControl
             Dim TagList As List(Of RFIDTag)
 
             Dim status As Boolean = False
-            status = mMercuryComm.ReadTagMultiple(numTags, CUShort(500))
+            status = mMercuryComm.ReadTagMultiple(numTags, 500)
 
             If (Not status) Then
                 ErrorMsg = "Recode Failed: Unable to find tags within radio range to modify"
                 Return False
             End If
 
-            If (numTags = CByte(0)) Then
+            If (numTags = 0) Then
                 ErrorMsg = "Recode Failed: Unable to find tags within radio range to modify"
                 Return False
-            ElseIf (numTags > CByte(1)) Then
+            ElseIf (numTags > 1) Then
                 ErrorMsg = "Recode Failed: Too many multiple tags in the radio range to modifiy"
                 Return False
             End If
@@ -1018,7 +1018,7 @@ Public Class M5eControl
 
             ' The filter matches the EPC just read, so the password write and the kill address
             ' only that tag.
-            KillFilter = New SelectFilter(SelectContents.Pattern, False, False, CUInt(32), CUShort(96), RadioTag.EPCBytes)
+            KillFilter = New SelectFilter(SelectContents.Pattern, False, False, 32, 96, RadioTag.EPCBytes)
 
             ' The kill password is written into the Reserved bank first, and the kill below must
             ' use the same value.
