@@ -772,7 +772,7 @@ Public Class M5eControl
             ' After a successful switch the link is dropped on purpose, and the next pass
             ' reconnects with 921600 tried first. If the switch fails, setup continues at the rate
             ' found.
-            If BaudRate <> 921600 Then
+            If BaudRate <> BaudRates.Baud921600 Then
                 'Switch the reader to the preferred baud rate and reconnect on the next pass
                 If mMercuryComm.SetBaudRate(BaudRates.Baud921600) Then
                     mMercuryComm.Disconnect()
@@ -923,11 +923,11 @@ Public Class M5eControl
             End If
 
             If Not mTagRewrite Then
-                If TagList(0).Gen2PC = &H3000 Then
+                If TagList(0).Gen2PC = CALVENEX96.DefaultPC Then
                     ErrorMsg = "Write Failed: The tag in the radio range has already been written"
                     Return False
                 End If
-            ElseIf TagList(0).Gen2PC <> &H3000 Then
+            ElseIf TagList(0).Gen2PC <> CALVENEX96.DefaultPC Then
                 ErrorMsg = "Rewrite Failed: The tag in the radio range has not been written before"
                 Return False
             End If
